@@ -194,6 +194,7 @@ Public Class NETLogger
                 ' app.log.
                 sFilter = sName & "????" & sExt
                 arrFiles = Directory.GetFiles(sPathDir, sFilter)
+                Array.Sort(arrFiles, StringComparer.Ordinal)
                 iFilesCount = arrFiles.GetLength(0)
 
                 Dim sList As New SortedList

@@ -19,7 +19,7 @@ Public Class ChangePasswordMessenger
     ''' <summary>
     ''' Category for logging messages.
     ''' </summary>
-    Protected Shared _logger_U As DALRORIXClientLogger = DALRORIXClientLogger.getLogger("ChangePasswordMessenger")
+    Protected Shared _logger_U As UFSClientLogger = UFSClientLogger.getLogger("ChangePasswordMessenger")
     '#######################################################################################################
     '#                                P U B L I C       M E T H O D S                                     #
     '#######################################################################################################
@@ -33,7 +33,7 @@ Public Class ChangePasswordMessenger
         ' This relative path to the Login service is what buildURL uses as the endpoint suffix.
         Me._endPointSuffix_s = "/axis/services/Login"
         ' The caller's logging context is taken at construction and pushed again inside run.
-        Me._txContext_s = DALRORIXClientLogger.peekContext()
+        Me._txContext_s = UFSClientLogger.peekContext()
     End Sub
 
     ''' <summary>
@@ -42,7 +42,7 @@ Public Class ChangePasswordMessenger
     Public Overloads Overrides Sub run()
         ' Failures are not rethrown. They are logged and stored in _runException_j for the caller.
         Try
-            DALRORIXClientLogger.pushContext(_txContext_s)
+            UFSClientLogger.pushContext(_txContext_s)
             Dim locator As LoginLocalService = New LoginLocalService()
             Dim endPointURL As String = Nothing
             Dim reqObject As ChangePasswordRequest
@@ -53,12 +53,12 @@ Public Class ChangePasswordMessenger
             If Not endPointURL Is Nothing Then
                 locator.Url = endPointURL
             Else
-                Throw New DALRORIXGeneralException(GlobalConstants.NULL_INPUT_MSG)
+                Throw New UFSGeneralException(GlobalConstants.NULL_INPUT_MSG)
             End If
 
-            If (_ioObject_o Is Nothing) Then Throw New DALRORIXGeneralException("Null IO Object")
+            If (_ioObject_o Is Nothing) Then Throw New UFSGeneralException("Null IO Object")
 
-            If Not _ioObject_o.GetType.IsInstanceOfType(New ChangePasswordRequest()) Then Throw New DALRORIXGeneralException("Illegal Object Type")
+            If Not _ioObject_o.GetType.IsInstanceOfType(New ChangePasswordRequest()) Then Throw New UFSGeneralException("Illegal Object Type")
 
             _logger_U.debug("Sending Message ChangePasswordRequest to the server :" & endPointURL)
 
@@ -89,7 +89,7 @@ Public Class ChangePasswordMessenger
             _runException_j = e
         Finally
           ' This balances the pushContext at the top of run, whether or not the call succeeded.
-          DALRORIXClientLogger.removeContext()
+          UFSClientLogger.removeContext()
         End Try
     End Sub
 End Class

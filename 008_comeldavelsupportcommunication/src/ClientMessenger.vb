@@ -8,7 +8,7 @@ Imports com.eldavel.support.util
 ''' This error may or may not have affected the eventual outcome of the action.  
 ''' </summary>
 Public Class DALRORIXRequestTimedOut
-    Inherits DALRORIXGeneralException
+    Inherits UFSGeneralException
 
     Public Sub New()
     End Sub
@@ -31,7 +31,7 @@ End Class
 ''' have been completed. This error may or may not have affected the eventual outcome of the action.
 ''' </summary>
 Public Class BelnoZoException
-    Inherits DALRORIXGeneralException
+    Inherits UFSGeneralException
 
     Public Sub New()
     End Sub
@@ -66,7 +66,7 @@ Public MustInherit Class ClientMessenger
     Protected _isSecure_b As Boolean
     Protected _endPointSuffix_s As String
     Protected _txContext_s As String
-    Protected _mainLogger_u As DALRORIXClientLogger
+    Protected _mainLogger_u As UFSClientLogger
     Protected _runException_j As Exception
 
     Public Shared URLPREFIXNONSECURE As String = "http://"
@@ -208,7 +208,7 @@ Public MustInherit Class ClientMessenger
     ''' Response Code Accessor method. To be used to access the Response Code from the IO Object 
     ''' </summary>
     ''' <returns>System.String - Current Response Code</returns>
-    ''' <exception cref="com.eldavel.support.util.DALRORIXGeneralException">DALRORIXGeneralException</exception>
+    ''' <exception cref="com.eldavel.support.util.UFSGeneralException">UFSGeneralException</exception>
     Public Function getResponseCode() As String Implements IClientMessenger.getResponseCode
         Return _getResponseCode(_ioObject_o)
     End Function
@@ -224,7 +224,7 @@ Public MustInherit Class ClientMessenger
     ''' </summary>
     ''' <param name="paramIOObject">System.Object</param>
     ''' <returns>System.String - Current Response Code</returns>
-    ''' <exception cref="com.eldavel.support.util.DALRORIXGeneralException">DALRORIXGeneralException</exception>
+    ''' <exception cref="com.eldavel.support.util.UFSGeneralException">UFSGeneralException</exception>
     Private Function _getResponseCode(ByVal paramIOObject As Object) As String
         If paramIOObject Is Nothing Then
             _mainLogger_u.warn("getResponseCode method cannot be used for null IOobject")
@@ -258,7 +258,7 @@ Public MustInherit Class ClientMessenger
     ''' Execute : execute a network communication on the current thread. 
     ''' </summary>
     ''' <exception cref="com.eldavel.support.communication.BelnoZoException">BelnoZoException</exception>
-    ''' <exception cref="com.eldavel.support.util.DALRORIXGeneralException">DALRORIXGeneralException</exception>
+    ''' <exception cref="com.eldavel.support.util.UFSGeneralException">UFSGeneralException</exception>
     Public Sub execute() Implements IClientMessenger.execute
         Try
             Dim runThread As New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf run))
@@ -279,12 +279,12 @@ Public MustInherit Class ClientMessenger
         Catch stateExcp As System.Threading.ThreadStateException
             _mainLogger_u.debug(stateExcp.Message, stateExcp)
             _mainLogger_u.error("Error: " + stateExcp.Message)
-            Throw New DALRORIXGeneralException(stateExcp.Message)
+            Throw New UFSGeneralException(stateExcp.Message)
 
         Catch interruptExcp As System.Threading.ThreadInterruptedException
             _mainLogger_u.debug(interruptExcp.Message, interruptExcp)
             _mainLogger_u.error("Error: " + interruptExcp.Message)
-            Throw New DALRORIXGeneralException(interruptExcp.Message)
+            Throw New UFSGeneralException(interruptExcp.Message)
 
         Catch webExcp As System.Net.WebException
             _mainLogger_u.debug(webExcp.Message, webExcp)
@@ -304,7 +304,7 @@ Public MustInherit Class ClientMessenger
         Catch genExcp As Exception
             _mainLogger_u.debug(genExcp.Message)
             _mainLogger_u.error("Error: " + genExcp.Message)
-            Throw New DALRORIXGeneralException(genExcp.Message)
+            Throw New UFSGeneralException(genExcp.Message)
         End Try
     End Sub
 
@@ -320,7 +320,7 @@ Public MustInherit Class ClientMessenger
     ''' builds a URL using these two values.
     ''' </summary>
     ''' <returns>String The assembled URL</returns>
-    ''' <exception cref="com.eldavel.support.util.DALRORIXGeneralException">DALRORIXGeneralException</exception>
+    ''' <exception cref="com.eldavel.support.util.UFSGeneralException">UFSGeneralException</exception>
     Protected Function buildURL() As String
         Dim url As String
         Dim urlBuilder As StringBuilder = Nothing
@@ -336,16 +336,16 @@ Public MustInherit Class ClientMessenger
             urlBuilder.Append(getIP())
             urlBuilder.Append(":")
             If getPort() <= 0 Then
-                Throw New DALRORIXGeneralException(GlobalConstants.NULL_INPUT_MSG)
+                Throw New UFSGeneralException(GlobalConstants.NULL_INPUT_MSG)
             End If
             urlBuilder.Append(getPort())
             If _endPointSuffix_s Is Nothing OrElse _endPointSuffix_s.Trim().Equals("") Then
-                Throw New DALRORIXGeneralException(GlobalConstants.NULL_INPUT_MSG)
+                Throw New UFSGeneralException(GlobalConstants.NULL_INPUT_MSG)
             End If
             urlBuilder.Append(_endPointSuffix_s)
             url = urlBuilder.ToString()
         Else
-            Throw New DALRORIXGeneralException(GlobalConstants.NULL_INPUT_MSG)
+            Throw New UFSGeneralException(GlobalConstants.NULL_INPUT_MSG)
         End If
 
         Return url

@@ -24,7 +24,7 @@ Public Class PaymentMessenger
         ''' <summary>
         ''' Category for logging messages.
         ''' </summary>
-        Protected Shared _logger_U As DALRORIXClientLogger = DALRORIXClientLogger.getLogger("PaymentMessenger")
+        Protected Shared _logger_U As UFSClientLogger = UFSClientLogger.getLogger("PaymentMessenger")
         ''' <summary>
         ''' The path names version 1.2 of the payment service, matching the PaymentV12LocalService
         ''' proxy that run calls.
@@ -45,7 +45,7 @@ Public Class PaymentMessenger
         Me._endPointSuffix_s = DEFAULT_PAYMENT_URL_SUFFIX
         ' The caller's logging context is captured now so that run can push it again and log under
         ' it.
-        Me._txContext_s = DALRORIXClientLogger.peekContext()
+        Me._txContext_s = UFSClientLogger.peekContext()
     End Sub
 
     ''' <summary>
@@ -55,7 +55,7 @@ Public Class PaymentMessenger
         ' Nothing is rethrown from here. Every failure is logged and kept in _runException_j for
         ' the caller to inspect.
         Try
-            DALRORIXClientLogger.pushContext(_txContext_s)
+            UFSClientLogger.pushContext(_txContext_s)
             Dim locator As PaymentV12LocalService = New PaymentV12LocalService()
             Dim endPointURL As String = Nothing
             Dim reqObject As PaymentRequest
@@ -67,12 +67,12 @@ Public Class PaymentMessenger
             If Not endPointURL Is Nothing Then
                 locator.Url = endPointURL
             Else
-                Throw New DALRORIXGeneralException(GlobalConstants.NULL_INPUT_MSG)
+                Throw New UFSGeneralException(GlobalConstants.NULL_INPUT_MSG)
             End If
 
-            If (_ioObject_o Is Nothing) Then Throw New DALRORIXGeneralException("Null IO Object")
+            If (_ioObject_o Is Nothing) Then Throw New UFSGeneralException("Null IO Object")
 
-            If Not _ioObject_o.GetType.IsInstanceOfType(New PaymentRequest()) Then Throw New DALRORIXGeneralException("Illegal Object Type")
+            If Not _ioObject_o.GetType.IsInstanceOfType(New PaymentRequest()) Then Throw New UFSGeneralException("Illegal Object Type")
 
 
             _logger_U.debug("Sending PayTransaction Message to the server :" & endPointURL)
@@ -108,7 +108,7 @@ Public Class PaymentMessenger
             _runException_j = e
         Finally
           ' This undoes the pushContext at the start of run, and it runs on failure as well.
-          DALRORIXClientLogger.removeContext()
+          UFSClientLogger.removeContext()
         End Try
     End Sub
 

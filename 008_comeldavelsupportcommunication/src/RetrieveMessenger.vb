@@ -12,7 +12,7 @@ Public Class RetrieveMessenger
 
     Private Shared DEFAULT_PAYMENT_URL_SUFFIX As String = "/axis/services/Payment_V_1_2?wsdl"
 
-    Protected Shared _logger_U As DALRORIXClientLogger = DALRORIXClientLogger.getLogger("RetrieveMessenger")
+    Protected Shared _logger_U As UFSClientLogger = UFSClientLogger.getLogger("RetrieveMessenger")
 
     ''' <summary>
     ''' Default Constructor.
@@ -20,7 +20,7 @@ Public Class RetrieveMessenger
     Public Sub New()
         _mainLogger_u = _logger_U
         _endPointSuffix_s = DEFAULT_PAYMENT_URL_SUFFIX
-        _txContext_s = DALRORIXClientLogger.peekContext()
+        _txContext_s = UFSClientLogger.peekContext()
     End Sub
 
     ''' <summary>
@@ -33,7 +33,7 @@ Public Class RetrieveMessenger
         Dim retReq As RetrieveRequest
         Try
             _logger_U.debug("Pushing Unique Tx Context in RetrieveMessenger Thread")
-            DALRORIXClientLogger.pushContext(_txContext_s)
+            UFSClientLogger.pushContext(_txContext_s)
             _logger_U.debug("Unique Tx Context pushed in RetrieveMessenger Thread")
             _logger_U.debug("Preparing to send Retrieve Message - instantiating service")
             paymentService = New PaymentV12LocalService()
@@ -41,15 +41,15 @@ Public Class RetrieveMessenger
 
             url = buildURL()
             If url Is Nothing Then
-                Throw New DALRORIXGeneralException(GlobalConstants.NULL_INPUT_MSG)
+                Throw New UFSGeneralException(GlobalConstants.NULL_INPUT_MSG)
             Else
                 paymentService.Url = url
             End If
             If _ioObject_o Is Nothing Then
-                Throw New DALRORIXGeneralException("Null IO Object")
+                Throw New UFSGeneralException("Null IO Object")
             Else
                 If Not _ioObject_o.GetType().IsInstanceOfType(New RetrieveRequest()) Then
-                    Throw New DALRORIXGeneralException("Illegal Object Type")
+                    Throw New UFSGeneralException("Illegal Object Type")
                 End If
             End If
 
@@ -87,7 +87,7 @@ Public Class RetrieveMessenger
             _runException_j = genExcp
 
         Finally
-            DALRORIXClientLogger.removeContext()
+            UFSClientLogger.removeContext()
         End Try
 
     End Sub

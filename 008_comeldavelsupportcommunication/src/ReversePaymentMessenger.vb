@@ -13,7 +13,7 @@ Public Class ReversePaymentMessenger
 
     Private Shared DEFAULT_PAYMENT_URL_SUFFIX As String = "/axis/services/Payment_V_1_2"
 
-    Protected Shared _logger_U As DALRORIXClientLogger = DALRORIXClientLogger.getLogger("ReversePaymentMessenger")
+    Protected Shared _logger_U As UFSClientLogger = UFSClientLogger.getLogger("ReversePaymentMessenger")
 
     ''' <summary>
     ''' Default constructor. 
@@ -23,7 +23,7 @@ Public Class ReversePaymentMessenger
         MyBase.run()
         _mainLogger_u = _logger_U
         _endPointSuffix_s = DEFAULT_PAYMENT_URL_SUFFIX
-        _txContext_s = DALRORIXClientLogger.peekContext()
+        _txContext_s = UFSClientLogger.peekContext()
     End Sub
 
     ''' <summary>
@@ -35,22 +35,22 @@ Public Class ReversePaymentMessenger
         Dim url As String = Nothing
 
         Try
-            DALRORIXClientLogger.pushContext(_txContext_s)
+            UFSClientLogger.pushContext(_txContext_s)
 
             paymentService = New PaymentV12LocalService()
 
             url = buildURL()
             If url Is Nothing Then
-                Throw New DALRORIXGeneralException(GlobalConstants.NULL_INPUT_MSG)
+                Throw New UFSGeneralException(GlobalConstants.NULL_INPUT_MSG)
             Else
                 paymentService.Url = url
             End If
 
             If _ioObject_o Is Nothing Then
-                Throw New DALRORIXGeneralException("Null IO Object")
+                Throw New UFSGeneralException("Null IO Object")
             Else
                 If Not _ioObject_o.GetType().IsInstanceOfType(New ReversePaymentRequest()) Then
-                    Throw New DALRORIXGeneralException("Illegal Object Type")
+                    Throw New UFSGeneralException("Illegal Object Type")
                 End If
             End If
 
@@ -85,7 +85,7 @@ Public Class ReversePaymentMessenger
             _logger_U.error(genExcp.Message)
             _runException_j = genExcp
         Finally
-            DALRORIXClientLogger.removeContext()
+            UFSClientLogger.removeContext()
         End Try
 
     End Sub

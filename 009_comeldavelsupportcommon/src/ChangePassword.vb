@@ -34,7 +34,7 @@ Public Class ChangePassword
     Public Shared DUMMY_PASS As String = "DUMMY_PASS"
     Public Shared BLANK As String = String.Empty
 
-    Protected Shared _logger_U As DALRORIXClientLogger = Nothing
+    Protected Shared _logger_U As UFSClientLogger = Nothing
 
     Private Shared _theOnlyInstance_U As ChangePassword = Nothing
 
@@ -58,7 +58,7 @@ Public Class ChangePassword
         Else
             ' The logger must exist before the constructor runs, because the constructor logs its
             ' null-argument errors through it.
-            _logger_U = DALRORIXClientLogger.getLogger("ChangePassword")
+            _logger_U = UFSClientLogger.getLogger("ChangePassword")
             _theOnlyInstance_U = New ChangePassword(_securityMgr _
                                          , _configMgr _
                                          , _organizationId _
@@ -85,10 +85,10 @@ Public Class ChangePassword
         ' --- Validate the config, security managers are not null
         If (_securityMgr Is Nothing) Then
             _logger_U.[error]("Null security mgr not allowed")
-            Throw New DALRORIXGeneralException("Null security mgr not allowed")
+            Throw New UFSGeneralException("Null security mgr not allowed")
         ElseIf (_configMgr Is Nothing) Then
             _logger_U.[error]("Null config mgr not allowed")
-            Throw New DALRORIXGeneralException("Null config mgr not allowed")
+            Throw New UFSGeneralException("Null config mgr not allowed")
         End If
 
         _securityMgr_u = _securityMgr
@@ -142,7 +142,7 @@ Public Class ChangePassword
         ' corrupt-password path instead.
         If _currentPassword Is Nothing Then
             _logger_U.info("No password for machine id " + _machineId_s)
-            Throw New DALRORIXUnknownMachineIdException("No password for machine id " + _machineId_s)
+            Throw New UFSUnknownMachineIdException("No password for machine id " + _machineId_s)
         Else
             _decryptedOldPassword = getPasswordFromEncryptedPassword(_currentPassword)
             ' An OldPassword of Nothing never matches, so no request is sent.

@@ -3,7 +3,7 @@ Option Strict On
 
 Public Interface IUFSSecurityMgr
     ''' <summary>
-    ''' Returning Nothing makes ChangePassword throw DALRORIXUnknownMachineIdException.
+    ''' Returning Nothing makes ChangePassword throw UFSUnknownMachineIdException.
     ''' </summary>
     Function getPassword(ByVal _machineId As String) As String
     Sub changePassword(ByVal _machineId As String, ByVal _password As String)

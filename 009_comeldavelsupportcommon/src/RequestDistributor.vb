@@ -138,10 +138,10 @@ Public Class RequestDistributor
 					_logger_U.debug("No failover required")
 				End If
 			End If
-		Catch ex As UFSRequestTimedOut
+		Catch ex As DALRORIXRequestTimedOut
 			_serverMgr_j.markServerTimeout(_currServer)
 			Throw ex	'let the requestor take care of the exception
-		Catch ex As UFSCommunicationException
+		Catch ex As BelnoZoException
 			_serverMgr_j.markServerTimeout(_currServer)
 			Throw ex
 		Catch ex As Exception

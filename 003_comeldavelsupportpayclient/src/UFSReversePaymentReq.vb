@@ -3,7 +3,7 @@
 ''' payment to undo. Amount and currency are described as not needed for a reversal.
 ''' </summary>
 <Serializable()> _
-Public Class DALRORIXReversePaymentReq
+Public Class UFSReversePaymentReq
 
     Public Sub New()
 

@@ -3,7 +3,7 @@
 ''' as the request classes.
 ''' </summary>
 <Serializable()> _
-Public Class DALRORIXPayTxResp
+Public Class UFSPayTxResp
 
     Public Sub New()
 

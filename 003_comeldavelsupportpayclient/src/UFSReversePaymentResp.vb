@@ -3,7 +3,7 @@
 ''' time in place of the payment ones.
 ''' </summary>
 <Serializable()> _
-Public Class DALRORIXReversePaymentResp
+Public Class UFSReversePaymentResp
 
     Public Sub New()
 

@@ -6,7 +6,7 @@
 ''' lengths, required fields or formats.
 ''' </summary>
 <Serializable()> _
-Public Class DALRORIXPayTxReq
+Public Class UFSPayTxReq
 
     ''' <summary>
     ''' Leaves strings as Nothing, Doubles as 0 and Dates as Date.MinValue until they are set.

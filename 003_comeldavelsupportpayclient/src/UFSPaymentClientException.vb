@@ -2,7 +2,7 @@
 ''' Carries the service error code next to the message. The code is stored as given, without checks,
 ''' and may be Nothing.
 ''' </summary>
-Public Class DALRORIXPaymentClientException
+Public Class UFSPaymentClientException
 	Inherits ApplicationException
 
 	Private errorCode_s As String

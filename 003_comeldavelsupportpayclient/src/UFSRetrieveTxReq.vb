@@ -2,7 +2,7 @@
 ''' Holds the lookup for a transfer before it is paid.
 ''' </summary>
 <Serializable()> _
-Public Class DALRORIXRetrieveTxReq
+Public Class UFSRetrieveTxReq
 
     Public Sub New()
 

@@ -4,7 +4,7 @@
 ''' must also set the other.
 ''' </summary>
 <Serializable()> _
-Public Class DALRORIXRetrieveTxResp
+Public Class UFSRetrieveTxResp
 
     Public Sub New()
 
@@ -53,7 +53,7 @@ Public Class DALRORIXRetrieveTxResp
 
 
     ''' <summary>
-    ''' Stored as a Double without rounding. If copied into DALRORIXPayTxReq.setPaymentAmount, it
+    ''' Stored as a Double without rounding. If copied into UFSPayTxReq.setPaymentAmount, it
     ''' goes through unchanged; for example, 250.75 stays 250.75.
     ''' </summary>
     Private _payAmt_d As Double
