@@ -10,7 +10,7 @@ Public Class jTellerCommon
    ''' Appends retorno, texto_error and Dialogo to the root, taken as the second child after the XML
    ''' declaration. The root must already carry a VALIDACION child and a time-senwsbco attribute.
    ''' </summary>
-   Public Shared Sub addJTellerNodes(ByRef xD As XmlDocument, ByVal retorno As String, ByVal textoError As String, ByVal validacion As String, ByVal Dialogo As String)
+   Public Shared Sub addJTellerNodes(ByRef xD As XmlDocument, ByVal retorno As String, ByVal textoError As String, ByVal validacion As String, Optional ByVal Dialogo As String = "")
 
         Dim xE As XmlElement
         xE = xD.CreateElement("retorno")

@@ -9,7 +9,7 @@ Imports System.Security.Cryptography
 
 Public Class wsJALRAVO
 
-    Private StrConn As String = Configuration.ConfigurationSettings.AppSettings.Get("SqlVISA")
+    Private StrConn As String = System.Configuration.ConfigurationSettings.AppSettings.Get("SqlVISA")
     Private CmdTxt As String = "SELECT COUNT(1) FROM JTELLER801 WHERE BIN = @BIN"
 
     <WebMethod()> _

@@ -1,6 +1,7 @@
 Imports System.Web.Services
 Imports MQ
 
+Namespace wsSyvodex
 Public Class wsSyvodex
 
     ''' <summary>
@@ -13,3 +14,4 @@ Public Class wsSyvodex
     End Function
 
 End Class
+End Namespace
