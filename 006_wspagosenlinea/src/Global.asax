@@ -1,0 +1,1 @@
+<%@ Application Inherits="wspagosenlinea.Global" Language="vb" %>

@@ -1,0 +1,48 @@
+Imports System.Net
+Imports System.Security
+Imports System.Xml
+
+' Reaches the running program (started by ./start.sh) on 127.0.0.1:8080 as the teller system does.
+Public Module Host
+    Public Const Url As String = "http://127.0.0.1:8080/"
+    Private Const ServiceNamespace As String = "http://webservices.example/wspagosenlinea"
+
+    ' A jTeller request: the root with its attributes, VALIDACION, SECUENCIA and the given fields.
+    Public Function Request(ByVal code As String, ByVal validacion As String, ByVal secuencia As String, ByVal ParamArray fields() As String) As String
+        Dim body As New Text.StringBuilder()
+        For i As Integer = 0 To fields.Length - 2 Step 2
+            body.Append("<" & fields(i) & ">" & SecurityElement.Escape(fields(i + 1)) & "</" & fields(i) & ">")
+        Next
+        Return "<?xml version=""1.0"" encoding=""utf-8""?><transaction code=""" & code & """ agencia=""1"" cajero=""1044"" " &
+               "time-recwsbco="""" time-senwsbco=""""><VALIDACION>" & validacion & "</VALIDACION><SECUENCIA>" & secuencia &
+               "</SECUENCIA>" & body.ToString() & "</transaction>"
+    End Function
+
+    ' PAGOSENLINEA.XMLIn over SOAP 1.1; the reply's jTeller document.
+    Public Function XMLIn(ByVal jTellerRequest As String) As XmlDocument
+        Dim envelope As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
+            "<soap:Body><XMLIn xmlns=""" & ServiceNamespace & """><xml>" & SecurityElement.Escape(jTellerRequest) & "</xml></XMLIn></soap:Body></soap:Envelope>"
+        Using client As New WebClient()
+            client.Encoding = Text.Encoding.UTF8
+            client.Headers("Content-Type") = "text/xml; charset=utf-8"
+            client.Headers("SOAPAction") = """" & ServiceNamespace & "/XMLIn"""
+            Dim reply As New XmlDocument()
+            reply.LoadXml(client.UploadString(Url & "WebService1.asmx", envelope))
+            Dim result As New XmlDocument()
+            result.LoadXml(reply.GetElementsByTagName("XMLInResult")(0).InnerText)
+            Return result
+        End Using
+    End Function
+
+    Public Function Fetch(ByVal path As String) As String
+        Using client As New WebClient()
+            client.Encoding = Text.Encoding.UTF8
+            Return client.DownloadString(Url & path)
+        End Using
+    End Function
+
+    ' The text of a child of the reply's root, as the teller system reads it.
+    Public Function Field(ByVal reply As XmlDocument, ByVal name As String) As String
+        Return reply.ChildNodes(1)(name).InnerText
+    End Function
+End Module
