@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
-# Starts Program: installs what is missing, builds, starts the stand-ins and then the host
-# (a patched xsp4 on 127.0.0.1:8080 serving / = part 006). Stop it with ./stop.sh.
+# Starts Program: installs what is missing, builds, starts the stand-ins (PostgreSQL with the
+# bank's databases from stubs/db, the TDS stand-in on 127.0.0.1:14330) and then the host (a
+# patched xsp4 on 127.0.0.1:8080 serving / = part 006). Stop it with ./stop.sh.
 set -eu
 cd "$(dirname "$0")"
 root=$PWD
@@ -9,11 +10,30 @@ need=""
 command -v mono >/dev/null || need="$need mono-complete"
 [ -e /usr/lib/mono/4.5/xsp4.exe ] || need="$need mono-xsp4"
 [ -e /usr/lib/mono/gac/Mono.Cecil/0.11.0.0__0738eb9f132ed756/Mono.Cecil.dll ] || need="$need libmono-cecil-private-cil"
+command -v pg_ctlcluster >/dev/null || need="$need postgresql"
 if [ -n "$need" ]; then
     apt-get update -qq && apt-get install -y -qq $need >/dev/null
 fi
 mkdir -p run/logs run/pids
 dotnet build -nologo -v q Program.slnx
+
+# PostgreSQL: started if it is not running, and each bank database (a schema) loaded anew.
+pgversion=$(ls /etc/postgresql | sort -V | tail -1)
+if ! pg_lsclusters -h | grep -q online; then
+    pg_ctlcluster "$pgversion" main start
+    echo "$pgversion" > run/pids/postgresql
+fi
+su postgres -c "psql -q -c \"do \\\$\\\$ begin if not exists (select from pg_roles where rolname = 'program') then create role program login superuser password 'program'; end if; end \\\$\\\$;\""
+su postgres -c "psql -tAc \"select 1 from pg_database where datname = 'program'\"" | grep -q 1 || su postgres -c "createdb -O program program"
+for f in stubs/db/*.sql; do
+    PGPASSWORD=program PGOPTIONS='-c client_min_messages=warning' psql -h 127.0.0.1 -U program -d program -q -v ON_ERROR_STOP=1 -f "$f"
+done
+
+# The TDS stand-in for SQL Server, Sybase ASE and Oracle.
+TDS_POSTGRES="Host=127.0.0.1;Port=5432;Username=program;Password=program;Database=program" \
+    nohup dotnet stubs/TdsServer/bin/Debug/TdsServer.dll 14330 > run/logs/tds.log 2>&1 &
+echo $! > run/pids/tds
+for i in $(seq 1 30); do (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.5; done
 [ -x run/xsp4/xsp4 ] || stubs/xsp4/build-xsp4.sh "$root/run/xsp4"
 
 # The ASP.NET application domain loads the patched xsp4 from the site's own bin/.

@@ -324,7 +324,7 @@ Public Class wsTarjeta5B
             cmd.Parameters("ReturnValue").Direction = ParameterDirection.ReturnValue
 
             'Parametro obligatorios de entrada y salida de la transaccion
-            cmd.Parameters.Add("@i_correlativo", AseDbType.Integer)
+            cmd.Parameters.Add("@i_correlativo", AseDbType.BigInt)
             cmd.Parameters("@i_correlativo").Value = Now.ToString("yyyyMMddhhmmss")
 
             'Parametro obligatorios de entrada y salida de la transaccion

@@ -8,6 +8,7 @@ Namespace Sybase.Data.AseClient
         [Char] = SqlDbType.Char
         VarChar = SqlDbType.VarChar
         [Integer] = SqlDbType.Int
+        BigInt = SqlDbType.BigInt
         SmallInt = SqlDbType.SmallInt
         TinyInt = SqlDbType.TinyInt
         Money = SqlDbType.Money
@@ -210,7 +211,17 @@ Namespace Sybase.Data.AseClient
             End Get
         End Property
 
+        ' SqlClient refuses a variable-length output parameter of size 0, which ASE takes as its
+        ' longest varchar.
+        Private Sub SizeOutputs()
+            For Each p As SqlParameter In Inner.Parameters
+                If p.Direction <> ParameterDirection.Input AndAlso p.Direction <> ParameterDirection.ReturnValue AndAlso p.Size = 0 AndAlso
+                   (p.SqlDbType = SqlDbType.VarChar OrElse p.SqlDbType = SqlDbType.Char) Then p.Size = 8000
+            Next
+        End Sub
+
         Public Function ExecuteNonQuery() As Integer
+            SizeOutputs()
             Try
                 Return Inner.ExecuteNonQuery()
             Catch ex As SqlException
@@ -219,6 +230,7 @@ Namespace Sybase.Data.AseClient
         End Function
 
         Public Function ExecuteScalar() As Object
+            SizeOutputs()
             Try
                 Return Inner.ExecuteScalar()
             Catch ex As SqlException
@@ -231,6 +243,7 @@ Namespace Sybase.Data.AseClient
         End Function
 
         Public Function ExecuteReader(ByVal behavior As CommandBehavior) As AseDataReader
+            SizeOutputs()
             Try
                 Return New AseDataReader(Inner.ExecuteReader(behavior))
             Catch ex As SqlException
@@ -506,8 +519,9 @@ Namespace Sybase.Data.AseClient
         Inherits Exception
         Private ReadOnly _errors As New AseErrorCollection()
 
+        ' The message is that of its errors, one to a line (Mono's SqlException repeats them).
         Friend Sub New(ByVal cause As SqlException)
-            MyBase.New(cause.Message, cause)
+            MyBase.New(String.Join(Environment.NewLine, cause.Errors.Cast(Of SqlError)().Select(Function(e) e.Message)), cause)
             For Each e As SqlError In cause.Errors
                 _errors.Add(New AseError(e))
             Next
