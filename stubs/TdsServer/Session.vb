@@ -300,18 +300,7 @@ Friend Class Session
 
     ' Splits at the commas of depth 0.
     Private Shared Function SplitTopLevel(ByVal toks As List(Of Tok)) As List(Of List(Of Tok))
-        Dim items As New List(Of List(Of Tok)) From {New List(Of Tok)}
-        Dim depth As Integer = 0
-        For Each t As Tok In toks
-            If t.Is("(") Then depth += 1
-            If t.Is(")") Then depth -= 1
-            If depth = 0 AndAlso t.Is(",") Then
-                items.Add(New List(Of Tok))
-            Else
-                items(items.Count - 1).Add(t)
-            End If
-        Next
-        Return items
+        Return Split(toks, 0, 0)
     End Function
 
     ' exec [@ret =] proc [@name =] value [out], ...

@@ -99,26 +99,31 @@ Friend Module TSql
         Return i
     End Function
 
-    ' The comma-separated items between the parentheses that open at toks(open); close is set to
-    ' the index of the closing parenthesis.
-    Public Function Arguments(ByVal toks As IList(Of Tok), ByVal open As Integer, ByRef close As Integer) As List(Of List(Of Tok))
+    ' The items separated by commas at depth 0, from toks(start) up to an unmatched ")", a word of
+    ' stopWords at depth 0, or the end; finish is set to where they end.
+    Public Function Split(ByVal toks As IList(Of Tok), ByVal start As Integer, ByRef finish As Integer, ByVal ParamArray stopWords() As String) As List(Of List(Of Tok))
         Dim items As New List(Of List(Of Tok)) From {New List(Of Tok)}
         Dim depth As Integer = 0
-        For i As Integer = open + 1 To toks.Count - 1
-            Dim t As Tok = toks(i)
+        finish = start
+        While finish < toks.Count
+            Dim t As Tok = toks(finish)
+            If depth = 0 AndAlso (t.Is(")") OrElse (t.Kind = TokKind.Word AndAlso stopWords.Contains(t.Text.ToLowerInvariant()))) Then Exit While
             If t.Is("(") Then depth += 1
-            If t.Is(")") Then
-                If depth = 0 Then close = i : Return items
-                depth -= 1
-            End If
-            If t.Is(",") AndAlso depth = 0 Then
+            If t.Is(")") Then depth -= 1
+            If depth = 0 AndAlso t.Is(",") Then
                 items.Add(New List(Of Tok))
             Else
                 items(items.Count - 1).Add(t)
             End If
-        Next
-        close = toks.Count - 1
+            finish += 1
+        End While
         Return items
+    End Function
+
+    ' The arguments between the parentheses that open at toks(open); close is set to the index of
+    ' the closing parenthesis.
+    Public Function Arguments(ByVal toks As IList(Of Tok), ByVal open As Integer, ByRef close As Integer) As List(Of List(Of Tok))
+        Return Split(toks, open + 1, close)
     End Function
 
     Public Function Join(ByVal toks As IEnumerable(Of Tok)) As String
@@ -182,21 +187,7 @@ Friend Module TSql
             i = count + 1
         End If
         ' The list runs to the first from, into, where, union, order, group or the end, at depth 0.
-        Dim items As New List(Of List(Of Tok)) From {New List(Of Tok)}
-        Dim depth As Integer = 0
-        While i < toks.Count
-            Dim t As Tok = toks(i)
-            If depth = 0 AndAlso t.Kind = TokKind.Word AndAlso {"from", "into", "where", "union", "order", "group", "having"}.Contains(t.Text.ToLowerInvariant()) Then Exit While
-            If depth = 0 AndAlso t.Is(")") Then Exit While
-            If t.Is("(") Then depth += 1
-            If t.Is(")") Then depth -= 1
-            If depth = 0 AndAlso t.Is(",") Then
-                items.Add(New List(Of Tok))
-            Else
-                items(items.Count - 1).Add(t)
-            End If
-            i += 1
-        End While
+        Dim items As List(Of List(Of Tok)) = Split(toks, i, i, "from", "into", "where", "union", "order", "group", "having")
         For k As Integer = 0 To items.Count - 1
             If k > 0 Then r.Add(New Tok(TokKind.Sym, ","))
             Dim item As List(Of Tok) = items(k)
