@@ -7,14 +7,15 @@ Public Module Host
     Public Const Url As String = "http://127.0.0.1:8080/"
     Private Const ServiceNamespace As String = "http://webservices.example/wspagosenlinea"
 
-    ' A jTeller request: the root with its attributes, VALIDACION, SECUENCIA and the given fields.
+    ' A jTeller request: the root with its attributes (agencia, cajero and code first: some handlers
+    ' read them by position), VALIDACION, SECUENCIA and the given fields as name, value pairs.
     Public Function Request(ByVal code As String, ByVal validacion As String, ByVal secuencia As String, ByVal ParamArray fields() As String) As String
         Dim body As New Text.StringBuilder()
         For i As Integer = 0 To fields.Length - 2 Step 2
             body.Append("<" & fields(i) & ">" & SecurityElement.Escape(fields(i + 1)) & "</" & fields(i) & ">")
         Next
-        Return "<?xml version=""1.0"" encoding=""utf-8""?><transaction code=""" & code & """ agencia=""1"" cajero=""1044"" " &
-               "time-recwsbco="""" time-senwsbco=""""><VALIDACION>" & validacion & "</VALIDACION><SECUENCIA>" & secuencia &
+        Return "<?xml version=""1.0"" encoding=""utf-8""?><transaction agencia=""1"" cajero=""1044"" code=""" & code & """ " &
+               "secuencia=""1"" time-recwsbco="""" time-senwsbco=""""><VALIDACION>" & validacion & "</VALIDACION><SECUENCIA>" & secuencia &
                "</SECUENCIA>" & body.ToString() & "</transaction>"
     End Function
 
@@ -38,6 +39,17 @@ Public Module Host
         Using client As New WebClient()
             client.Encoding = Text.Encoding.UTF8
             Return client.DownloadString(Url & path)
+        End Using
+    End Function
+
+    ' The first value a query gives on one of the bank's databases (through the TDS stand-in), to
+    ' check what a job stored.
+    Public Function Stored(ByVal database As String, ByVal sql As String) As Object
+        Using cn As New SqlClient.SqlConnection("Data Source=127.0.0.1,14330;Initial Catalog=" & database & ";User ID=program;Password=program;Encrypt=false")
+            cn.Open()
+            Using cmd As New SqlClient.SqlCommand(sql, cn)
+                Return cmd.ExecuteScalar()
+            End Using
         End Using
     End Function
 

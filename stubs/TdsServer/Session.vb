@@ -25,25 +25,33 @@ Friend Class Session
                     Dim type As Byte
                     Dim m As Byte() = ReadMessage(s, type)
                     If m Is Nothing Then Exit Do
-                    Dim w As New TokenWriter()
-                    Select Case type
-                        Case PreLogin : Send(s, PreLoginReply())
-                        Case Login7 : Send(s, LoginReply(m))
-                        Case SqlBatch
-                            Dim headers As Integer = BitConverter.ToInt32(m, 0)
-                            RunBatch(Encoding.Unicode.GetString(m, headers, m.Length - headers), New List(Of RpcParameter), w, &HFD)
-                            w.Done(&HFD, TokenWriter.DoneFinal, 0, 0)
-                            Send(s, w.ToArray())
-                        Case Rpc
-                            RunRpc(m, w)
-                            Send(s, w.ToArray())
-                        Case TransactionManager
-                            Transaction(m, w)
-                            Send(s, w.ToArray())
-                        Case Attention
-                            w.Done(&HFD, TokenWriter.DoneAttention, 0, 0)
-                            Send(s, w.ToArray())
-                    End Select
+                    Try
+                        Dim w As New TokenWriter()
+                        Select Case type
+                            Case PreLogin : Send(s, PreLoginReply())
+                            Case Login7 : Send(s, LoginReply(m))
+                            Case SqlBatch
+                                Dim headers As Integer = BitConverter.ToInt32(m, 0)
+                                RunBatch(Encoding.Unicode.GetString(m, headers, m.Length - headers), New List(Of RpcParameter), w, &HFD)
+                                w.Done(&HFD, TokenWriter.DoneFinal, 0, 0)
+                                Send(s, w.ToArray())
+                            Case Rpc
+                                RunRpc(m, w)
+                                Send(s, w.ToArray())
+                            Case TransactionManager
+                                Transaction(m, w)
+                                Send(s, w.ToArray())
+                            Case Attention
+                                w.Done(&HFD, TokenWriter.DoneAttention, 0, 0)
+                                Send(s, w.ToArray())
+                        End Select
+                    Catch ex As Exception When Not (TypeOf ex Is IOException OrElse TypeOf ex Is SocketException)
+                        ' Whatever goes wrong in one request is that request's error, not the server's end.
+                        Dim failure As New TokenWriter()
+                        failure.Message(&HAA, 50000, 16, ex.Message, "")
+                        failure.Done(&HFD, TokenWriter.DoneError, 0, 0)
+                        Send(s, failure.ToArray())
+                    End Try
                 Loop
             Catch ex As IOException
             Catch ex As SocketException
@@ -161,8 +169,8 @@ Friend Class Session
         Dim outputs As Dictionary(Of String, Object)
         Try
             outputs = CallProcedure(procedure, args, w, status)
-        Catch ex As PostgresException
-            w.Message(&HAA, 50000, 16, ex.MessageText, procedure)
+        Catch ex As Exception
+            w.Message(&HAA, 50000, 16, If(TryCast(ex, PostgresException)?.MessageText, ex.Message), procedure)
             w.Done(&HFE, TokenWriter.DoneError, 0, 0)
             Return
         End Try
@@ -201,8 +209,8 @@ Friend Class Session
         For Each statement As List(Of Tok) In Statements(Tokenize(sql))
             Try
                 RunStatement(statement, w)
-            Catch ex As PostgresException
-                w.Message(&HAA, 50000, 16, ex.MessageText, "")
+            Catch ex As Exception
+                w.Message(&HAA, 50000, 16, If(TryCast(ex, PostgresException)?.MessageText, ex.Message), "")
                 w.Done(_doneToken, TokenWriter.DoneError Or TokenWriter.DoneMore, 0, 0)
                 Exit For
             End Try
@@ -265,7 +273,8 @@ Friend Class Session
                 RunExec(toks, second, w)
                 Return
             Case "select"
-                If second < toks.Count AndAlso toks(second).Kind = TokKind.Var AndAlso toks(NextSolid(toks, second + 1)).Is("=") Then
+                Dim eq As Integer = NextSolid(toks, second + 1)
+                If second < toks.Count AndAlso toks(second).Kind = TokKind.Var AndAlso eq < toks.Count AndAlso toks(eq).Is("=") Then
                     AssignSelect(toks, first + 1)
                     Return
                 End If
@@ -351,6 +360,8 @@ Friend Class Session
                     Return value
                 Case TokKind.Str
                     Return solid(0).Text.Substring(1, solid(0).Text.Length - 2).Replace("''", "'")
+                Case TokKind.Num
+                    Return solid(0).Text
                 Case TokKind.Word
                     If solid(0).Is("null") Then Return Nothing
                     Return solid(0).Text
