@@ -100,12 +100,16 @@ Friend Class Session
 
     Private Sub UseDatabase(ByVal db As String, ByVal w As TokenWriter)
         Dim old As String = _database
-        _database = db.ToLowerInvariant()
+        SetSearchPath(db.ToLowerInvariant())
+        w.EnvChange(1, TokenWriter.BVarCharBytes(db), TokenWriter.BVarCharBytes(old))
+    End Sub
+
+    Private Sub SetSearchPath(ByVal schema As String)
+        _database = schema
         Using cmd As New NpgsqlCommand("select set_config('search_path', @path, false)", _pg)
-            cmd.Parameters.AddWithValue("path", """" & _database & """, public")
+            cmd.Parameters.AddWithValue("path", """" & schema & """, public")
             cmd.ExecuteNonQuery()
         End Using
-        w.EnvChange(1, TokenWriter.BVarCharBytes(db), TokenWriter.BVarCharBytes(old))
     End Sub
 
     ' BEGIN, COMMIT or ROLLBACK of SqlTransaction.
@@ -458,6 +462,18 @@ Friend Class Session
         Dim target As String = """" & fn.Schema & """.""" & fn.Name & """(" & arguments.ToString() & ")"
         Dim outputs As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         status = 0
+        ' A procedure runs in its own database, whichever one the caller is in.
+        Dim callerDatabase As String = _database
+        If fn.Schema <> _database AndAlso fn.Schema <> "public" Then SetSearchPath(fn.Schema)
+        Try
+            RunFunction(fn, target, cmd, w, outputs, status)
+        Finally
+            If callerDatabase <> _database Then SetSearchPath(callerDatabase)
+        End Try
+        Return outputs
+    End Function
+
+    Private Sub RunFunction(ByVal fn As FunctionInfo, ByVal target As String, ByVal cmd As NpgsqlCommand, ByVal w As TokenWriter, ByVal outputs As Dictionary(Of String, Object), ByRef status As Integer)
         Using cmd
             If fn.ReturnsCursors Then
                 Using tx As NpgsqlTransaction = _pg.BeginTransaction()
@@ -496,8 +512,7 @@ Friend Class Session
                 End Using
             End If
         End Using
-        Return outputs
-    End Function
+    End Sub
 End Class
 
 Friend Class ProcArgument

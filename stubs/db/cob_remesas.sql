@@ -97,3 +97,68 @@ begin
         o_mensaje2 := 'OPORTUNIDADES: ' || chances;
     end if;
 end $$;
+
+-- Receivables of billers the bank collects for (code 993 and the consults after it).
+create table cc_colegiobelga (cb_unico varchar(20) primary key, cb_codfamilia varchar(10) not null, cb_mes integer not null, cb_pago numeric(12,2) not null);
+insert into cc_colegiobelga values ('B-1001', 'FAM0042', 3, 1250.00);
+
+create table cc_cronopios (cc_documento varchar(20) primary key, cc_cod_familia varchar(10) not null, cc_mes integer not null, cc_monto numeric(12,2) not null);
+insert into cc_cronopios values ('C-2001', 'CRO0007', 11, 980.50);
+
+create table cc_cosmetica_global (cg_codigo varchar(20) primary key, cg_nombre varchar(60) not null);
+insert into cc_cosmetica_global values ('CG-77', 'BEATRIZ ADRIANA SOTO');
+
+create table cc_colegio_ena (ce_codigo varchar(20) primary key, ce_nombre varchar(60) not null, ce_grado varchar(30) not null);
+insert into cc_colegio_ena values ('ENA-15', 'DIEGO FERNANDO CRUZ', 'TERCERO BASICO');
+
+create table cc_seguros_roble (srv_requerimiento varchar(20) primary key, srv_nombre varchar(60) not null, srv_poliza varchar(20), srv_valor numeric(12,4) not null);
+insert into cc_seguros_roble values ('REQ-500', 'ALBA LUZ MEJIA', 'POL-9911', 325.5000);
+
+-- Students of the schools whose fees are collected, one table a school.
+create table cc_alumnos_vidafeliz (codigo integer primary key, nombres varchar(60), grado varchar(30), ultimo_mes varchar(20), saldo numeric(12,2));
+insert into cc_alumnos_vidafeliz values (501, 'ANA SOFIA LOPEZ', 'PRIMERO PRIMARIA', 'OCTUBRE', 450.00);
+create function sp_consulta_unavidafeliz(codigo integer)
+returns table (nombres varchar, grado varchar, ultimomes varchar, saldopagar numeric) language sql as $$
+    select a.nombres, a.grado, a.ultimo_mes, a.saldo from cc_alumnos_vidafeliz a where a.codigo = sp_consulta_unavidafeliz.codigo
+$$;
+
+create table cc_carreracoban (codigo_ipu varchar(20) primary key, nombres varchar(60), ipu varchar(20), saldo numeric(12,2));
+insert into cc_carreracoban values ('IPU-88', 'CARLOS ENRIQUE TZUL', 'IPU2026', 300.00);
+create function sp_consulta_carreracoban(codigo varchar)
+returns table (nombres varchar, codigoipu varchar, ipu varchar, saldopagar numeric) language sql as $$
+    select c.nombres, c.codigo_ipu, c.ipu, c.saldo from cc_carreracoban c where c.codigo_ipu = codigo
+$$;
+
+create table cc_alumnos_bressani (codigo varchar(20) primary key, nombres varchar(40), apellidos varchar(40), grado varchar(20), seccion varchar(5), ultimo_mes varchar(20), saldo numeric(12,2));
+insert into cc_alumnos_bressani values ('BR-310', 'MARIA JOSE', 'HERRERA PAIZ', 'QUINTO', 'B', 'SEPTIEMBRE', 615.00);
+create function sp_consulta_alumnos(codigo varchar)
+returns table (nombres varchar, apellidos varchar, grado varchar, seccion varchar, ultimomes varchar, saldopagar numeric) language sql as $$
+    select a.nombres, a.apellidos, a.grado, a.seccion, a.ultimo_mes, a.saldo from cc_alumnos_bressani a where a.codigo = sp_consulta_alumnos.codigo
+$$;
+
+create table cc_turismoaviacion (codigo varchar(20) primary key, nombres varchar(60), grado varchar(40), mes varchar(20), curso numeric(12,2), gira numeric(12,2), mora numeric(12,2));
+insert into cc_turismoaviacion values ('TA-12', 'KEVIN ESTUARDO RAMOS', 'PILOTO COMERCIAL', 'NOVIEMBRE', 900.00, 150.00, 25.00);
+create function sp_consulta_turismoaviacion(codigo varchar)
+returns table (nombres varchar, grado varchar, mes varchar, curso numeric, gira numeric, mora numeric, total numeric) language sql as $$
+    select t.nombres, t.grado, t.mes, t.curso, t.gira, t.mora, t.curso + t.gira + t.mora from cc_turismoaviacion t where t.codigo = sp_consulta_turismoaviacion.codigo
+$$;
+
+-- Property installments of the AltaMira developments (361-367): consult ('C') lists the pending ones.
+create table cc_altamira_cuota (
+    sa_codigo varchar(20) not null, sa_causa varchar(5) not null, sa_nombre varchar(60) not null,
+    sa_reconexion integer not null, sa_estatus integer not null,
+    sa_fecha_cuota varchar(6) not null, sa_concepto varchar(30) not null, sa_valor numeric(12,2) not null, sa_pagada boolean not null default false
+);
+insert into cc_altamira_cuota (sa_codigo, sa_causa, sa_nombre, sa_reconexion, sa_estatus, sa_fecha_cuota, sa_concepto, sa_valor) values
+    ('A-12', '397', 'FAMILIA RECINOS ORTIZ', 0, 1, '102026', 'CUOTA MANTENIMIENTO', 300.00),
+    ('A-12', '397', 'FAMILIA RECINOS ORTIZ', 0, 1, '112026', 'CUOTA MANTENIMIENTO', 300.00),
+    ('A-12', '397', 'FAMILIA RECINOS ORTIZ', 0, 1, '122026', 'CUOTA MANTENIMIENTO', 320.00);
+create function sp_pagos_altamira(operacion char(1), causa varchar, inmueble varchar, cuotas integer)
+returns table (sa_codigo varchar, sa_nombre varchar, reconexion integer, sa_estatus_del_cliente integer, cuotas bigint,
+               sa_valor numeric, sa_fecha_cuota varchar, sa_concepto varchar) language sql as $$
+    select c.sa_codigo, c.sa_nombre, c.sa_reconexion, c.sa_estatus,
+           count(*) over (), c.sa_valor, c.sa_fecha_cuota, c.sa_concepto
+      from cc_altamira_cuota c
+     where operacion = 'C' and c.sa_causa = causa and c.sa_codigo = inmueble and not c.sa_pagada
+     order by right(c.sa_fecha_cuota, 4), left(c.sa_fecha_cuota, 2)
+$$;

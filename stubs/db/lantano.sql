@@ -110,3 +110,20 @@ begin
         o_mensaje := 'DATOS DEL PRESTAMO ' || i_prestamo || ' INGRESADOS';
     end if;
 end $$;
+
+-- Bank clients, searched by code (C), account (A) or names (N) for code 6001.
+create table cl_ente (ente integer primary key, cuenta varchar(20), nombre1 varchar(20), nombre2 varchar(20), apellido1 varchar(20), apellido2 varchar(20), dpi varchar(20), cedula varchar(20));
+insert into cl_ente values
+    (81001, '3010045678', 'JORGE', 'ALBERTO', 'RAMIREZ', 'CASTILLO', '2456 78901 0101', 'A-1 445566'),
+    (81002, '3020011223', 'SOFIA', 'ISABEL', 'MORALES', null, '3011 22334 0101', 'A-1 778899');
+create function sp_cons_cliente_dpi(i_proceso varchar, i_ente integer default null, i_cuenta varchar default null,
+    i_nombre1 varchar default null, i_nombre2 varchar default null, i_apellido1 varchar default null, i_apellido2 varchar default null)
+returns table (nombre varchar, dpi varchar, cedula varchar) language sql as $$
+    select concat_ws(' ', e.nombre1, e.nombre2, e.apellido1, e.apellido2)::varchar, e.dpi, e.cedula
+      from cl_ente e
+     where (i_proceso = 'C' and e.ente = i_ente)
+        or (i_proceso = 'A' and e.cuenta = i_cuenta)
+        or (i_proceso = 'N' and (i_nombre1 is null or e.nombre1 = upper(i_nombre1)) and (i_nombre2 is null or e.nombre2 = upper(i_nombre2))
+                            and (i_apellido1 is null or e.apellido1 = upper(i_apellido1)) and (i_apellido2 is null or e.apellido2 = upper(i_apellido2)))
+     order by e.ente
+$$;
