@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts Program: installs what is missing, builds, starts the stand-ins (PostgreSQL with the
 # bank's databases from stubs/db, the TDS stand-in on 127.0.0.1:14330) and then the host (a
-# patched xsp4 on 127.0.0.1:8080 serving / = part 006). Stop it with ./stop.sh.
+# patched xsp4 on 127.0.0.1:8080 serving / = part 006), with the counterparties' services on
+# 127.0.0.1:8090. Stop it with ./stop.sh.
 set -eu
 cd "$(dirname "$0")"
 root=$PWD
@@ -38,9 +39,13 @@ for i in $(seq 1 30); do (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null && break
 
 # The ASP.NET application domain loads the patched xsp4 from the site's own bin/.
 sites="/:$root/006_wspagosenlinea/src"
-for site in 006_wspagosenlinea/src; do
+for site in 006_wspagosenlinea/src stubs/services; do
     cp run/xsp4/xsp4.exe run/xsp4/XspTlsStub.dll "$site/bin/"
 done
+
+# The counterparties' services (stubs/services) on 127.0.0.1:8090.
+nohup mono run/xsp4/xsp4.exe --address 127.0.0.1 --port 8090 --applications "/:$root/stubs/services" --nonstop > run/logs/services.log 2>&1 &
+echo $! > run/pids/services
 
 # The host runs in the checkout, so the relative log paths of Web.config land in run/logs.
 PATH="$root/stubs/vbnc:$PATH" nohup mono run/xsp4/xsp4.exe --address 127.0.0.1 --port 8080 \

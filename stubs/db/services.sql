@@ -1,0 +1,47 @@
+-- Data of the counterparties' service stand-ins (stubs/services), one schema a service.
+
+-- The services that keep jTeller accounts (Ledger in stubs/services/Common.vb): cuenta and pago.
+do $$
+declare s text;
+begin
+    foreach s in array array['esb', 'tigo', 'pagotercero', 'sfn'] loop
+        execute format('drop schema if exists %I cascade; create schema %I', s, s);
+        execute format('create table %I.cuenta (clave varchar(30) primary key, nombre varchar(60) not null, saldo numeric(12,2) not null)', s);
+        execute format('create table %I.pago (id serial primary key, clave varchar(30) not null, monto numeric(12,2) not null, estado char(1) not null default ''A'',
+                        codigo varchar(10), agencia varchar(10), cajero varchar(30), fecha timestamp not null default localtimestamp)', s);
+    end loop;
+end $$;
+
+-- ESB: cards of the teller bus, and the accounts its broker (DrameRix) answers for.
+insert into esb.cuenta values ('4111222233334444', 'MIRIAM LETICIA OCHOA', 3250.75);
+create table esb.cuenta_banco (numero varchar(20) primary key, nombre varchar(60) not null, saldo numeric(12,2) not null);
+insert into esb.cuenta_banco values ('3010045678', 'JORGE ALBERTO RAMIREZ CASTILLO', 15420.30);
+
+-- Tigo postpaid lines.
+insert into tigo.cuenta values ('55123456', 'COMERCIAL LA ESPERANZA', 412.50), ('12345678', 'TIGO CORPORATIVO SERVICIOS', 980.00);
+
+-- Third-party payments by card holder.
+insert into pagotercero.cuenta values ('CN-1001', 'ESTUARDO PINEDA', 1500.00);
+
+-- Tax payment instructions of the national financial system.
+insert into sfn.cuenta values ('SFN-2026-0001', 'DISTRIBUIDORA EL PORVENIR', 8450.00);
+
+-- Single-insurance policies: ramo(3) subramo(2) oficina(3) poliza(10) modulo(2).
+drop schema if exists su cascade;
+create schema su;
+create table su.poliza (clave varchar(20) primary key, nombre varchar(60) not null);
+insert into su.poliza values ('00102005000000012301', 'RODRIGO ANTONIO FUENTES');
+
+-- Supply market credit lines.
+drop schema if exists abastos cascade;
+create schema abastos;
+create table abastos.linea_credito (cuenta varchar(10) primary key, nombre varchar(60) not null, moneda integer not null,
+    saldo numeric(12,2) not null, interes numeric(12,2) not null, mora numeric(12,2) not null, otros numeric(12,2) not null);
+insert into abastos.linea_credito values ('0000070501', 'ABARROTERIA SAN JOSE', 0, 25000.00, 450.00, 50.00, 0);
+create table abastos.pago (id serial primary key, cuenta varchar(10) not null, mora numeric(12,2), interes numeric(12,2), capital numeric(12,2), fecha timestamp not null default localtimestamp);
+
+-- Remittance rates by destination country.
+drop schema if exists wu cascade;
+create schema wu;
+create table wu.tarifa (pais varchar(3) primary key, moneda varchar(3) not null, tasa numeric(12,4) not null, comision_fija numeric(12,2) not null, comision_pct numeric(5,2) not null);
+insert into wu.tarifa values ('MX', 'MXN', 17.2500, 5.00, 1.50), ('SV', 'USD', 1.0000, 4.00, 1.00);
