@@ -21,6 +21,13 @@ Public Module Host
 
     ' PAGOSENLINEA.XMLIn over SOAP 1.1; the reply's jTeller document.
     Public Function XMLIn(ByVal jTellerRequest As String) As XmlDocument
+        Dim result As New XmlDocument()
+        result.LoadXml(XMLInText(jTellerRequest))
+        Return result
+    End Function
+
+    ' The reply of XMLIn as the text it is.
+    Public Function XMLInText(ByVal jTellerRequest As String) As String
         Dim envelope As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
             "<soap:Body><XMLIn xmlns=""" & ServiceNamespace & """><xml>" & SecurityElement.Escape(jTellerRequest) & "</xml></XMLIn></soap:Body></soap:Envelope>"
         Using client As New WebClient()
@@ -29,9 +36,7 @@ Public Module Host
             client.Headers("SOAPAction") = """" & ServiceNamespace & "/XMLIn"""
             Dim reply As New XmlDocument()
             reply.LoadXml(client.UploadString(Url & "WebService1.asmx", envelope))
-            Dim result As New XmlDocument()
-            result.LoadXml(reply.GetElementsByTagName("XMLInResult")(0).InnerText)
-            Return result
+            Return reply.GetElementsByTagName("XMLInResult")(0).InnerText
         End Using
     End Function
 

@@ -113,3 +113,65 @@ Public Class ServiceJobTests
         Assert.Equal("PAIS ZZ NO DISPONIBLE", Host.Field(nowhere, "texto_error"))
     End Sub
 End Class
+
+' Jobs W40-W49: billers consulted, paid and reversed with a jTeller document (stubs/services/Billers.vb).
+Public Class BillerJobTests
+
+    ' Code, the node that names the account, the known account, its schema and its balance.
+    Public Shared ReadOnly Property Billers As IEnumerable(Of Object())
+        Get
+            Return {
+                New Object() {"329", "CODIGO-CLIENTE", "SYV-310", "syvodex", 730D},
+                New Object() {"345", "NO.-FORMULARIO", "F-2026-4410", "lorletix", 6120D},
+                New Object() {"183", "NIS", "2045517", "ualdezo", 238.4D},
+                New Object() {"359", "CODIGO", "CLX-88", "calladex", 199.99D},
+                New Object() {"888", "QN16-NO.-DE-RECIBO-TARJETA", "5412750012345678", "procesatran", 1540D},
+                New Object() {"825", "QN10-NO.-DE-CUENTA", "7700123", "qualalia", 3300D},
+                New Object() {"379", "NO.-POLIZA", "DS-900", "delegacion", 850D}}
+        End Get
+    End Property
+
+    <Theory, MemberData(NameOf(Billers))>
+    Public Sub ConsultsPaysAndReversesABill(ByVal code As String, ByVal keyNode As String, ByVal key As String, ByVal schema As String, ByVal balance As Decimal)
+        Dim balanceNow = Function() CDec(Host.Stored(schema, "select saldo from cuenta where clave = '" & key & "'"))
+        Dim consult = Host.XMLIn(Host.Request(code, "", "0", keyNode, key))
+        Assert.Equal("0", Host.Field(consult, "retorno"))
+        Assert.Equal(balance, CDec(Host.Field(consult, "QN10-VALOR")))
+        Dim paid = Host.XMLIn(Host.Request(code, "S", "0", keyNode, key, "QN10-VALOR", "40.00"))
+        Assert.Equal("0", Host.Field(paid, "retorno"))
+        Assert.Equal(balance - 40D, balanceNow())
+        Dim reversed = Host.XMLIn(Host.Request(code, "S", Host.Field(paid, "SECUENCIA"), keyNode, key, "QN10-VALOR", "40.00"))
+        Assert.Equal("0", Host.Field(reversed, "retorno"))
+        Assert.Equal(balance, balanceNow())
+        Dim unknown = Host.XMLIn(Host.Request(code, "", "0", keyNode, "NADA-1"))
+        Assert.Equal("1", Host.Field(unknown, "retorno"))
+        Assert.EndsWith(" NADA-1 NO EXISTE", Host.Field(unknown, "texto_error"))
+    End Sub
+
+    ' W44 TIGO top-up (343): the consult answers nothing, the top-up adds credit.
+    <Fact>
+    Public Sub TopsUpATigoPrepaidLine()
+        Assert.Equal("", Host.XMLInText(Host.Request("343", "", "0", "QN08-NO.-DE-TELEFONO", "40112233", "QN10-VALOR", "25")))
+        Dim topUp = Host.XMLIn(Host.Request("343", "S", "0", "QN08-NO.-DE-TELEFONO", "40112233", "QN10-VALOR", "25"))
+        Assert.Equal("0", Host.Field(topUp, "retorno"))
+        Assert.Equal(30D, CDec(Host.Stored("tigo", "select saldo from prepago where telefono = '40112233'")))
+        Dim notPrepaid = Host.XMLIn(Host.Request("343", "S", "0", "QN08-NO.-DE-TELEFONO", "55123456", "QN10-VALOR", "25"))
+        Assert.Equal("NUMERO 55123456 NO ES PREPAGO TIGO", Host.Field(notPrepaid, "texto_error"))
+    End Sub
+
+    ' W45 WU cash: send (353, 358) and pay out (352) a money transfer.
+    <Fact>
+    Public Sub SendsAndPaysOutAMoneyTransfer()
+        Dim quote = Host.XMLIn(Host.Request("353", "", "0", "PAIS", "MX", "QN10-VALOR", "100"))
+        Assert.Equal("6.50", Host.Field(quote, "COMISION"))
+        Dim sent = Host.XMLIn(Host.Request("358", "S", "0", "PAIS", "MX", "QN10-VALOR", "100", "REMITENTE", "ANA PEREZ", "BENEFICIARIO", "LUIS PEREZ"))
+        Dim mtcn As String = Host.Field(sent, "MTCN")
+        Dim toPay = Host.XMLIn(Host.Request("352", "", "0", "MTCN", mtcn))
+        Assert.Equal("LUIS PEREZ", Host.Field(toPay, "BENEFICIARIO"))
+        Dim paid = Host.XMLIn(Host.Request("352", "S", "0", "MTCN", mtcn))
+        Assert.Equal("0", Host.Field(paid, "retorno"))
+        Assert.Equal("P", Host.Stored("wu", "select estado from envio where mtcn = " & mtcn))
+        Dim again = Host.XMLIn(Host.Request("352", "", "0", "MTCN", mtcn))
+        Assert.Equal("MTCN " & mtcn & " YA FUE PAGADO", Host.Field(again, "texto_error"))
+    End Sub
+End Class

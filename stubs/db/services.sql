@@ -4,7 +4,7 @@
 do $$
 declare s text;
 begin
-    foreach s in array array['esb', 'tigo', 'pagotercero', 'sfn'] loop
+    foreach s in array array['esb', 'tigo', 'pagotercero', 'sfn', 'syvodex', 'lorletix', 'ualdezo', 'calladex', 'procesatran', 'qualalia', 'delegacion'] loop
         execute format('drop schema if exists %I cascade; create schema %I', s, s);
         execute format('create table %I.cuenta (clave varchar(30) primary key, nombre varchar(60) not null, saldo numeric(12,2) not null)', s);
         execute format('create table %I.pago (id serial primary key, clave varchar(30) not null, monto numeric(12,2) not null, estado char(1) not null default ''A'',
@@ -19,6 +19,20 @@ insert into esb.cuenta_banco values ('3010045678', 'JORGE ALBERTO RAMIREZ CASTIL
 
 -- Tigo postpaid lines.
 insert into tigo.cuenta values ('55123456', 'COMERCIAL LA ESPERANZA', 412.50), ('12345678', 'TIGO CORPORATIVO SERVICIOS', 980.00);
+
+-- Tigo prepaid lines and their top-ups.
+create table tigo.prepago (telefono varchar(8) primary key, saldo numeric(12,2) not null);
+insert into tigo.prepago values ('40112233', 5.00);
+create table tigo.recarga (id serial primary key, telefono varchar(8) not null, monto numeric(12,2) not null, agencia varchar(10), cajero varchar(30), fecha timestamp not null default localtimestamp);
+
+-- Billers that take payments with a jTeller document.
+insert into syvodex.cuenta values ('SYV-310', 'TRANSPORTES EL QUETZAL', 730.00);
+insert into lorletix.cuenta values ('F-2026-4410', 'CONSTRUCTORA LOS ALTOS (PATRONO 55120)', 6120.00);
+insert into ualdezo.cuenta values ('2045517', 'HECTOR MANUEL SICAN', 238.40);
+insert into calladex.cuenta values ('CLX-88', 'ELENA BEATRIZ CORADO', 199.99);
+insert into procesatran.cuenta values ('5412750012345678', 'FERNANDO JOSE ARANA', 1540.00);
+insert into qualalia.cuenta values ('7700123', 'ASOCIACION AGRICOLA SAN MARCOS', 3300.00);
+insert into delegacion.cuenta values ('DS-900', 'CLUB DEPORTIVO LOS PINOS', 850.00);
 
 -- Third-party payments by card holder.
 insert into pagotercero.cuenta values ('CN-1001', 'ESTUARDO PINEDA', 1500.00);
@@ -45,3 +59,8 @@ drop schema if exists wu cascade;
 create schema wu;
 create table wu.tarifa (pais varchar(3) primary key, moneda varchar(3) not null, tasa numeric(12,4) not null, comision_fija numeric(12,2) not null, comision_pct numeric(5,2) not null);
 insert into wu.tarifa values ('MX', 'MXN', 17.2500, 5.00, 1.50), ('SV', 'USD', 1.0000, 4.00, 1.00);
+-- Money transfers: sent (E) and paid out (P).
+create table wu.envio (mtcn bigserial primary key, remitente varchar(60), beneficiario varchar(60), pais varchar(3) not null, monto numeric(12,2) not null,
+    comision numeric(12,2) not null, estado char(1) not null default 'E', enviado timestamp not null default localtimestamp, pagado timestamp);
+alter sequence wu.envio_mtcn_seq restart with 8700000001;
+insert into wu.envio (remitente, beneficiario, pais, monto, comision) values ('JOHN MILLER', 'ROSARIO CHUB', 'GT', 300.00, 9.00);
