@@ -37,6 +37,10 @@ echo $! > run/pids/tds
 for i in $(seq 1 30); do (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.5; done
 [ -x run/xsp4/xsp4 ] || stubs/xsp4/build-xsp4.sh "$root/run/xsp4"
 
+# The bank's outbound web proxy, on 127.0.0.1:3128.
+nohup dotnet stubs/HttpProxy/bin/Debug/HttpProxy.dll 3128 > run/logs/proxy.log 2>&1 &
+echo $! > run/pids/proxy
+
 # The ASP.NET application domain loads the patched xsp4 from the site's own bin/.
 sites="/:$root/006_wspagosenlinea/src"
 for site in 006_wspagosenlinea/src stubs/services; do

@@ -5,7 +5,7 @@ Imports System.Xml
 ' Reaches the running program (started by ./start.sh) on 127.0.0.1:8080 as the teller system does.
 Public Module Host
     Public Const Url As String = "http://127.0.0.1:8080/"
-    Private Const ServiceNamespace As String = "http://webservices.example/wspagosenlinea"
+    Public Const ServiceNamespace As String = "http://webservices.example/wspagosenlinea"
 
     ' A jTeller request: the root with its attributes (agencia, cajero and code first: some handlers
     ' read them by position), VALIDACION, SECUENCIA and the given fields as name, value pairs.
@@ -28,15 +28,26 @@ Public Module Host
 
     ' The reply of XMLIn as the text it is.
     Public Function XMLInText(ByVal jTellerRequest As String) As String
+        Return Invoke("WebService1.asmx", ServiceNamespace, "XMLIn", "xml", jTellerRequest)
+    End Function
+
+    ' A WebMethod of a service on the host over SOAP 1.1, with its arguments as name, value pairs;
+    ' the text of its result.
+    Public Function Invoke(ByVal asmx As String, ByVal ns As String, ByVal method As String, ByVal ParamArray args() As String) As String
+        Dim body As New Text.StringBuilder()
+        For i As Integer = 0 To args.Length - 2 Step 2
+            body.Append("<" & args(i) & ">" & SecurityElement.Escape(args(i + 1)) & "</" & args(i) & ">")
+        Next
         Dim envelope As String = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">" &
-            "<soap:Body><XMLIn xmlns=""" & ServiceNamespace & """><xml>" & SecurityElement.Escape(jTellerRequest) & "</xml></XMLIn></soap:Body></soap:Envelope>"
+            "<soap:Body><" & method & " xmlns=""" & ns & """>" & body.ToString() & "</" & method & "></soap:Body></soap:Envelope>"
         Using client As New WebClient()
             client.Encoding = Text.Encoding.UTF8
             client.Headers("Content-Type") = "text/xml; charset=utf-8"
-            client.Headers("SOAPAction") = """" & ServiceNamespace & "/XMLIn"""
+            client.Headers("SOAPAction") = """" & ns & "/" & method & """"
             Dim reply As New XmlDocument()
-            reply.LoadXml(client.UploadString(Url & "WebService1.asmx", envelope))
-            Return reply.GetElementsByTagName("XMLInResult")(0).InnerText
+            reply.LoadXml(client.UploadString(Url & asmx, envelope))
+            Dim result As XmlNodeList = reply.GetElementsByTagName(method & "Result")
+            Return If(result.Count = 0, Nothing, result(0).InnerText)
         End Using
     End Function
 

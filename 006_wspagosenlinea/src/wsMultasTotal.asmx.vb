@@ -95,7 +95,7 @@ Public Class wsMultasTotal
 
             strConsultaMultasTotal = strConsultaMultasTotal & "**************Multas Talvatix" & vbCrLf
             miscretienal = New NetworkCredential("usr_proxy", "<PROXY_PASSWORD>", "DALDEVIO")
-            proxyTalvatix = New WebProxy("203.0.113.10", 8080)
+            proxyTalvatix = New WebProxy(ConfigurationSettings.AppSettings("ProxyTalvatix"))
             proxyTalvatix.Credentials = miscretienal
             ' Every call to this service goes through the configured web proxy with its own
             ' credentials.

@@ -119,7 +119,7 @@ Public Class wsTalvatix
         ' must come before it. strConsulta later looks the same element up by the name
         ' "transaction".
         Dim xmlN_tran As XmlNode = xmldocTransaccion.ChildNodes.Item(1)
-        Dim strCajero As String = xmlN_tran.Attributes.Item("cajero").InnerText
+        Dim strCajero As String = xmlN_tran.Attributes("cajero").InnerText
         Dim tdpTipoDePAgo As Integer = CType(xmlN_tran("TIPO-DE-PAGO").InnerXml.Trim, Integer)
         Dim strSerieRemision As String
         Dim strNumeroRemision As String
@@ -141,7 +141,7 @@ Public Class wsTalvatix
         ' throw. For example, "P" becomes "P ", then "P".
         Dim strTipoDePlaca As String = jTellerCommon.plateNameFromType((xmlN_tran("CODIGO-DE-PLACA").InnerXml.Trim & " ").Substring(0, 2).Trim)
         Dim strPlaca As String = xmlN_tran("NO.-DE-PLACA").InnerXml.Trim
-        Dim strAgenciaPago As String = xmlN_tran.Attributes.Item("agencia").InnerText
+        Dim strAgenciaPago As String = xmlN_tran.Attributes("agencia").InnerText
         Agencia = strAgenciaPago
         Dim etdp As enTiposDePago
 

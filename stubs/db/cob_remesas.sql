@@ -162,3 +162,6 @@ returns table (sa_codigo varchar, sa_nombre varchar, reconexion integer, sa_esta
      where operacion = 'C' and c.sa_causa = causa and c.sa_codigo = inmueble and not c.sa_pagada
      order by right(c.sa_fecha_cuota, 4), left(c.sa_fecha_cuota, 2)
 $$;
+
+-- Log of the fine consults of code 998.
+create table bv_consulta_multa (tipo integer, placa varchar(20), fecha varchar(10), fecha_hora timestamp, agencia integer, cajero integer, encontrado integer, valor numeric(12,2), ind char(1));

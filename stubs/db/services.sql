@@ -64,3 +64,13 @@ create table wu.envio (mtcn bigserial primary key, remitente varchar(60), benefi
     comision numeric(12,2) not null, estado char(1) not null default 'E', enviado timestamp not null default localtimestamp, pagado timestamp);
 alter sequence wu.envio_mtcn_seq restart with 8700000001;
 insert into wu.envio (remitente, beneficiario, pais, monto, comision) values ('JOHN MILLER', 'ROSARIO CHUB', 'GT', 300.00, 9.00);
+
+-- The city's traffic fines (remissions) service of Meltario, reached through WSTalvatix.
+drop schema if exists meltario cascade;
+create schema meltario;
+create table meltario.remision (serie char(1) not null, numero varchar(20) not null, tipo_placa varchar(3) not null, placa varchar(10) not null,
+    infractor varchar(60) not null, fecha date not null, monto numeric(12,2) not null, primary key (serie, numero));
+insert into meltario.remision values
+    ('A', '100201', 'P', '123ABC', 'CARLOS LOPEZ', date '2026-10-02', 250.00),
+    ('A', '100202', 'P', '123ABC', 'CARLOS LOPEZ', date '2026-11-15', 150.00),
+    ('B', '300400', 'M', '0M987', 'ANA RUIZ', date '2026-09-20', 400.00);
