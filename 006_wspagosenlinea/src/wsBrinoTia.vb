@@ -410,7 +410,6 @@ Public Class wsBrinoTia
             Case efectivo > 0
                 tipPago = "E"
                 monto += CDbl(efectivo)
-                chequeOtrosBancos = " "
                 cases += 1
         End Select
         Select Case True
@@ -418,7 +417,6 @@ Public Class wsBrinoTia
             Case chequePropio > 0
                 monto += CDbl(chequePropio)
                 tipPago = "E"
-                chequeOtrosBancos = " "
                 cases += 1
         End Select
         Select Case True

@@ -665,7 +665,7 @@ Public Class wsSat
         xmlPost = xmlPost & vbTab & "<CASILLA ID= """ & "9" & """>" & Identificador & "</CASILLA>" & vbNewLine
         xmlPost = xmlPost & vbTab & "<CASILLA ID= """ & "10" & """>" & DigitoVerificador & "</CASILLA>" & vbNewLine
 
-        xmlPost = xmlPost & vbTab & "<CASILLAS>" & vbNewLine
+        xmlPost = xmlPost & vbTab & "</CASILLAS>" & vbNewLine
         xmlPost = xmlPost & vbTab & "<FECHA_TRANSACCION>" & fechaTransaccion & "</FECHA_TRANSACCION>" & vbNewLine
         xmlPost = xmlPost & vbTab & "<HORA_TRANSACCION>" & horaTransaccion & "</HORA_TRANSACCION>" & vbNewLine
         xmlPost = xmlPost & "</REQNUEVASPLACAS>"

@@ -221,8 +221,8 @@ Friend Class Session
         Next
     End Sub
 
-    ' Splits a batch where a statement keyword stands at depth 0 (insert ... select and
-    ' update ... set stay whole).
+    ' Splits a batch where a statement keyword stands at depth 0 (insert ... select, without values,
+    ' and update ... set stay whole).
     Private Shared Function Statements(ByVal toks As List(Of Tok)) As List(Of List(Of Tok))
         Dim result As New List(Of List(Of Tok))
         Dim current As New List(Of Tok)
@@ -235,7 +235,7 @@ Friend Class Session
             End If
             If depth = 0 AndAlso t.Kind = TokKind.Word AndAlso Starters.Contains(t.Text.ToLowerInvariant()) AndAlso current.Any(Function(x) x.Kind <> TokKind.Space) Then
                 Dim head As String = current.First(Function(x) x.Kind <> TokKind.Space).Text.ToLowerInvariant()
-                Dim continues As Boolean = (head = "insert" AndAlso (t.Is("select") OrElse t.Is("exec") OrElse t.Is("execute"))) OrElse
+                Dim continues As Boolean = (head = "insert" AndAlso (t.Is("select") OrElse t.Is("exec") OrElse t.Is("execute")) AndAlso Not current.Any(Function(x) x.Is("values"))) OrElse
                                            (head = "update" AndAlso t.Is("set")) OrElse
                                            current.Last(Function(x) x.Kind <> TokKind.Space).Is("union") OrElse
                                            current.Last(Function(x) x.Kind <> TokKind.Space).Is("all")

@@ -1,6 +1,7 @@
 ' Part of the database stand-in (see Program.vb): reads the T-SQL the program sends and writes the
 ' PostgreSQL that does the same, for the idioms the program uses: db..name and db.dbo.name,
-' isnull, getdate, len, convert with a style, top, select 'alias' = expr, N'text' and [name].
+' isnull, getdate, len, convert with a style, top, select 'alias' = expr, @@identity, N'text'
+' and [name].
 Friend Enum TokKind
     Space
     Word
@@ -160,6 +161,9 @@ Friend Module TSql
             If t.Is(".") AndAlso following IsNot Nothing AndAlso following.Is(".") Then
                 ' db..name
                 r.Add(t) : i = n + 1 : Continue While
+            End If
+            If t.Kind = TokKind.Var AndAlso t.Text.Equals("@@identity", StringComparison.OrdinalIgnoreCase) Then
+                r.Add(New Tok(TokKind.Word, "lastval()")) : i += 1 : Continue While
             End If
             If t.Is("select") Then
                 r.Add(t)

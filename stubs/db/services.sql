@@ -74,3 +74,23 @@ insert into meltario.remision values
     ('A', '100201', 'P', '123ABC', 'CARLOS LOPEZ', date '2026-10-02', 250.00),
     ('A', '100202', 'P', '123ABC', 'CARLOS LOPEZ', date '2026-11-15', 150.00),
     ('B', '300400', 'M', '0M987', 'ANA RUIZ', date '2026-09-20', 400.00);
+
+-- The Citi card service: cards and the payments applied to them.
+drop schema if exists brinotia_ws cascade;
+create schema brinotia_ws;
+create table brinotia_ws.tarjeta (numero varchar(20) primary key, nombre varchar(60) not null, saldo numeric(12,2) not null);
+insert into brinotia_ws.tarjeta values ('5491880012345678', 'PATRICIA ELENA CASTRO', 2750.00);
+create table brinotia_ws.transaccion (referencia varchar(40) primary key, plastico varchar(20) not null, monto numeric(12,2) not null,
+    estado char(1) not null default 'A', autorizacion serial, fecha timestamp not null default localtimestamp);
+
+-- The tax authority's vehicles: sticker debts (4019, 8209) and new plates (4015), and its till marks.
+drop schema if exists sat_ws cascade;
+create schema sat_ws;
+create table sat_ws.vehiculo (nit varchar(20) not null, tipo_placa varchar(3) not null, placa varchar(10) not null, nombre varchar(60) not null,
+    periodo varchar(40) not null, impuesto numeric(12,2) not null, intereses numeric(12,2) not null, mora numeric(12,2) not null, multa numeric(12,2) not null,
+    alza varchar(4) not null, identificador varchar(10) not null, verificador varchar(2) not null, primary key (nit, tipo_placa, placa));
+insert into sat_ws.vehiculo values ('1234567-8', '1', '456DEF', 'LUIS FERNANDO MEJIA', '2026', 450.00, 12.50, 7.50, 0, '2026', 'A1B2C3', '7');
+create table sat_ws.placa_nueva (anio_alza varchar(4) not null, identificador varchar(10) not null, verificador varchar(2) not null, nit varchar(20) not null,
+    nombre varchar(60) not null, placa varchar(10) not null, impuesto numeric(12,2) not null, mora numeric(12,2) not null, interes numeric(12,2) not null);
+insert into sat_ws.placa_nueva values ('2026', 'NV7788', '3', '7654321-0', 'MARIA DEL CARMEN SOLIS', 'P900XYZ', 600.00, 0, 0);
+create sequence sat_ws.marca_caja start 500001;
