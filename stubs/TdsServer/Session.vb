@@ -282,6 +282,12 @@ Friend Class Session
                     AssignSelect(toks, first + 1)
                     Return
                 End If
+            Case Else
+                ' proc @a = ..., without exec.
+                If toks(first).Kind = TokKind.Word AndAlso second < toks.Count AndAlso toks(second).Kind = TokKind.Var Then
+                    RunExec(toks, first, w)
+                    Return
+                End If
         End Select
         Query(Translate(toks), toks, w)
     End Sub

@@ -1,7 +1,7 @@
 ' Part of the database stand-in (see Program.vb): reads the T-SQL the program sends and writes the
 ' PostgreSQL that does the same, for the idioms the program uses: db..name and db.dbo.name,
-' isnull, getdate, len, convert with a style, top, select 'alias' = expr, @@identity, N'text'
-' and [name].
+' isnull, getdate, len, datediff in days, convert with a style, top, select 'alias' = expr and
+' expr [as] 'alias', @@identity, N'text' and [name]; + on strings is the operator of stubs/db/public.sql.
 Friend Enum TokKind
     Space
     Word
@@ -152,6 +152,11 @@ Friend Module TSql
                         Dim close As Integer
                         Dim args As List(Of List(Of Tok)) = Arguments(toks, n, close)
                         r.Add(New Tok(TokKind.Word, ConvertCall(args))) : i = close + 1 : Continue While
+                    Case "datediff"
+                        ' datediff(d, a, b): days from a to b.
+                        Dim close As Integer
+                        Dim args As List(Of List(Of Tok)) = Arguments(toks, n, close)
+                        r.Add(New Tok(TokKind.Word, "(cast(" & Translate(args(2)) & " as date) - cast(" & Translate(args(1)) & " as date))")) : i = close + 1 : Continue While
                 End Select
             End If
             If t.Kind = TokKind.Word AndAlso t.Is("dbo") AndAlso following IsNot Nothing AndAlso following.Is(".") Then
@@ -204,8 +209,16 @@ Friend Module TSql
                 r.Add(New Tok(TokKind.Word, Translate(item.Skip(eq + 1).ToList()) & " as """ & aliasName & """"))
                 r.Add(New Tok(TokKind.Space, " "))
             Else
+                ' expr 'alias' and expr as 'alias'.
+                Dim last As Integer = item.FindLastIndex(Function(x) x.Kind <> TokKind.Space)
+                Dim before As Integer = If(last > 0, item.FindLastIndex(last - 1, Function(x) x.Kind <> TokKind.Space), -1)
+                Dim aliasName As String = Nothing
+                If before >= 0 AndAlso item(last).Kind = TokKind.Str AndAlso (item(before).Kind <> TokKind.Sym OrElse item(before).Is(")")) Then
+                    aliasName = item(last).Text.Substring(1, item(last).Text.Length - 2).Replace("''", "'")
+                    item = item.Take(If(item(before).Is("as"), before, last)).ToList()
+                End If
                 r.Add(New Tok(TokKind.Space, " "))
-                r.Add(New Tok(TokKind.Word, Translate(item)))
+                r.Add(New Tok(TokKind.Word, Translate(item) & If(aliasName Is Nothing, "", " as """ & aliasName & """")))
                 r.Add(New Tok(TokKind.Space, " "))
             End If
         Next
@@ -219,6 +232,8 @@ Friend Module TSql
         If args.Count > 2 Then
             Dim format As String = DateFormat(CInt(Join(args(2))))
             If format IsNot Nothing Then
+                ' As a date, 0 is 1900-01-01.
+                expr = RegularExpressions.Regex.Replace(expr, ",\s*0\s*\)$", ", timestamp '1900-01-01')")
                 If target = "timestamp" Then Return "to_timestamp(" & expr & ", '" & format & "')::timestamp"
                 Return "cast(to_char(" & expr & ", '" & format & "') as " & target & ")"
             End If
