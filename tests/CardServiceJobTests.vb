@@ -38,3 +38,36 @@ Public Class CardServiceJobTests
         Assert.Equal("¡Error!, debe ingresar el numero de cheque y el numero de cuenta para tipo de pago: cheque.", Host.Field(chequeWithoutNumber, "texto_error"))
     End Sub
 End Class
+
+' Job W35: early payment of a card's extra-financing through the card processor (983, 987, 1983).
+Public Class ExtraFinancingJobTests
+
+    Private Shared Function Request(ByVal validacion As String, ByVal secuencia As String, ByVal card As String, ByVal auth As String, ByVal confirmation As String, ByVal tipo As String,
+                                    ByVal cash As String, ByVal foreignCheque As String, ByVal documento As String, ByVal total As String) As String
+        Return Host.Request("983", validacion, secuencia, "QN16-NO.-TARJETA", card, "NUMERO-AUTORIZACION", auth, "CONFIRMACION-NUMERO-AUTORIZACION", confirmation,
+                            "NO.-DE-CUOTAS-TOTAL", "2", "TIPO-PAGO-TC", tipo, "COBRA-CARGO-TC", "S", "CORRE-FECHAS", "S", "EFECTIVO", cash, "CHEQUE-PROPIO", "0",
+                            "CHEQUES-O-BANCOS", foreignCheque, "CHEQUES-DEL-EXTERIOR", "0", "DOCUMENTO", documento, "QN10-TOTAL-A-PAGAR", total,
+                            "FECHA-PROXIMA-PAGO", "", "QN10-CAPITAL", "", "CARGO-TOTAL", "", "TOTAL-CUOTAS-WS", "")
+    End Function
+
+    <Fact>
+    Public Sub PaysAndReversesQuotasOfAnExtraFinancing()
+        Dim quote = Host.XMLIn(Request("", "0", "4552100012345678", "778899", "778899", "1", "0", "0", "", ""))
+        Assert.Equal("1030", Host.Field(quote, "QN10-TOTAL-A-PAGAR"))
+        Assert.Equal("NUMERO DE AUTORIZACION NO ES IGUAL A SU CONFIRMACION", Host.Field(Host.XMLIn(Request("", "0", "4552100012345678", "778899", "778890", "1", "0", "0", "", "")), "texto_error"))
+
+        Dim paid = Host.XMLIn(Request("S", "0", "4552100012345678", "778899", "778899", "1", "1030", "0", " ", "1030"))
+        Assert.Equal("PAGO ACEPTADO CON EXITO", Host.Field(paid, "Dialogo"))
+        Assert.Equal("6|3000.00", Host.Stored("services", "select pagadas || '|' || saldo from exvc.extra where noauto = '778899'"))
+        Dim reversed = Host.XMLIn(Request("S", Host.Field(paid, "SECUENCIA"), "4552100012345678", "778899", "778899", "1", "1030", "0", Host.Field(paid, "DOCUMENTO"), "1030"))
+        Assert.Equal("PAGO REVERSADO CON EXITO", Host.Field(reversed, "Dialogo"))
+        Assert.Equal("4|4000.00", Host.Stored("services", "select pagadas || '|' || saldo from exvc.extra where noauto = '778899'"))
+    End Sub
+
+    ' An extra-financing authorized less than three days ago is not paid with cheques of other banks.
+    <Fact>
+    Public Sub RefusesForeignChequesForARecentExtraFinancing()
+        Dim refused = Host.XMLIn(Request("S", "0", "4552100087654321", "112233", "112233", "2", "0", "1500", " ", "1500"))
+        Assert.Equal("EL PAGO ANTICIPADO NO PUEDE SER APLICADO, NO CUMPLE CON POLITICAS", Host.Field(refused, "texto_error"))
+    End Sub
+End Class

@@ -102,3 +102,10 @@ begin
         return_status := 0;
     end if;
 end $$;
+
+-- The movements of partner-bank (DrameVan) accounts, as its last consult gave them.
+create table ah_posteos_dramevan (
+    pc_cta_banco varchar(10) not null, pc_moneda smallint not null, pc_mnemonico varchar(10), pc_monto numeric(12,2), pc_saldo numeric(12,2),
+    pc_fecha varchar(10), pc_oficina smallint, pc_usuario varchar(4), pc_signo varchar(2), pc_tipo_posteo char(1) not null, pc_banco smallint,
+    pc_correlativo integer not null
+);

@@ -165,3 +165,10 @@ $$;
 
 -- Log of the fine consults of code 998.
 create table bv_consulta_multa (tipo integer, placa varchar(20), fecha varchar(10), fecha_hora timestamp, agencia integer, cajero integer, encontrado integer, valor numeric(12,2), ind char(1));
+
+-- DeclaraGuate forms the tellers' own system has recorded as paid, and how many there are of one.
+create table bv_pagos_declaraguate (formulario varchar(20) not null, contingencia varchar(20) not null, agencia integer not null, marca_caja varchar(30) not null);
+create function spvalidapagodg(noformulario varchar, nocontingencia varchar, agencia integer) returns table (cantidad integer)
+language sql as $$
+    select count(*)::integer from cob_remesas.bv_pagos_declaraguate p where p.formulario = $1 and p.contingencia = $2
+$$;

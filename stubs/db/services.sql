@@ -94,3 +94,72 @@ create table sat_ws.placa_nueva (anio_alza varchar(4) not null, identificador va
     nombre varchar(60) not null, placa varchar(10) not null, impuesto numeric(12,2) not null, mora numeric(12,2) not null, interes numeric(12,2) not null);
 insert into sat_ws.placa_nueva values ('2026', 'NV7788', '3', '7654321-0', 'MARIA DEL CARMEN SOLIS', 'P900XYZ', 600.00, 0, 0);
 create sequence sat_ws.marca_caja start 500001;
+
+-- The partner bank DrameVan: its accounts with their movements, and the other operations the bank's
+-- tellers send it.
+drop schema if exists dramevan cascade;
+create schema dramevan;
+create table dramevan.cuenta (numero varchar(10) primary key, nombre varchar(60) not null, saldo numeric(12,2) not null);
+create table dramevan.movimiento (id serial primary key, numero varchar(10) not null, fecha date not null, mnemonico varchar(10) not null, monto numeric(12,2) not null, tipo char(1) not null, saldo numeric(12,2) not null);
+create table dramevan.operacion (id serial primary key, codigo varchar(4) not null, numero varchar(10) not null, total numeric(12,2), agencia varchar(4), fecha timestamp not null default localtimestamp);
+insert into dramevan.cuenta values ('1200345678', 'AGROEXPORTADORA SANTA ROSA', 18250.00);
+insert into dramevan.movimiento (numero, fecha, mnemonico, monto, tipo, saldo) values
+    ('1200345678', '2026-12-01', 'DEP', 5000.00, 'C', 21000.00), ('1200345678', '2026-12-04', 'CHQ', 1750.00, 'D', 19250.00),
+    ('1200345678', '2026-12-09', 'TRF', 1000.00, 'D', 18250.00);
+
+-- The social-security institute's employer receipts (LORLETIX payment service), and the payments
+-- requested (S), confirmed (C) and annulled (A) on them; offline payments carry the name given.
+drop schema if exists lorletix_ws cascade;
+create schema lorletix_ws;
+create table lorletix_ws.recibo (
+    codigo varchar(10) not null, numero varchar(20) not null, patrono varchar(80) not null, monto numeric(12,2) not null,
+    vencimiento varchar(10) not null, firma varchar(40) not null, pagado boolean not null default false, primary key (codigo, numero)
+);
+create table lorletix_ws.operacion (
+    id serial primary key, no_transaccion varchar(20) not null, codigo varchar(10) not null, numero varchar(20) not null, patrono varchar(80),
+    monto numeric(12,2) not null, efectivo numeric(12,2), cheques_p numeric(12,2), cheques_e numeric(12,2), agencia varchar(6), usuario varchar(4),
+    offline boolean not null, estado char(1) not null default 'S', marca_caja varchar(20), fecha timestamp
+);
+insert into lorletix_ws.recibo values ('RP', '2026110045', 'FINCA EL PARAISO S.A.', 3480.25, '31122026', 'A1B2C3D4E5');
+
+-- The municipality of Meltario's property tax (IUSI): properties by account and by finca, folio and
+-- libro, each consult (its secuencial is the payment's document) and the payments on them.
+drop schema if exists iusi cascade;
+create schema iusi;
+create table iusi.inmueble (
+    cuenta integer primary key, nombre varchar(80) not null, direccion varchar(120) not null, finca varchar(10) not null, folio varchar(10) not null,
+    libro varchar(10) not null, valor numeric(14,2) not null, cuota numeric(12,2) not null, trimestre smallint not null, anio smallint not null,
+    atrasadas smallint not null, multa numeric(12,2) not null
+);
+create table iusi.consulta (secuencial serial primary key, cuenta integer not null, agencia varchar(6), cajero varchar(10), fecha timestamp not null default localtimestamp);
+create table iusi.pago (id serial primary key, secuencial integer not null, cuenta integer not null, multa numeric(12,2) not null, total numeric(12,2) not null, estado char(1) not null default 'A');
+insert into iusi.inmueble values (40512, 'ROSA AMELIA CHINCHILLA', 'CALZADA ROOSEVELT 12-40 ZONA 1, MELTARIO', '1523', '88', '412E', 385000.00, 346.50, 2, 2026, 2, 25.00);
+
+-- The card processor's extra-financing (EX/VC) of cards in quetzales (0) and dollars (1), and the
+-- early payments made on it.
+drop schema if exists exvc cascade;
+create schema exvc;
+create table exvc.extra (
+    tarjeta varchar(16) not null, moneda smallint not null, noauto varchar(12) not null, cuotas smallint not null, pagadas smallint not null,
+    cuota numeric(12,2) not null, saldo numeric(12,2) not null, recargo numeric(5,4) not null, proximo date not null, primary key (tarjeta, moneda, noauto)
+);
+create table exvc.pago (
+    documento serial primary key, tarjeta varchar(16) not null, moneda smallint not null, noauto varchar(12) not null, cuotas smallint not null,
+    capital numeric(12,2) not null, recargo numeric(12,2) not null, agencia integer, usuario varchar(4), estado char(1) not null default 'A'
+);
+insert into exvc.extra values
+    ('4552100012345678', 0, '778899', 12, 4, 500.00, 4000.00, 0.0300, '2027-01-15'),
+    ('4552100087654321', 0, '112233', 6, 0, 250.00, 1500.00, 0.0300, '2027-01-20');
+
+-- The tax authority's DeclaraGuate forms: amount, plan (2 is plan C, paid by contingency number),
+-- last day to receive them (yyyyMMdd), the account they credit, and the till mark once paid.
+drop schema if exists declaraguate cascade;
+create schema declaraguate;
+create table declaraguate.formulario (
+    numero varchar(20) primary key, contingencia varchar(20) not null, monto numeric(14,2) not null, plan smallint not null,
+    fecha_maxima varchar(8) not null, cuenta_acreditar integer not null, marca_caja varchar(30)
+);
+create sequence declaraguate.marca;
+insert into declaraguate.formulario values
+    ('1420503987', '0', 1275.50, 1, '20271231', 0, null),
+    ('1420504112', 'C-77120', 640.00, 2, '20271231', 1, null);

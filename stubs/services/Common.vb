@@ -1,7 +1,7 @@
 ' Stand-ins for the counterparties' web services (ESB, insurers, telephone companies, billers,
 ' remittance companies), which can't be had here. Each .asmx answers with the wire names its
 ' proxy in part 006 uses, and does the counterparty's work from its input and the data it keeps
-' in its own PostgreSQL schema (stubs/db/svc_*.sql). This file holds what they share.
+' in its own PostgreSQL schema (stubs/db/services.sql). This file holds what they share.
 Imports System.Configuration
 
 Public Module Db
