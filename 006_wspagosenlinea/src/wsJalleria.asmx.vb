@@ -523,7 +523,8 @@ Public Class wsJalleria
                 Call IngresaLog("[REVERSA] [" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss") & "] [" & agencia & "] [" & cajero & "] [" & telefono & "] [" & valorTrn & "] [" & seudo & "] [" & StrInsertJalleria & "]")
             End If
 
-            conJalleria.Open()
+            ' A prepaid reversal has already opened the connection to read the payment's reference.
+            If conJalleria.State <> ConnectionState.Open Then conJalleria.Open()
             EjecutaJalleria(cmdJalleria, StrInsertJalleria, Mid(mensajeJalleria, 101, Len(mensajeJalleria) - 100), secuencia)
 
             If tipo_pago = TipoPagoJalleria.Prepago Then

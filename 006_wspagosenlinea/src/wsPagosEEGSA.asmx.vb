@@ -130,7 +130,7 @@ Public Class wsEegsa
                 Return xmlDoc.InnerXml
             End If
 
-            If Trim(xmlDoc.ChildNodes.Item(1).Attributes.Item("code").InnerText) <> 69 Then
+            If Trim(xmlDoc.ChildNodes.Item(1).Attributes("code").InnerText) <> 69 Then
                 If xmlDocNode.Item("QN12-NUMERO-DE-FACTURA-COPIA").InnerXml <> xmlDocNode.Item("QN12-NUMERO-DE-FACTURA").InnerXml Then
                     jTellerCommon.addJTellerNodes(xmlDoc, 1, "LOS DATOS DE FACTURA NO COINCIDEN AL SER DIGITADOS DE NUEVO", "N", "0")
                     Return xmlDoc.OuterXml
@@ -165,7 +165,7 @@ Public Class wsEegsa
                 xmlDocNode.Item("FECHA-FACTURA").InnerXml = " "
             End If
 
-            Estado = xmlDoc.ChildNodes.Item(1).Attributes.Item("code").InnerText
+            Estado = xmlDoc.ChildNodes.Item(1).Attributes("code").InnerText
             If (Estado = 78) Then
                 If (causa = 1 And Not factura.Trim.Length = 8) Then
                     jTellerCommon.addJTellerNodes(xmlDoc, 1, "INGRESE EL NÚMERO DE REFERENCIA BANCOS EN LA CASILLA NÚMERO DE FACTURA, LONGITUD INCORRECTA", "N", "0")
@@ -204,8 +204,8 @@ Public Class wsEegsa
             CargoMes = Trim(xmlDocNode.Item("CARGO-DEL-MES").InnerXml)
             Saldo = Trim(xmlDocNode.Item("SALDO-EEGSA").InnerXml)
 
-            Agencia = xmlDoc.ChildNodes.Item(1).Attributes.Item("agencia").InnerText
-            cajero = Mid(xmlDoc.ChildNodes.Item(1).Attributes.Item("cajero").InnerText, 1, 4)
+            Agencia = xmlDoc.ChildNodes.Item(1).Attributes("agencia").InnerText
+            cajero = Mid(xmlDoc.ChildNodes.Item(1).Attributes("cajero").InnerText, 1, 4)
 
             validacion = Trim(xmlDocNode.Item("VALIDACION").InnerXml)
 
@@ -832,8 +832,8 @@ Public Class wsEegsa
             contador = Trim(xmlDocNode.Item("CONTADOR-EEGSA").InnerXml)
             factura = Trim(xmlDocNode.Item("QN12-NUMERO-DE-FACTURA").InnerXml)
 
-            agencia = CInt(xmlDoc.ChildNodes.Item(1).Attributes.Item("agencia").InnerText)
-            cajero = Mid(xmlDoc.ChildNodes.Item(1).Attributes.Item("cajero").InnerText, 1, 4)
+            agencia = CInt(xmlDoc.ChildNodes.Item(1).Attributes("agencia").InnerText)
+            cajero = Mid(xmlDoc.ChildNodes.Item(1).Attributes("cajero").InnerText, 1, 4)
 
             If agencia = 9999 AndAlso ((Not correlativo = "0") And (Not contador = "0")) Then
                 common.llenarNodosParaEvitarNull(xmlDoc)
@@ -843,7 +843,7 @@ Public Class wsEegsa
 
             End If
             xmlDocNode.Item("QN12-NUMERO-DE-FACTURA-COPIA").InnerXml = factura
-            xmlDocNode.Item("QN12-NUMERO-DE-FACTURA").InnerXml = IIf(Trim(xmlDoc.ChildNodes.Item(1).Attributes.Item("code").InnerText) = 69, factura, "0")
+            xmlDocNode.Item("QN12-NUMERO-DE-FACTURA").InnerXml = IIf(Trim(xmlDoc.ChildNodes.Item(1).Attributes("code").InnerText) = 69, factura, "0")
 
             If factura = "" Then
                 'NO FACTURA
@@ -857,7 +857,7 @@ Public Class wsEegsa
 
             ValorIngresado = xmlDocNode.Item("QA01-PAGO-LIBRE").InnerXml
             If (causa <> 1) And (causa <> 7) Then
-                If Trim(xmlDoc.ChildNodes.Item(1).Attributes.Item("code").InnerText) <> 69 Then
+                If Trim(xmlDoc.ChildNodes.Item(1).Attributes("code").InnerText) <> 69 Then
                     common.llenarNodosParaEvitarNull(xmlDoc)
                     xmlDocNode.Item("QN12-NUMERO-DE-CORRELATIVO").InnerXml = "0"
                     xmlDocNode.Item("QN12-NUMERO-DE-CORRELATIVO-COPIA").InnerXml = "0"
@@ -872,7 +872,7 @@ Public Class wsEegsa
                 Return xmlDoc.InnerXml
             Else
                 xmlDocNode.Item("QN12-NUMERO-DE-CORRELATIVO-COPIA").InnerXml = correlativo
-                xmlDocNode.Item("QN12-NUMERO-DE-CORRELATIVO").InnerXml = IIf(Trim(xmlDoc.ChildNodes.Item(1).Attributes.Item("code").InnerText) = 69, correlativo, "0")
+                xmlDocNode.Item("QN12-NUMERO-DE-CORRELATIVO").InnerXml = IIf(Trim(xmlDoc.ChildNodes.Item(1).Attributes("code").InnerText) = 69, correlativo, "0")
             End If
 
             If factura = "0" Then

@@ -262,8 +262,8 @@ Public Class wsTelefonica
                 numero_autorizacion = Trim(.Item("QN10-NUMERO-AUTORIZACION").InnerXml)
                 validacion = Trim(.Item("QN10-VALOR-TELEFONICA").InnerXml)
 
-                agencia = doc.ChildNodes.Item(1).Attributes.Item("agencia").InnerText
-                caja = Mid(doc.ChildNodes.Item(1).Attributes.Item("cajero").InnerText, 1, 4)
+                agencia = doc.ChildNodes.Item(1).Attributes("agencia").InnerText
+                caja = Mid(doc.ChildNodes.Item(1).Attributes("cajero").InnerText, 1, 4)
 
                 'Obtener secuencia de transacciones
                 secuencia = objMQ.ObtenerSecuencial(ConfigurationSettings.AppSettings.Get("ConexionBDDMQ"), "TELEFONICA")
@@ -613,8 +613,8 @@ Public Class wsTelefonica
         secuencia = Trim(rs.Item("SECUENCIA").InnerXml)
         validacion = Trim(rs.Item("VALIDACION").InnerXml)
 
-        agencia = doc.ChildNodes.Item(1).Attributes.Item("agencia").InnerText
-        caja = Mid(doc.ChildNodes.Item(1).Attributes.Item("cajero").InnerText, 1, 4)
+        agencia = doc.ChildNodes.Item(1).Attributes("agencia").InnerText
+        caja = Mid(doc.ChildNodes.Item(1).Attributes("cajero").InnerText, 1, 4)
 
         If CDbl(transaccion) = 1 Or CDbl(transaccion) = 4 Then
             tipo_proceso = 1 'Recargas

@@ -32,3 +32,9 @@ create function psp_validatransacciondg(noformulario varchar, nocontingencia var
 language sql as $$
     select count(*)::integer from claro.dgcontroltransacciones_v2 t where t.noformulario = $1 and t.nocontingencia = $2 and t.estado = 0
 $$;
+
+-- The consults of Claro prepaid lines and what Claro answered.
+create table bv_bitacora_claro (
+    fecha_consulta timestamp, hora_consulta timestamp, mensaje_consulta varchar(100), agencia integer, cajero integer, numero_telefono varchar(20),
+    mensaje_respuesta text, fecha_respuesta timestamp, hora_respuesta timestamp, id serial primary key
+);

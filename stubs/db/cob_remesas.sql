@@ -172,3 +172,49 @@ create function spvalidapagodg(noformulario varchar, nocontingencia varchar, age
 language sql as $$
     select count(*)::integer from cob_remesas.bv_pagos_declaraguate p where p.formulario = $1 and p.contingencia = $2
 $$;
+
+-- Electricity bills (EEGSA) paid at the tills: estado 20 sent, 10 accepted, 5 refused, -20/-10 reversal
+-- sent/accepted, 0 reversal refused, 99 queue failed, 77 answered on a retry.
+create table bv_pagos_eegsa (
+    secuencial integer primary key, correlativo numeric(10,0), contador varchar(10), no_factura numeric(12,0), fecha_factura varchar(10), nombre varchar(35),
+    direccion varchar(40), saldo_anterior numeric(13,2), cargos_mes numeric(13,2), saldo numeric(13,2), tipo_documento smallint, agencia integer, cajero integer,
+    fecha_consulta timestamp, fecha_pago timestamp, efectivo numeric(13,2), cheques_banco numeric(13,2), cheques_otros_bancos numeric(13,2), exencion_iva numeric(13,2),
+    no_exencion varchar(15), no_cheque numeric(12,0), total_operacion numeric(13,2), estado integer not null, pago_libre smallint, fecha_envio_pago timestamp,
+    mensaje_envio_pago varchar(255), fecha_respuesta_pago timestamp, mensaje_respuesta_pago varchar(1000), fecha_envio_reversa timestamp,
+    mensaje_envio_reversa varchar(255), fecha_respuesta_reversa timestamp, mensaje_respuesta_reversa varchar(1000), producto integer, fecha_pago_formateado varchar(20)
+);
+
+-- Telefónica top-ups (tipo_pago 1) and bills (2) paid at the tills, with the same estados.
+create table bv_pagos_telefonica (
+    secuencial numeric(18,0) primary key, agencia integer not null, cajero integer not null, fecha_consulta timestamp, fecha_pago timestamp,
+    no_autorizacion numeric(18,0), no_referencia numeric(18,0), telefono varchar(20), no_cuenta varchar(20), no_factura varchar(20), saldo numeric(14,2),
+    tipo_pago integer, efectivo numeric(14,2), cheques_banco numeric(14,2), cheques_otros_bancos numeric(14,2), total_operacion numeric(14,2),
+    estado integer not null, pago_libre integer, fecha_envio_pago timestamp, mensaje_envio_pago varchar(255), fecha_respuesta_pago timestamp,
+    mensaje_respuesta_pago varchar(1000), fecha_envio_reversa timestamp, mensaje_envio_reversa varchar(255), fecha_respuesta_reversa timestamp,
+    mensaje_respuesta_reversa varchar(1000)
+);
+
+-- Claro/Jalleria prepaid top-ups (tipo_pago 1), postpaid (2) and residential (3) bills paid at the tills.
+create table bv_pagos_jalleria (
+    secuencial numeric(18,0) primary key, telefono varchar(20), tipo_pago smallint, fecha_pago timestamp, agencia integer, cajero integer,
+    efectivo numeric(14,2), cheques_banco numeric(14,2), cheques_otros_bancos numeric(14,2), total_operacion numeric(14,2), estado integer not null,
+    fecha_envio_pago timestamp, mensaje_envio_pago varchar(1000), fecha_respuesta_pago timestamp, mensaje_respuesta_pago varchar(100),
+    fecha_envio_reversa timestamp, mensaje_envio_reversa varchar(1000), fecha_respuesta_reversa timestamp, mensaje_respuesta_reversa text
+);
+-- The number ranges of Claro's prepaid lines.
+create table bv_rangos_claro_prepago (numero_inicio varchar(8) not null, numero_fin varchar(8) not null);
+insert into bv_rangos_claro_prepago values ('55000000', '55999999');
+
+-- Checks a top-up sold through the electronic channels: a phone takes at most five a day.
+create function psp_valida_recargas(i_modo integer default 2, i_telefono varchar default null, i_monto double precision default null, i_cuenta varchar default null,
+    i_login varchar default null, out o_retorno integer, out o_mensaje varchar)
+language sql as $$
+    select case when count(*) >= 5 then 1 else 0 end, case when count(*) >= 5 then 'EL TELEFONO ' || $2 || ' YA TIENE CINCO RECARGAS HOY' else '' end
+    from cob_remesas.bv_pagos_telefonica p where p.telefono = $2 and p.tipo_pago = 1 and p.estado = 10 and p.fecha_pago >= current_date
+$$;
+create function psp_valida_recargas_claro(i_modo integer default 2, i_telefono varchar default null, i_monto double precision default null, i_cuenta varchar default null,
+    i_login varchar default null, out o_retorno integer, out o_mensaje varchar)
+language sql as $$
+    select case when count(*) >= 5 then 1 else 0 end, case when count(*) >= 5 then 'EL TELEFONO ' || $2 || ' YA TIENE CINCO RECARGAS HOY' else '' end
+    from cob_remesas.bv_pagos_jalleria p where p.telefono = $2 and p.tipo_pago = 1 and p.estado = 10 and p.fecha_pago >= current_date
+$$;
