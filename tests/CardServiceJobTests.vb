@@ -71,3 +71,58 @@ Public Class ExtraFinancingJobTests
         Assert.Equal("EL PAGO ANTICIPADO NO PUEDE SER APLICADO, NO CUMPLE CON POLITICAS", Host.Field(refused, "texto_error"))
     End Sub
 End Class
+
+' Job W21: Lanrorio VISA cards and loans (817 quetzales, 1817 dollars) on the bank's databases.
+Public Class LanrorioJobTests
+
+    Private Shared Function Request(ByVal code As String, ByVal validacion As String, ByVal secuencia As String, ByVal number As String, ByVal cash As String, ByVal total As String) As String
+        Return Host.Request(code, validacion, secuencia, "QN16-NO.-DE-RECIBO-TARJETA", number, "NO.-DE-BOLETA", "55501", "EFECTIVO", cash, "CHEQUE-PROPIO", "0",
+                            "CHEQUES-O-BANCOS", "0", "CHEQUES-DEL-EXTERIOR", "0", "QN10-VALOR", total, "QN11-SALDO-ANTERIOR", "",
+                            "MENSAJE1", "", "MENSAJE2", "", "MENSAJE3", "", "MENSAJE4", "", "MENSAJE5", "", "MENSAJE6", "")
+    End Function
+
+    <Fact>
+    Public Sub ConsultsPaysAndReversesALanrorioCard()
+        Dim card = Host.XMLIn(Request("817", "", "0", "4000123412341234", "0", ""))
+        Assert.Equal("1500|JUAN CARLOS PEREZ LOPEZ", Host.Field(card, "QN11-SALDO-ANTERIOR") & "|" & Host.Field(card, "MENSAJE2"))
+        Assert.Equal("1200", Host.Field(Host.XMLIn(Request("1817", "", "0", "0000077003", "0", "")), "QN11-SALDO-ANTERIOR"))
+        Assert.Equal("NO EXISTE EL CLIENTE", Host.Field(Host.XMLIn(Request("817", "", "0", "4999999999999999", "0", "")), "texto_error"))
+        Assert.Equal("PAGO NO ACEPTADO POR EXCEDER SALDO TOTAL", Host.Field(Host.XMLIn(Request("817", "S", "0", "4000123412341234", "1500.01", "")), "texto_error"))
+
+        Assert.Equal("0", Host.Field(Host.XMLIn(Request("817", "S", "0", "4000123412341234", "100.50", "")), "retorno"))
+        Assert.Equal("A", Host.Stored("visa_lanrorio", "select estado from pago_visa where documento = 'T55501'"))
+        Assert.Equal("0", Host.Field(Host.XMLIn(Request("817", "S", "1", "4000123412341234", "0", "100.50")), "retorno"))
+        Assert.Equal("REVERSO NO ACEPTADO", Host.Field(Host.XMLIn(Request("817", "S", "1", "4000123412341234", "0", "100.50")), "texto_error"))
+    End Sub
+End Class
+
+' Job W25: the Tarjeta Occidente card (818 quetzales, 1818 dollars) through the issuer's client library.
+Public Class OccidenteCardJobTests
+
+    Private Shared Function Request(ByVal validacion As String, ByVal secuencia As String, ByVal card As String, ByVal authorization As String, ByVal onOff As String) As String
+        Return Host.Request("818", validacion, secuencia, "QN16-NO.-DE-RECIBO-TARJETA", card, "NOMBRE", "", "TARJETA-ASTERISCO", "", "QN11-SALDO-ANTERIOR", "1234.50",
+                            "PAGO-MINIMO", "150.00", "EFECTIVO", "100.00", "CHEQUE-PROPIO", "50.00", "CHEQUES-O-BANCOS", "0", "CHEQUES-DEL-EXTERIOR", "0",
+                            "QN10-VALOR", "150.00", "NO.-DE-BOLETA", "778899", "AUTORIZACION", authorization, "ESTADO_ONOFF", onOff)
+    End Function
+
+    <Fact>
+    Public Sub ConsultsPaysAndReversesAnOccidenteCard()
+        Dim card = Host.XMLIn(Request("", "0", "4111111111111111", "", ""))
+        Assert.Equal("JUAN PEREZ LOPEZ|********11111111|1234.50", Host.Field(card, "NOMBRE") & "|" & Host.Field(card, "TARJETA-ASTERISCO") & "|" & Host.Field(card, "QN11-SALDO-ANTERIOR"))
+        Dim paid = Host.XMLIn(Request("S", "0", "4111111111111111", "", ""))
+        Assert.Equal("0", Host.Field(paid, "retorno"))
+        Dim secuencia As String = Host.Field(paid, "SECUENCIA")
+        Assert.Equal("10|" & Host.Field(paid, "AUTORIZACION"), Host.Stored("cob_remesas", "select estado || '|' || no_autorizacion from bv_pagos_tarjeta_occidente where secuencial = " & secuencia))
+        Assert.Equal(1084.5D, CDec(Host.Stored("occidente_ws", "select saldo_q from tarjeta where numero = '4111111111111111'")))
+        Assert.Equal("0", Host.Field(Host.XMLIn(Request("S", secuencia, "4111111111111111", Host.Field(paid, "AUTORIZACION"), "0")), "retorno"))
+        Assert.Equal("-10", CStr(Host.Stored("cob_remesas", "select estado from bv_pagos_tarjeta_occidente where secuencial = " & secuencia)))
+        Assert.Equal(1234.5D, CDec(Host.Stored("occidente_ws", "select saldo_q from tarjeta where numero = '4111111111111111'")))
+    End Sub
+
+    ' With no answer from the issuer, a number is judged by its check digit (Luhn).
+    <Fact>
+    Public Sub JudgesACardOfAnotherRangeByItsCheckDigit()
+        Assert.Equal("TARJETA NO PERTENECE A OCCIDENTE", Host.Field(Host.XMLIn(Request("", "0", "4000000000000000", "", "")), "texto_error"))
+        Assert.Equal("TARJETA VALIDA, PROCEDA CON EL PAGO", Host.Field(Host.XMLIn(Request("", "0", "4000000000000002", "", "")), "Dialogo"))
+    End Sub
+End Class

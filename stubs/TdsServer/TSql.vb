@@ -1,6 +1,6 @@
 ' Part of the database stand-in (see Program.vb): reads the T-SQL the program sends and writes the
 ' PostgreSQL that does the same, for the idioms the program uses: db..name and db.dbo.name,
-' isnull, getdate, len, datediff in days, convert with a style, top, select 'alias' = expr and
+' isnull, getdate, len, datediff in days, case @v when <number>, convert with a style, top, select 'alias' = expr and
 ' expr [as] 'alias', @@identity, N'text' and [name]; + on strings is the operator of stubs/db/public.sql.
 Friend Enum TokKind
     Space
@@ -169,6 +169,15 @@ Friend Module TSql
             End If
             If t.Kind = TokKind.Var AndAlso t.Text.Equals("@@identity", StringComparison.OrdinalIgnoreCase) Then
                 r.Add(New Tok(TokKind.Word, "lastval()")) : i += 1 : Continue While
+            End If
+            If t.Is("case") AndAlso following IsNot Nothing AndAlso following.Kind = TokKind.Var Then
+                ' case @v when 70: the variable is compared as the number it is.
+                Dim w As Integer = NextSolid(toks, n + 1)
+                Dim v As Integer = NextSolid(toks, w + 1)
+                If w < toks.Count AndAlso toks(w).Is("when") AndAlso v < toks.Count AndAlso toks(v).Kind = TokKind.Num Then
+                    r.Add(t) : r.Add(New Tok(TokKind.Space, " ")) : r.Add(New Tok(TokKind.Word, "cast(" & following.Text & " as numeric)"))
+                    i = n + 1 : Continue While
+                End If
             End If
             If t.Is("select") Then
                 r.Add(t)

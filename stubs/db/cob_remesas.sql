@@ -218,3 +218,27 @@ language sql as $$
     select case when count(*) >= 5 then 1 else 0 end, case when count(*) >= 5 then 'EL TELEFONO ' || $2 || ' YA TIENE CINCO RECARGAS HOY' else '' end
     from cob_remesas.bv_pagos_jalleria p where p.telefono = $2 and p.tipo_pago = 1 and p.estado = 10 and p.fecha_pago >= current_date
 $$;
+
+-- Service sequences: sp_actualiza_sec_servicio gives the next number of a service as its return status.
+create table bv_secuencial_servicio (servicio varchar(30) primary key, ultimo integer not null);
+insert into bv_secuencial_servicio values ('TARJ OCCIDENTE', 0);
+create function sp_actualiza_sec_servicio(i_servicio varchar, out return_status integer)
+language plpgsql as $$
+begin
+    update cob_remesas.bv_secuencial_servicio set ultimo = ultimo + 1 where servicio = i_servicio returning ultimo into return_status;
+    if not found then
+        insert into cob_remesas.bv_secuencial_servicio values (i_servicio, 1);
+        return_status := 1;
+    end if;
+end $$;
+
+-- Tarjeta Occidente payments at the tills (codes 818, 1818): estado 20 sent, 10 accepted (tipo_pago 0
+-- online, 1 offline), -2 refused, -20 reversal sent, -10 reversed, 0 reversal refused.
+create table bv_pagos_tarjeta_occidente (
+    secuencial integer primary key, tarjeta varchar(20) not null, nombre varchar(100), no_boleta varchar(30), saldoq numeric(14,2), saldod numeric(14,2),
+    pagomq numeric(14,2), pagomd numeric(14,2), agencia integer not null, cajero integer not null, fecha_pago timestamp, moneda_pago integer not null,
+    efectivo numeric(14,2), cheques_banco numeric(14,2), cheques_otros_bancos numeric(14,2), cheques_exterior numeric(14,2), total_operacion numeric(14,2),
+    estado integer not null, tipo_pago smallint, fecha_envio_pago timestamp, mensaje_envio_pago varchar(255), fecha_respuesta_pago timestamp,
+    no_autorizacion varchar(20), mensaje_respuesta_pago varchar(1000), fecha_envio_reversa timestamp, mensaje_envio_reversa varchar(255),
+    fecha_respuesta_reversa timestamp, mensaje_respuesta_reversa varchar(1000)
+);

@@ -33,9 +33,17 @@ create table mig_ptmos_lanrorio (
 );
 insert into mig_ptmos_lanrorio values
     ('0000077001', 'QUETZAL', 'ROSA MARIA ESTRADA', 15230.45, 'S', 'CC01'),
-    ('0000077002', 'QUETZAL', 'ERICK DANIEL SOLIS', 980.00, 'N', null);
+    ('0000077002', 'QUETZAL', 'ERICK DANIEL SOLIS', 980.00, 'N', null),
+    ('0000077003', 'DOLAR', 'ANA LUCIA BARRIOS', 1200.00, 'N', null);
 
 -- Six lines that describe a loan and where it is paid (code 904, 1904).
+-- Lanrorio VISA cards (codes 817, 1817): balance in quetzales and in dollars.
+create table mig_tarj_lanrorio2 (
+    tba_numero_plastico varchar(16) primary key, tba_nombre_completo varchar(60) not null,
+    tba_saldo_actual_q numeric(12,2), tba_saldo_actual_d numeric(12,2)
+);
+insert into mig_tarj_lanrorio2 values ('4000123412341234', 'JUAN CARLOS PEREZ LOPEZ', 1500.00, 250.00);
+
 create function sp_casa_cobrows(
     i_moneda integer, i_prestamo varchar,
     out o_mensaje1 varchar, out o_mensaje2 varchar, out o_mensaje3 varchar, out o_mensaje4 varchar,
@@ -44,11 +52,21 @@ language plpgsql as $$
 declare
     p mig_ptmos_lanrorio;
     c mig_casa_cobranza;
+    t mig_tarj_lanrorio2;
 begin
     select * into p from mig_ptmos_lanrorio
      where pba_prestamo = i_prestamo and pba_moneda = case i_moneda when 1 then 'DOLAR' else 'QUETZAL' end;
     if not found then
-        raise exception '[sp_casa_cobrows]  No existe el prestamo %', i_prestamo;
+        -- A card is never with a collection agency.
+        select * into t from mig_tarj_lanrorio2 where tba_numero_plastico = i_prestamo;
+        if not found then
+            raise exception '[sp_casa_cobrows]  No existe el prestamo %', i_prestamo;
+        end if;
+        o_mensaje1 := 'TARJETA: ' || t.tba_numero_plastico;
+        o_mensaje2 := left(t.tba_nombre_completo, 40);
+        o_mensaje3 := ''; o_mensaje4 := ''; o_mensaje5 := ''; o_mensaje6 := '';
+        return_status := 0;
+        return;
     end if;
     o_mensaje1 := 'PRESTAMO: ' || p.pba_prestamo;
     o_mensaje2 := left(p.pba_nombre, 40);
