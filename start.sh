@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts Program: installs what is missing, builds, starts the stand-ins (PostgreSQL with the
 # bank's databases from stubs/db, the TDS stand-in on 127.0.0.1:14330, the counterparties that
-# answer the message queues) and then the host (a
+# answer the message queues, the card authorizer on 127.0.0.1:9101) and then the host (a
 # patched xsp4 on 127.0.0.1:8080 serving / = part 006), with the counterparties' services on
 # 127.0.0.1:8090. Stop it with ./stop.sh.
 set -eu
@@ -39,9 +39,12 @@ for i in $(seq 1 30); do (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null && break
 [ -x run/xsp4/xsp4 ] || stubs/xsp4/build-xsp4.sh "$root/run/xsp4"
 
 # The counterparties that answer the bank's message queues (schema mq).
-MQ_POSTGRES="Host=127.0.0.1;Port=5432;Username=program;Password=program;Database=program" \
-    nohup dotnet stubs/MqCounterparties/bin/Debug/MqCounterparties.dll > run/logs/mq.log 2>&1 &
+nohup dotnet stubs/MqCounterparties/bin/Debug/MqCounterparties.dll > run/logs/mq.log 2>&1 &
 echo $! > run/pids/mq
+
+# The card authorizer that wsVISA reaches over a socket, on 127.0.0.1:9101.
+nohup dotnet stubs/CardAuthorizer/bin/Debug/CardAuthorizer.dll 9101 > run/logs/authorizer.log 2>&1 &
+echo $! > run/pids/authorizer
 
 # The bank's outbound web proxy, on 127.0.0.1:3128.
 nohup dotnet stubs/HttpProxy/bin/Debug/HttpProxy.dll 3128 > run/logs/proxy.log 2>&1 &

@@ -4,12 +4,11 @@
 ' queue, reads it at the positions the program builds it, does the counterparty's work on the data
 ' it keeps (schemas eegsa_mq, telefonica_mq and claro_mq, stubs/db/mq_counterparties.sql) and puts
 ' its reply under the same (servicio, id).
-' Usage: MqCounterparties; the PostgreSQL connection string comes from MQ_POSTGRES.
+' Usage: MqCounterparties (its data: see stubs/Db.vb).
 Imports System.Threading
 
 Module Program
     Sub Main()
-        Db.Connection = If(Environment.GetEnvironmentVariable("MQ_POSTGRES"), "Host=127.0.0.1;Port=5432;Username=program;Password=program;Database=program")
         Console.WriteLine("MqCounterparties answering the queues of schema mq")
         Dim last As Integer = 0
         Do
@@ -36,42 +35,6 @@ Module Program
         End Select
         Return Nothing
     End Function
-End Module
-
-Public Module Db
-    Public Connection As String
-
-    ' The rows of a query, each as name -> value; @p0, @p1, ... are args in order.
-    Public Function Rows(ByVal sql As String, ByVal ParamArray args() As Object) As List(Of Dictionary(Of String, Object))
-        Dim result As New List(Of Dictionary(Of String, Object))
-        Using cn As New NpgsqlConnection(Connection)
-            cn.Open()
-            Using cmd As New NpgsqlCommand(sql, cn)
-                For i As Integer = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, If(args(i), DBNull.Value))
-                Next
-                Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-                    While reader.Read()
-                        Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-                        For i As Integer = 0 To reader.FieldCount - 1
-                            values(reader.GetName(i)) = If(reader.IsDBNull(i), Nothing, If(reader.GetFieldType(i) Is GetType(DateOnly), reader.GetFieldValue(Of Date)(i), reader.GetValue(i)))
-                        Next
-                        result.Add(values)
-                    End While
-                End Using
-            End Using
-        End Using
-        Return result
-    End Function
-
-    ' The first row, or Nothing.
-    Public Function Row(ByVal sql As String, ByVal ParamArray args() As Object) As Dictionary(Of String, Object)
-        Return Rows(sql, args).FirstOrDefault()
-    End Function
-
-    Public Sub Execute(ByVal sql As String, ByVal ParamArray args() As Object)
-        Rows(sql, args)
-    End Sub
 End Module
 
 ' Fixed-width fields as the messages carry them.

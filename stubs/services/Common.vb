@@ -1,35 +1,8 @@
 ' Stand-ins for the counterparties' web services (ESB, insurers, telephone companies, billers,
 ' remittance companies), which can't be had here. Each .asmx answers with the wire names its
 ' proxy in part 006 uses, and does the counterparty's work from its input and the data it keeps
-' in its own PostgreSQL schema (stubs/db/services.sql). This file holds what they share.
-Imports System.Configuration
+' in its own PostgreSQL schema (stubs/db/services.sql). This file holds what they share (and stubs/Db.vb).
 
-Public Module Db
-    ' The first row of a query on the service's schema, as name -> value; Nothing when there is none.
-    ' @p0, @p1, ... are args in order.
-    Public Function Row(ByVal sql As String, ByVal ParamArray args() As Object) As Dictionary(Of String, Object)
-        Using cn As New NpgsqlConnection(ConfigurationManager.AppSettings("Postgres"))
-            cn.Open()
-            Using cmd As New NpgsqlCommand(sql, cn)
-                For i As Integer = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, If(args(i), DBNull.Value))
-                Next
-                Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-                    If Not reader.Read() Then Return Nothing
-                    Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-                    For i As Integer = 0 To reader.FieldCount - 1
-                        values(reader.GetName(i)) = If(reader.IsDBNull(i), Nothing, reader.GetValue(i))
-                    Next
-                    Return values
-                End Using
-            End Using
-        End Using
-    End Function
-
-    Public Sub Execute(ByVal sql As String, ByVal ParamArray args() As Object)
-        Row(sql, args)
-    End Sub
-End Module
 
 ' A jTeller document as the counterparties answer it: the request with its nodes filled.
 Public Class JTeller

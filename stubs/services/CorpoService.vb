@@ -19,21 +19,13 @@ Public Class CorpoService
             j.SetField("MENSAJE1", "CUENTA " & account & " NO EXISTE")
         ElseIf Consults.Contains(code) Then
             Dim postings As XmlNode = j.Root.AppendChild(j.Document.CreateElement("POSTEOS"))
-            Using cn As New NpgsqlConnection(Configuration.ConfigurationManager.AppSettings("Postgres"))
-                cn.Open()
-                Using cmd As New NpgsqlCommand("select mnemonico, to_char(fecha, 'DD/MM/YYYY'), monto, saldo, tipo from dramevan.movimiento where numero = @p0 order by id", cn)
-                    cmd.Parameters.AddWithValue("p0", account)
-                    Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-                        While reader.Read()
-                            Dim posting As XmlNode = postings.AppendChild(j.Document.CreateElement("POSTEO"))
-                            Dim names As String() = {"NMEMONICO", "FECHA", "MONTO", "SALDO", "TIPO"}
-                            For i As Integer = 0 To names.Length - 1
-                                posting.AppendChild(j.Document.CreateElement(names(i))).InnerText = Convert.ToString(reader.GetValue(i), Globalization.CultureInfo.InvariantCulture)
-                            Next
-                        End While
-                    End Using
-                End Using
-            End Using
+            For Each movement In Db.Rows("select mnemonico as ""NMEMONICO"", to_char(fecha, 'DD/MM/YYYY') as ""FECHA"", monto as ""MONTO"", saldo as ""SALDO"", tipo as ""TIPO"" " &
+                                         "from dramevan.movimiento where numero = @p0 order by id", account)
+                Dim posting As XmlNode = postings.AppendChild(j.Document.CreateElement("POSTEO"))
+                For Each field In movement
+                    posting.AppendChild(j.Document.CreateElement(field.Key)).InnerText = Convert.ToString(field.Value, Globalization.CultureInfo.InvariantCulture)
+                Next
+            Next
             j.SetField("SECUENCIA", Db.Row("select nextval('dramevan.operacion_id_seq') as id")("id"))
             j.SetField("MENSAJE1", CStr(row("nombre")) & " SALDO: " & CDec(row("saldo")).ToString("0.00", Globalization.CultureInfo.InvariantCulture))
         Else
