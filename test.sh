@@ -9,6 +9,7 @@ out=$(mktemp)
 dotnet test --no-build Program.slnx 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}
 ./stop.sh
-sed -nE 's/.*Failed: +([0-9]+), Passed: +([0-9]+), Skipped: +([0-9]+).*/\2 passed, \1 failed, \3 skipped/p' "$out"
+sed -nE 's/.*Failed: +([0-9]+), Passed: +([0-9]+), Skipped: +([0-9]+).*/\1 \2 \3/p' "$out" |
+    awk '{ f += $1; p += $2; s += $3 } END { print p " passed, " f " failed, " s " skipped" }'
 rm -f "$out"
 exit $rc

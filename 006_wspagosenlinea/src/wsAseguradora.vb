@@ -315,7 +315,7 @@ Public Class wsAseguradora
             Dim readStream As System.IO.StreamReader
             Dim dataStream As System.IO.Stream
 
-            req = System.Net.HttpWebRequest.Create("http://172.16.20.208:8080/segurosdaldevio/Consulta.jsp")
+            req = System.Net.HttpWebRequest.Create(System.Configuration.ConfigurationSettings.AppSettings.Get("HttpWebRequestASEReclamo"))
             req.Method = "POST"
             req.ContentType = "application/x-www-form-urlencoded"
             ' ContentLength must equal the number of bytes written next.
@@ -379,7 +379,7 @@ Public Class wsAseguradora
             Dim readStream As System.IO.StreamReader
             Dim dataStream As System.IO.Stream
 
-            req = System.Net.HttpWebRequest.Create("http://172.16.20.208:8080/segurosdaldevio/Consulta.jsp")
+            req = System.Net.HttpWebRequest.Create(System.Configuration.ConfigurationSettings.AppSettings.Get("HttpWebRequestASEReclamo"))
             req.Method = "POST"
             req.ContentType = "application/x-www-form-urlencoded"
             req.ContentLength = data.Length()
@@ -439,7 +439,7 @@ Public Class wsAseguradora
 
             data = myencoder.GetBytes(strParametros)
 
-            req = System.Net.HttpWebRequest.Create("http://172.16.20.208:8080/segurosdaldevio/Consulta.jsp")
+            req = System.Net.HttpWebRequest.Create(System.Configuration.ConfigurationSettings.AppSettings.Get("HttpWebRequestASEReclamo"))
             req.Method = "POST"
             req.ContentType = "application/x-www-form-urlencoded"
             req.ContentLength = data.Length()
@@ -497,7 +497,7 @@ Public Class wsAseguradora
             Dim readStream As System.IO.StreamReader
             Dim dataStream As System.IO.Stream
 
-            req = System.Net.HttpWebRequest.Create("http://172.16.20.208:8080/segurosdaldevio/Consulta.jsp")
+            req = System.Net.HttpWebRequest.Create(System.Configuration.ConfigurationSettings.AppSettings.Get("HttpWebRequestASEReclamo"))
             req.Method = "POST"
             req.ContentType = "application/x-www-form-urlencoded"
             req.ContentLength = data.Length()

@@ -110,9 +110,17 @@ Namespace Oracle.DataAccess.Client
     Public Class OracleParameter
         Friend ReadOnly Inner As SqlParameter
 
+        Private ReadOnly _type As OracleDbType
+
         Public Sub New(ByVal parameterName As String, ByVal type As OracleDbType, ByVal direction As ParameterDirection)
             Inner = New SqlParameter(parameterName, CType(type, SqlDbType))
             Inner.Direction = direction
+            _type = type
+            ' An Oracle NUMBER keeps its decimals.
+            If type = OracleDbType.Decimal Then
+                Inner.Precision = 28
+                Inner.Scale = 8
+            End If
         End Sub
 
         Public Sub New(ByVal parameterName As String, ByVal type As OracleDbType, ByVal size As Integer, ByVal value As Object, ByVal direction As ParameterDirection)
@@ -130,9 +138,17 @@ Namespace Oracle.DataAccess.Client
             End Set
         End Property
 
+        ' What the procedure gave back comes as the Oracle type of the parameter (OracleString,
+        ' OracleDecimal, OracleDate), as Oracle's provider gives it.
         Public Property Value() As Object
             Get
-                Return Inner.Value
+                If Inner.Direction = ParameterDirection.Input Then Return Inner.Value
+                Dim v As Object = If(TypeOf Inner.Value Is DBNull, Nothing, Inner.Value)
+                Select Case _type
+                    Case OracleDbType.Varchar2, OracleDbType.NVarchar2 : Return New Types.OracleString(CStr(v))
+                    Case OracleDbType.Date : Return New Types.OracleDate(If(v Is Nothing, CType(Nothing, Date?), CDate(v)))
+                    Case Else : Return New Types.OracleDecimal(If(v Is Nothing, CType(Nothing, Decimal?), CDec(v)))
+                End Select
             End Get
             Set(ByVal value As Object)
                 Inner.Value = value
@@ -159,6 +175,90 @@ Namespace Oracle.DataAccess.Client
                 Return _items(_inner.IndexOf(parameterName))
             End Get
         End Property
+    End Class
+
+End Namespace
+
+' The Oracle types of the values procedures give back: Value is the .NET value (an error when null).
+Namespace Oracle.DataAccess.Types
+
+    Public Structure OracleString
+        Private ReadOnly _value As String
+
+        Public Sub New(ByVal value As String)
+            _value = value
+        End Sub
+
+        Public ReadOnly Property IsNull() As Boolean
+            Get
+                Return _value Is Nothing
+            End Get
+        End Property
+
+        Public ReadOnly Property Value() As String
+            Get
+                If _value Is Nothing Then Throw New InvalidOperationException("OracleString is null")
+                Return _value
+            End Get
+        End Property
+
+        Public Overrides Function ToString() As String
+            Return If(_value, "null")
+        End Function
+    End Structure
+
+    ' A value that may be null.
+    Public MustInherit Class OracleValue(Of T As Structure)
+        Protected ReadOnly _value As T?
+
+        Protected Sub New(ByVal value As T?)
+            _value = value
+        End Sub
+
+        Public ReadOnly Property IsNull() As Boolean
+            Get
+                Return Not _value.HasValue
+            End Get
+        End Property
+
+        Public ReadOnly Property Value() As T
+            Get
+                If Not _value.HasValue Then Throw New InvalidOperationException(Me.GetType().Name & " is null")
+                Return _value.Value
+            End Get
+        End Property
+    End Class
+
+    Public Class OracleDecimal
+        Inherits OracleValue(Of Decimal)
+
+        Public Sub New(ByVal value As Decimal?)
+            MyBase.New(value)
+        End Sub
+
+        Public Shared Operator =(ByVal a As OracleDecimal, ByVal b As Decimal) As Boolean
+            Return a._value.HasValue AndAlso a._value.Value = b
+        End Operator
+
+        Public Shared Operator <>(ByVal a As OracleDecimal, ByVal b As Decimal) As Boolean
+            Return Not a = b
+        End Operator
+
+        Public Overrides Function ToString() As String
+            Return If(_value.HasValue, _value.Value.ToString("0.############################", Globalization.CultureInfo.InvariantCulture), "null")
+        End Function
+    End Class
+
+    Public Class OracleDate
+        Inherits OracleValue(Of Date)
+
+        Public Sub New(ByVal value As Date?)
+            MyBase.New(value)
+        End Sub
+
+        Public Overrides Function ToString() As String
+            Return If(_value.HasValue, _value.Value.ToString(), "null")
+        End Function
     End Class
 
 End Namespace

@@ -163,3 +163,18 @@ create sequence declaraguate.marca;
 insert into declaraguate.formulario values
     ('1420503987', '0', 1275.50, 1, '20271231', 0, null),
     ('1420504112', 'C-77120', 640.00, 2, '20271231', 1, null);
+
+-- The insurer's phone policies (what each covers) and the claims on them.
+drop schema if exists seguro_celular cascade;
+create schema seguro_celular;
+create table seguro_celular.poliza (
+    celular varchar(8) primary key, nombre varchar(40) not null, apellido varchar(40) not null, fecha_nac date not null, sexo char(1) not null,
+    estado varchar(10) not null, consentimiento char(1) not null, cobertura numeric(12,2) not null
+);
+create table seguro_celular.reclamo (
+    siniestro serial primary key, celular varchar(8) not null, diagnostico varchar(100), nit varchar(20), serie varchar(10), factura varchar(20),
+    monto_factura numeric(12,2), iva_cubierto boolean not null, total numeric(12,2) not null, agencia varchar(6), cajero varchar(10),
+    finiquitado boolean not null default false, fecha timestamp not null default localtimestamp
+);
+alter sequence seguro_celular.reclamo_siniestro_seq restart 1001;
+insert into seguro_celular.poliza values ('55551234', 'JUAN CARLOS', 'PEREZ LOPEZ', '1985-07-20', 'M', 'ACTIVA', 'S', 1500.00);
