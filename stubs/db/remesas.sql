@@ -8,16 +8,22 @@ set search_path to remesas;
 create table rm_branch (branchno integer primary key, shortname varchar(30) not null, delagro smallint not null default 0);
 create table rm_customers (
     custid integer primary key, aliascustid varchar(20), firstname varchar(40) not null, lastname varchar(40) not null,
-    homeph bigint, address varchar(120)
+    homeph bigint, address varchar(120), middlename varchar(40), userid smallint
 );
 create table rm_beneficiaries (
     benefid integer primary key, aliasbenefid varchar(20), nombres varchar(40) not null, apellidos varchar(40) not null,
-    direccion varchar(120), municipio varchar(40), departamento varchar(40), telcasa bigint, birthday timestamp
+    direccion varchar(120), municipio varchar(40), departamento varchar(40), telcasa bigint, birthday timestamp,
+    ciudad varchar(40), pais varchar(40), userid smallint
 );
+-- remitid is text: wsRm compares it with the same untyped parameter as remitidext (REMITIDEXT = @s OR REMITID = @s).
+-- Added columns must not be named like the unqualified columns of wsSegurosRem's join (municipio, departamento, address, homeph).
 create table rm_remitances (
-    remitid integer primary key, remitidext varchar(20), branchno integer not null references rm_branch, custid integer not null references rm_customers,
+    remitid varchar(20) primary key, remitidext varchar(20), branchno integer not null references rm_branch, custid integer not null references rm_customers,
     benefid integer not null references rm_beneficiaries, status char(1) not null, paidto varchar(80), paidid varchar(30),
-    amount numeric(12,2), createdt timestamp not null default localtimestamp
+    amount numeric(12,2), createdt timestamp not null default localtimestamp,
+    destcurrid smallint not null default 2, rateexchange numeric(19,4) not null default 0, paidamount numeric(19,4), message varchar(240),
+    userid smallint, drawerno smallint, origcurrid smallint, boleta varchar(30), municipalidad varchar(50), sexo smallint,
+    cliente_unico varchar(12), parentesco varchar(30), fecha_nac timestamp, paid_userid smallint, paid_branchno integer, paid_dt timestamp
 );
 -- The bank's employees who sell the insurance.
 create table rm_empleado (codigo varchar(10) primary key, nombre varchar(80) not null);
@@ -159,3 +165,106 @@ insert into rm_remitances (remitid, remitidext, branchno, custid, benefid, statu
     (7001, '7001', 5, 1, 1, 'R', 'PEDRO ALVARADO', '1987654320901', 2500.00),
     (7002, '7002', 13, 1, 2, 'R', 'ANA LUCIA ALVARADO', '2011122230101', 800.00);
 insert into rm_empleado values ('E100', 'JUAN CARLOS PEÑA GÓMEZ'), ('E200', 'LUISA FERNANDA MORALES');
+
+-- ---- W10/W11 (wsRm): remittance payout and the single-customer register
+create sequence rm_remitid_seq start 9001;
+create sequence rm_custid_seq start 100;
+create sequence rm_benefid_seq start 100;
+
+create table rm_cause (cause integer not null, currency smallint not null, description varchar(60) not null, primary key (cause, currency));
+create table rm_branch_cause (branchno integer not null references rm_branch, cause integer not null, primary key (branchno, cause));
+create table rm_municipios (id_municipio varchar(4) primary key, id_departamento varchar(3) not null, nombre varchar(50) not null);
+create table rm_sorteo (remesa varchar(20) not null, no_inicial integer not null, no_final integer not null, estado char(1) not null);
+create table rm_ins_cert_pmt (remitid varchar(20) not null, planid integer, pmtid integer, valor numeric(12,2));
+
+-- Pay (t_corr N) or reverse (S) a remittance found by REMITIDEXT (what QN12 carries after the consult) or REMITID.
+create function sp_update_rm_remitances(
+    i_remitid varchar, i_userid varchar default null, i_branchno varchar default null, i_boleta varchar default null,
+    i_benefnombre varchar default null, i_identificacion varchar default null, i_municipalidad varchar default null,
+    i_sexo varchar default null, i_cliente_unico varchar default null, i_parentesco varchar default null,
+    i_fecha_nac varchar default null, i_valor numeric default null, t_corr varchar default 'N', i_moneda varchar default null,
+    out return_status integer)
+language plpgsql as $$
+declare
+    r rm_remitances%rowtype;
+begin
+    select * into r from rm_remitances where remitidext = trim(i_remitid) or remitid = trim(i_remitid) limit 1;
+    if not found then return_status := 208052; return; end if;
+    if t_corr = 'S' then
+        if r.status <> 'R' then return_status := 208061; return; end if;
+        if exists (select 1 from rm_ins_cert_pmt where remitid = r.remitid) then return_status := 208062; return; end if;
+        update rm_remitances set status = 'A', paidto = null, paidid = null, boleta = null, paid_dt = null where remitid = r.remitid;
+    else
+        if r.status <> 'A' then return_status := 208051; return; end if;
+        if coalesce(nullif(trim(i_moneda), ''), '0')::integer <> r.destcurrid then return_status := 208060; return; end if;
+        if i_valor is distinct from r.paidamount then return_status := 208053; return; end if;
+        update rm_remitances set status = 'R', paidto = i_benefnombre, paidid = i_identificacion, boleta = i_boleta,
+            municipalidad = i_municipalidad, sexo = nullif(trim(i_sexo), '')::smallint, cliente_unico = trim(i_cliente_unico),
+            parentesco = i_parentesco, fecha_nac = to_timestamp(nullif(i_fecha_nac, '00/00/0000'), 'MM/DD/YYYY'),
+            paid_userid = nullif(trim(i_userid), '')::smallint, paid_branchno = nullif(trim(i_branchno), '')::integer, paid_dt = localtimestamp
+        where remitid = r.remitid;
+    end if;
+    return_status := 0;
+end $$;
+
+-- wsRm keeps the RETURN value of these two as the new CUSTID / BENEFID (wsRm.vb:1459, 1482), so they return the id.
+create function sp_rm_customers(
+    i_custid integer default null, i_branchno integer default null, i_firstname varchar default '', i_middlename varchar default '',
+    i_lastname varchar default '', i_homephone varchar default '', i_workphone varchar default '', i_address varchar default '',
+    i_city varchar default '', i_state varchar default '', i_zip varchar default '', i_userid integer default null,
+    i_id varchar default '', i_idtype integer default 0, i_lastbenef integer default 0, i_aliascustid varchar default null,
+    i_email varchar default '', i_opcion varchar default 'I', i_modo integer default 0, i_gender varchar default '',
+    i_birthday timestamp default null, out return_status integer)
+language plpgsql as $$
+begin
+    -- i_custid arrives as 11 (the DbType enum) when i_opcion is I; it is ignored then.
+    return_status := nextval('rm_custid_seq');
+    insert into rm_customers (custid, aliascustid, firstname, middlename, lastname, homeph, address, userid)
+    values (return_status, nullif(trim(i_aliascustid), ''), coalesce(i_firstname, ''), i_middlename, coalesce(i_lastname, ''),
+            nullif(regexp_replace(coalesce(i_homephone, ''), '[^0-9]', '', 'g'), '')::bigint, nullif(trim(i_address), ''), i_userid);
+end $$;
+
+create function sp_rm_beneficiaries(
+    i_benefid integer default null, i_branchno integer default null, i_nombres varchar default '', i_apellidos varchar default '',
+    i_direccion varchar default '', i_telcasa varchar default '', i_teloficina varchar default '', i_ciudad varchar default '',
+    i_municipio varchar default '', i_departamento varchar default '', i_pais varchar default '', i_id_pais integer default 0,
+    i_zona integer default 0, i_codigopostal varchar default '', i_clientebanker integer default 0, i_aliasbenefid varchar default null,
+    i_userid integer default null, i_opcion varchar default 'I', i_modo integer default 0, out return_status integer)
+language plpgsql as $$
+begin
+    return_status := nextval('rm_benefid_seq');
+    insert into rm_beneficiaries (benefid, aliasbenefid, nombres, apellidos, direccion, municipio, departamento, telcasa, ciudad, pais, userid)
+    values (return_status, nullif(trim(i_aliasbenefid), ''), coalesce(i_nombres, ''), coalesce(i_apellidos, ''), i_direccion, i_municipio,
+            i_departamento, nullif(regexp_replace(coalesce(i_telcasa, ''), '[^0-9]', '', 'g'), '')::bigint, i_ciudad, i_pais, i_userid);
+end $$;
+
+create function sp_insert_rm_remitances(
+    i_custid integer, i_benefid integer, i_userid integer default null, i_branchno integer default null, i_drawerno integer default null,
+    i_origcurrid integer default null, i_destcurrid integer default 2, i_amount numeric default 0, i_chargeamt numeric default 0,
+    i_totalamount numeric default 0, i_rateexchange numeric default 0, i_paidamount numeric default 0, i_charge varchar default null,
+    i_transferacctno varchar default null, i_transferaccttype varchar default null, i_ratetype varchar default null,
+    i_remitidext varchar default null, i_message varchar default null, i_originfilename varchar default null,
+    i_cash_received numeric default 0, i_change numeric default 0, i_country integer default 0, i_agent integer default 0,
+    i_officerid integer default 0, i_check_received numeric default 0, i_remitidext2 varchar default null,
+    out o_remitid varchar, out return_status integer)
+language plpgsql as $$
+begin
+    o_remitid := nextval('rm_remitid_seq')::varchar;
+    insert into rm_remitances (remitid, remitidext, branchno, custid, benefid, status, amount, destcurrid, rateexchange, paidamount,
+        message, userid, drawerno, origcurrid)
+    values (o_remitid, trim(i_remitidext), i_branchno, i_custid, i_benefid, 'A', i_amount, i_destcurrid, i_rateexchange, i_paidamount,
+        nullif(trim(i_message), ''), i_userid, i_drawerno, i_origcurrid);
+    return_status := 0;
+end $$;
+
+insert into rm_branch values (1, 'Central', 0), (1301, 'Red de remesas', 0);
+insert into rm_cause values (1, 2, 'ESTADOS UNIDOS'), (2, 1, 'ESTADOS UNIDOS DLS');
+insert into rm_branch_cause values (1, 1), (1, 2), (5, 1), (13, 1), (1301, 1), (1301, 2);
+insert into rm_municipios values ('0101', 'A01', 'GUATEMALA'), ('0108', 'A01', 'MIXCO'), ('0901', 'I09', 'QUETZALTENANGO'), ('1201', 'L12', 'SAN MARCOS');
+insert into rm_customers (custid, aliascustid, firstname, lastname) values (2, 'C0002', 'JOSE', 'PEREZ');
+insert into rm_beneficiaries (benefid, aliasbenefid, nombres, apellidos) values (3, 'B0003', 'MARIA JOSE', 'LOPEZ');
+insert into rm_remitances (remitid, remitidext, branchno, custid, benefid, status, amount, destcurrid, rateexchange, paidamount, message) values
+    ('8001', '1000000001', 1, 2, 3, 'A', 100.00, 2, 7.7500, 775.00, 'FELIZ CUMPLEANOS MAMA, CON CARINO DE TU HIJO'),
+    ('8002', '1000000002', 1, 2, 3, 'A', 150.00, 1, 0, 150.00, 'PARA LOS GASTOS'),
+    ('8003', '1000000003', 1, 2, 3, 'R', 50.00, 2, 7.7500, 387.50, null),
+    ('8004', '5000000099', 1301, 2, 3, 'R', 0, 2, 0, 500.00, null);

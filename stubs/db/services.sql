@@ -178,3 +178,20 @@ create table seguro_celular.reclamo (
 );
 alter sequence seguro_celular.reclamo_siniestro_seq restart 1001;
 insert into seguro_celular.poliza values ('55551234', 'JUAN CARLOS', 'PEREZ LOPEZ', '1985-07-20', 'M', 'ACTIVA', 'S', 1500.00);
+
+-- The remittance network: the machines of the banks that pay its remittances (their password, and
+-- whether they must change it), and its remittances (D to pay, P paid) by identifier.
+drop schema if exists remesas_red cascade;
+create schema remesas_red;
+create table remesas_red.maquina (machine_id varchar(20) primary key, password varchar(20) not null, cambiar boolean not null default false);
+create table remesas_red.remesa (
+    tx_identifier varchar(20) primary key, sender_name varchar(60) not null, beneficiary_name varchar(60) not null, address varchar(80), phone varchar(20),
+    city varchar(40), municipio varchar(40), state varchar(40), country varchar(40), amount numeric(12,2) not null, currency varchar(3) not null,
+    status char(1) not null default 'D', receipt varchar(20), reference varchar(20), beneficiary_id varchar(30), paid timestamp
+);
+create sequence remesas_red.recibo start 880001;
+insert into remesas_red.maquina values ('CAJA0001', 'Pa55word1', false), ('CAJA0009', 'Cl4veCaja09', true);
+insert into remesas_red.remesa (tx_identifier, sender_name, beneficiary_name, address, phone, city, municipio, state, country, amount, currency) values
+    ('5000000001', 'ROBERTO CARLOS MENDEZ', 'CARLOS ENRIQUE LOPEZ GARCIA', '5 AVENIDA 10-20 ZONA 1', '55501234', 'GUATEMALA', 'GUATEMALA', 'GUATEMALA', 'GUATEMALA', 900.00, 'GTQ'),
+    ('5000000002', 'ANA MARIA RUIZ', 'LUIS FERNANDO SOTO', '3 CALLE 4-5 ZONA 2', '55507777', 'MIXCO', 'MIXCO', 'GUATEMALA', 'GUATEMALA', 250.00, 'DLS'),
+    ('5000000003', 'PEDRO PABLO ORTIZ', 'JUANA MARIA ORTIZ', 'ALDEA EL ROSARIO', '55509999', 'SAN MARCOS', 'SAN MARCOS', 'SAN MARCOS', 'GUATEMALA', 400.00, 'GTQ');
