@@ -2,8 +2,9 @@
 # Starts Program: installs what is missing, builds, starts the stand-ins (PostgreSQL with the
 # bank's databases from stubs/db, the TDS stand-in on 127.0.0.1:14330, the counterparties that
 # answer the message queues, the card authorizer on 127.0.0.1:9101) and then the host (a
-# patched xsp4 on 127.0.0.1:8080 serving / = part 006), with the counterparties' services on
-# 127.0.0.1:8090. Stop it with ./stop.sh.
+# patched xsp4 on 127.0.0.1:8080 serving / = part 006, /DepCtaRM = part 007), with the
+# counterparties' services on 127.0.0.1:8090, the mail server on 127.0.0.1:2525, the directory
+# (slapd) on 127.0.0.1:3890 and a display (Xvfb :99). Stop it with ./stop.sh.
 set -eu
 cd "$(dirname "$0")"
 root=$PWD
@@ -13,6 +14,12 @@ command -v mono >/dev/null || need="$need mono-complete"
 [ -e /usr/lib/mono/4.5/xsp4.exe ] || need="$need mono-xsp4"
 [ -e /usr/lib/mono/gac/Mono.Cecil/0.11.0.0__0738eb9f132ed756/Mono.Cecil.dll ] || need="$need libmono-cecil-private-cil"
 command -v pg_ctlcluster >/dev/null || need="$need postgresql"
+command -v Xvfb >/dev/null || need="$need xvfb"
+if ! [ -x /usr/sbin/slapd ]; then
+    echo "slapd slapd/no_configuration boolean true" | debconf-set-selections
+    need="$need slapd"
+fi
+dpkg -s libsasl2-modules >/dev/null 2>&1 || need="$need libsasl2-modules"
 if [ -n "$need" ]; then
     apt-get update -qq && apt-get install -y -qq $need >/dev/null
 fi
@@ -50,9 +57,28 @@ echo $! > run/pids/authorizer
 nohup dotnet stubs/HttpProxy/bin/Debug/HttpProxy.dll 3128 > run/logs/proxy.log 2>&1 &
 echo $! > run/pids/proxy
 
+# The bank's mail server, on 127.0.0.1:2525; each message it takes is kept in run/mail.
+nohup dotnet stubs/SmtpServer/bin/Debug/SmtpServer.dll 2525 "$root/run/mail" > run/logs/smtp.log 2>&1 &
+echo $! > run/pids/smtp
+
+# The LDAP stand-in: slapd on 127.0.0.1:3890, its database made anew from stubs/ldap/seed.ldif
+# under run/ldap, and the bind-name front on 127.0.0.1:3891 that clsLDAP reaches.
+rm -rf run/ldap && mkdir -p run/ldap/db
+sed "s|@RUN@|$root/run/ldap|g" stubs/ldap/slapd.conf > run/ldap/slapd.conf
+/usr/sbin/slapadd -q -f run/ldap/slapd.conf -l stubs/ldap/seed.ldif
+nohup /usr/sbin/slapd -f run/ldap/slapd.conf -h ldap://127.0.0.1:3890/ -d stats > run/logs/ldap.log 2>&1 &
+echo $! > run/pids/ldap
+nohup dotnet stubs/ldap/LdapFront/bin/Debug/LdapFront.dll 3891 3890 > run/logs/ldapfront.log 2>&1 &
+echo $! > run/pids/ldapfront
+
+# A display for part 004, whose connections set the mouse cursor (System.Windows.Forms).
+nohup Xvfb :99 -nolisten tcp > run/logs/xvfb.log 2>&1 &
+echo $! > run/pids/xvfb
+export DISPLAY=:99
+
 # The ASP.NET application domain loads the patched xsp4 from the site's own bin/.
-sites="/:$root/006_wspagosenlinea/src"
-for site in 006_wspagosenlinea/src stubs/services; do
+sites="/:$root/006_wspagosenlinea/src,/DepCtaRM:$root/007_wsTALLETRADepCtaRM/src"
+for site in 006_wspagosenlinea/src 007_wsTALLETRADepCtaRM/src stubs/services; do
     cp run/xsp4/xsp4.exe run/xsp4/XspTlsStub.dll "$site/bin/"
 done
 

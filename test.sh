@@ -5,6 +5,7 @@
 set -u
 cd "$(dirname "$0")"
 ./start.sh || { ./stop.sh; exit 1; }
+export DISPLAY=:99
 out=$(mktemp)
 dotnet test --no-build Program.slnx 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}

@@ -43,7 +43,7 @@ Public Module Host
         Using client As New WebClient()
             client.Encoding = Text.Encoding.UTF8
             client.Headers("Content-Type") = "text/xml; charset=utf-8"
-            client.Headers("SOAPAction") = """" & ns & "/" & method & """"
+            client.Headers("SOAPAction") = """" & ns.TrimEnd("/"c) & "/" & method & """"
             Dim reply As New XmlDocument()
             reply.LoadXml(client.UploadString(Url & asmx, envelope))
             Dim result As XmlNodeList = reply.GetElementsByTagName(method & "Result")

@@ -156,6 +156,11 @@ Public Class clsConexionSQL
         End Try
     End Sub
 
+    Public Sub Open(ByVal databaseName As String)
+        Open()
+        ChangeDatabase(databaseName)
+    End Sub
+
     Public ReadOnly Property State() As System.Data.ConnectionState Implements System.Data.IDbConnection.State
         Get
             Try

@@ -323,7 +323,6 @@ Public Class clsFunciones_Procedimientos
             correo.IsBodyHtml = False
             correo.Body = iMensaje
 
-            client.Host = "smtp.remesas.example"
             client.Send(correo)
         Catch exx As Exception
             iMensaje &= vbCrLf & vbCrLf & "MAIL NO ENVIADO A LOS DESARROLLADORES"

@@ -343,29 +343,30 @@ Namespace Sybase.Data.AseClient
         End Property
     End Class
 
+    ' An ArrayList of the AseParameters, as the code reads it (CLS_DATOS_ASE casts it to one).
     Public Class AseParameterCollection
+        Inherits ArrayList
         Private ReadOnly _inner As SqlParameterCollection
-        Private ReadOnly _items As New List(Of AseParameter)
 
         Friend Sub New(ByVal inner As SqlParameterCollection)
             _inner = inner
         End Sub
 
-        Public Function Add(ByVal parameter As AseParameter) As AseParameter
+        Public Overloads Function Add(ByVal parameter As AseParameter) As AseParameter
             _inner.Add(parameter.Inner)
-            _items.Add(parameter)
+            MyBase.Add(parameter)
             Return parameter
         End Function
 
-        Public Function Add(ByVal parameterName As String, ByVal value As Object) As AseParameter
+        Public Overloads Function Add(ByVal parameterName As String, ByVal value As Object) As AseParameter
             Return Add(New AseParameter(parameterName, value))
         End Function
 
-        Public Function Add(ByVal parameterName As String, ByVal dbType As AseDbType) As AseParameter
+        Public Overloads Function Add(ByVal parameterName As String, ByVal dbType As AseDbType) As AseParameter
             Return Add(New AseParameter(parameterName, dbType))
         End Function
 
-        Public Function Add(ByVal parameterName As String, ByVal dbType As AseDbType, ByVal size As Integer) As AseParameter
+        Public Overloads Function Add(ByVal parameterName As String, ByVal dbType As AseDbType, ByVal size As Integer) As AseParameter
             Return Add(New AseParameter(parameterName, dbType, size))
         End Function
 
@@ -373,32 +374,26 @@ Namespace Sybase.Data.AseClient
             Return Add(New AseParameter(parameterName, value))
         End Function
 
-        Default Public ReadOnly Property Item(ByVal index As Integer) As AseParameter
+        Default Public Shadows ReadOnly Property Item(ByVal index As Integer) As AseParameter
             Get
-                Return _items(index)
+                Return CType(MyBase.Item(index), AseParameter)
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal parameterName As String) As AseParameter
+        Default Public Shadows ReadOnly Property Item(ByVal parameterName As String) As AseParameter
             Get
-                Return _items(_inner.IndexOf(parameterName))
+                Return CType(MyBase.Item(_inner.IndexOf(parameterName)), AseParameter)
             End Get
         End Property
 
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Sub RemoveAt(ByVal index As Integer)
+        Public Overrides Sub RemoveAt(ByVal index As Integer)
             _inner.RemoveAt(index)
-            _items.RemoveAt(index)
+            MyBase.RemoveAt(index)
         End Sub
 
-        Public Sub Clear()
+        Public Overrides Sub Clear()
             _inner.Clear()
-            _items.Clear()
+            MyBase.Clear()
         End Sub
     End Class
 
@@ -495,6 +490,16 @@ Namespace Sybase.Data.AseClient
             Try
                 Using adapter As New SqlDataAdapter(_selectCommand.Inner)
                     Return adapter.Fill(dataSet)
+                End Using
+            Catch ex As SqlException
+                Throw New AseException(ex)
+            End Try
+        End Function
+
+        Public Function Fill(ByVal dataSet As DataSet, ByVal startRecord As Integer, ByVal maxRecords As Integer, ByVal srcTable As String) As Integer
+            Try
+                Using adapter As New SqlDataAdapter(_selectCommand.Inner)
+                    Return adapter.Fill(dataSet, startRecord, maxRecords, srcTable)
                 End Using
             Catch ex As SqlException
                 Throw New AseException(ex)

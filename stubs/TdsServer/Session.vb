@@ -503,8 +503,14 @@ Friend Class Session
                     WriteResults(reader, w, TokenWriter.DoneMore, &HFF)
                 End Using
             Else
-                cmd.CommandText = "select * from " & target
+                ' The rows the function changes are its rows affected, as a server reports them: the
+                ' transaction's counts before and after the call, in one batch (one transaction).
+                Const Changed As String = "select coalesce(sum(n_tup_ins + n_tup_upd + n_tup_del), 0)::int from pg_stat_xact_user_tables"
+                cmd.CommandText = Changed & "; select * from " & target & "; " & Changed
                 Using reader As NpgsqlDataReader = cmd.ExecuteReader()
+                    reader.Read()
+                    Dim before As Integer = reader.GetInt32(0)
+                    reader.NextResult()
                     If reader.Read() Then
                         For c As Integer = 0 To reader.FieldCount - 1
                             Dim value As Object = If(reader.IsDBNull(c), Nothing, reader.GetValue(c))
@@ -515,6 +521,9 @@ Friend Class Session
                             End If
                         Next
                     End If
+                    reader.NextResult()
+                    reader.Read()
+                    w.Done(&HFF, TokenWriter.DoneMore Or TokenWriter.DoneCount, TokenWriter.CmdOther, reader.GetInt32(0) - before)
                 End Using
             End If
         End Using

@@ -242,3 +242,168 @@ create table bv_pagos_tarjeta_occidente (
     no_autorizacion varchar(20), mensaje_respuesta_pago varchar(1000), fecha_envio_reversa timestamp, mensaje_envio_reversa varchar(255),
     fecha_respuesta_reversa timestamp, mensaje_respuesta_reversa varchar(1000)
 );
+
+-- ---------------------------------------------------------------------------------------------
+-- Deposit of a US remittance into a local account (part 007, wsTALLETRADepCtaRM): the web
+-- service's log, the remitters' web users, the accounts it credits, the deposits, and the
+-- unique-code counters.
+-- ---------------------------------------------------------------------------------------------
+
+-- The web service's log: one row a request (xml_ent), with its reply (xml_sal) once stored.
+create table rm_bitacora_cws (
+    id serial primary key, metodo varchar(60), id_remesa varchar(40), xml_ent text, xml_sal text,
+    fecha_ent timestamp not null default localtimestamp, fecha_sal timestamp
+);
+
+-- i_op 'INS' (i_sub_op 'IC') logs a request and gives its id in o_id; 'MOD' (i_sub_op 'MA') stores
+-- the reply i_xml_sal on row i_id. Return status 1 when the op is unknown or row i_id does not exist.
+create function sp_rm_gestiona_cws(
+    i_op varchar default null, i_sub_op varchar default null, i_metodo_vhr varchar default null, i_xml_ent varchar default null,
+    i_id_remesa varchar default null, i_xml_sal varchar default null, i_id integer default null,
+    out o_id integer, out return_status integer)
+language plpgsql as $$
+begin
+    return_status := 0;
+    if upper(trim(i_op)) = 'INS' then
+        insert into cob_remesas.rm_bitacora_cws (metodo, id_remesa, xml_ent)
+        values (trim(i_metodo_vhr), trim(i_id_remesa), i_xml_ent)
+        returning id into o_id;
+    elsif upper(trim(i_op)) = 'MOD' then
+        update cob_remesas.rm_bitacora_cws set xml_sal = i_xml_sal, fecha_sal = localtimestamp where id = i_id;
+        if found then o_id := i_id; else return_status := 1; end if;
+    else
+        return_status := 1;
+    end if;
+end $$;
+
+-- The remitters' web users (estado A active, I inactive): remesador is the agent id of the request.
+create table rm_usuario_ws (
+    remesador integer not null, usuario varchar(30) not null, clave varchar(30) not null, nombre varchar(60) not null,
+    estado char(1) not null default 'A', primary key (remesador, usuario)
+);
+insert into rm_usuario_ws values
+    (101, 'remesadorus', 'Rm#2026us', 'REMESADORA MULTIMARCA USA', 'A'),
+    (101, 'remesadorbaja', 'Rm#2026bj', 'REMESADORA MULTIMARCA USA (BAJA)', 'I');
+
+-- The local accounts a remittance can be deposited into (estado A active, I inactive; moneda GTQ or
+-- USD). 3020011223 is the same savings account as in cob_ahorros.ah_cuenta.
+create table rm_cuenta_deposito (
+    cuenta varchar(20) primary key, cliente integer not null, nombre varchar(100) not null, identificacion varchar(20) not null,
+    tipo varchar(10) not null, moneda varchar(3) not null, estado char(1) not null, saldo numeric(14,2) not null default 0
+);
+insert into rm_cuenta_deposito values
+    ('3020011223', 70450, 'SOFIA ISABEL MORALES', '2456789010101', 'AHORRO', 'GTQ', 'A', 1200.00),
+    ('3020044556', 70461, 'MARVIN OTONIEL CHOC', '1987654320901', 'AHORRO', 'GTQ', 'A', 350.00),
+    ('1010077889', 70475, 'LUCIA FERNANDA GIRON', '3012456780108', 'MONETARIA', 'GTQ', 'A', 5000.00),
+    ('3020055667', 70482, 'JORGE LUIS CASTILLO', '2233445560101', 'AHORRO', 'GTQ', 'I', 0.00),
+    ('3040022334', 70490, 'ANA GABRIELA RUIZ', '2678901230101', 'AHORRO', 'USD', 'A', 800.00);
+
+-- Remittances deposited into accounts (estado P paid): one row a remittance id, whichever the account.
+create table rm_deposito_cuenta (
+    secuencia serial primary key, id_remesa varchar(40) not null unique, remesador integer, usuario varchar(30), canal varchar(30),
+    cajero varchar(30), filial varchar(30), agente integer, pais_origen varchar(3), cuenta varchar(20) not null, moneda varchar(3),
+    monto numeric(19,4) not null, doc_ident varchar(30), nombre_cliente varchar(100), tipo_cta varchar(20), monto_origen numeric(19,4),
+    tasa_cambio numeric(19,4), remitente varchar(100), ciudad_origen varchar(60), estado_origen varchar(60), moneda_origen varchar(3),
+    ciudad_destino varchar(60), estado_destino varchar(60), p_nombre_rem varchar(40), s_nombre_rem varchar(40), p_apellido_rem varchar(40),
+    s_apellido_rem varchar(40), apellido_casado varchar(40), secuencial varchar(20), estado char(1) not null default 'P',
+    fecha timestamp not null default localtimestamp
+);
+-- Paid earlier this month: USD 9,500.00 of BD_WU's monthly USD 10,000.00 on 3020044556.
+insert into rm_deposito_cuenta (id_remesa, remesador, usuario, canal, cajero, filial, agente, pais_origen, cuenta, moneda, monto,
+    doc_ident, nombre_cliente, tipo_cta, monto_origen, tasa_cambio, remitente, ciudad_origen, estado_origen, moneda_origen,
+    ciudad_destino, estado_destino, p_nombre_rem, s_nombre_rem, p_apellido_rem, s_apellido_rem, apellido_casado, secuencial)
+values ('US-2026-000090', 101, 'remesadorus', 'WEB', 'CAJ01', 'LA-01', 101, 'USA', '3020044556', 'GTQ', 73625.00,
+    '1987654320901', 'MARVIN OTONIEL CHOC', 'AHORRO', 9500.00, 7.7500, '', 'LOS ANGELES', 'CA', 'USD',
+    'COBAN', 'ALTA VERAPAZ', 'PEDRO', '', 'CHOC', 'CAAL', '', '00000');
+
+-- The remittance deposit's operations, each one result set:
+--   'A' user check (i_usuario, i_pass, i_remesador): remesador, usuario, nombre; a row when the active user
+--       of that remitter has that password.
+--   'B' account (i_cuenta): cuenta, nombre, Estado, moneda, tipo; no row when it does not exist.
+--   'F' account holder (i_cuenta, i_id_remesa): cliente, identificacion, nombre; the identification document
+--       of the account's holder, which the deposit stores and answers with.
+--   'C' pay: codigo, mensaje, referencia. codigo '0' deposited (referencia is the deposit's secuencia and the
+--       account is credited i_monto); '1' remittance already paid, '2' no account, '3' account inactive,
+--       '4' account in USD, '5' amount not above 0, '6' no remittance id.
+create function sp_rm_dep_cta(
+    i_operacion char(1) default null, i_usuario varchar default null, i_pass varchar default null, i_remesador integer default null,
+    i_cuenta varchar default null, i_id_remesa varchar default null, i_canal varchar default null, i_cajero varchar default null,
+    i_filial varchar default null, i_agente integer default null, i_pais_origen varchar default null, i_monto numeric default null,
+    i_doc_ident varchar default null, i_nombre_cliente varchar default null, i_tipo_cta varchar default null,
+    i_monto_origen numeric default null, i_tasa_cambio numeric default null, i_remitente varchar default null,
+    i_ciudad_origen varchar default null, i_estado_origen varchar default null, i_moneda_origen varchar default null,
+    i_ciudad_destino varchar default null, i_estado_destino varchar default null, i_p_nombre_rem varchar default null,
+    i_s_nombre_rem varchar default null, i_p_apellido_rem varchar default null, i_s_apellido_rem varchar default null,
+    i_apellido_casado varchar default null, i_secuencialO varchar default null)
+returns setof refcursor
+language plpgsql as $$
+declare
+    c refcursor;
+    a cob_remesas.rm_cuenta_deposito;
+    w_codigo varchar := '0';
+    w_mensaje varchar := 'TRANSACCION EXITOSA';
+    w_referencia integer;
+begin
+    if i_operacion = 'A' then
+        open c for select u.remesador, u.usuario, u.nombre from cob_remesas.rm_usuario_ws u
+                    where u.remesador = i_remesador and u.usuario = trim(i_usuario) and u.clave = i_pass and u.estado = 'A';
+    elsif i_operacion = 'B' then
+        open c for select d.cuenta, d.nombre, d.estado as "Estado", d.moneda, d.tipo from cob_remesas.rm_cuenta_deposito d
+                    where d.cuenta = trim(i_cuenta);
+    elsif i_operacion = 'F' then
+        open c for select d.cliente, d.identificacion, d.nombre from cob_remesas.rm_cuenta_deposito d
+                    where d.cuenta = trim(i_cuenta);
+    elsif i_operacion = 'C' then
+        select * into a from cob_remesas.rm_cuenta_deposito d where d.cuenta = trim(i_cuenta) for update;
+        if coalesce(trim(i_id_remesa), '') = '' then
+            w_codigo := '6'; w_mensaje := 'REMESA NO VALIDA';
+        elsif exists (select 1 from cob_remesas.rm_deposito_cuenta p where p.id_remesa = trim(i_id_remesa)) then
+            w_codigo := '1'; w_mensaje := 'REMESA YA FUE PAGADA';
+        elsif a.cuenta is null then
+            w_codigo := '2'; w_mensaje := 'CUENTA NO EXISTE';
+        elsif a.estado <> 'A' then
+            w_codigo := '3'; w_mensaje := 'CUENTA INACTIVA';
+        elsif a.moneda = 'USD' then
+            w_codigo := '4'; w_mensaje := 'MONEDA DE LA CUENTA NO PERMITIDA';
+        elsif coalesce(i_monto, 0) <= 0 then
+            w_codigo := '5'; w_mensaje := 'MONTO NO VALIDO';
+        else
+            begin
+                insert into cob_remesas.rm_deposito_cuenta (id_remesa, remesador, usuario, canal, cajero, filial, agente, pais_origen,
+                    cuenta, moneda, monto, doc_ident, nombre_cliente, tipo_cta, monto_origen, tasa_cambio, remitente, ciudad_origen,
+                    estado_origen, moneda_origen, ciudad_destino, estado_destino, p_nombre_rem, s_nombre_rem, p_apellido_rem,
+                    s_apellido_rem, apellido_casado, secuencial)
+                values (trim(i_id_remesa), i_remesador, i_usuario, i_canal, i_cajero, i_filial, i_agente, i_pais_origen,
+                    a.cuenta, a.moneda, i_monto, i_doc_ident, i_nombre_cliente, i_tipo_cta, i_monto_origen, i_tasa_cambio, i_remitente,
+                    i_ciudad_origen, i_estado_origen, i_moneda_origen, i_ciudad_destino, i_estado_destino, i_p_nombre_rem,
+                    i_s_nombre_rem, i_p_apellido_rem, i_s_apellido_rem, i_apellido_casado, i_secuencialO)
+                returning secuencia into w_referencia;
+                update cob_remesas.rm_cuenta_deposito set saldo = saldo + round(i_monto, 2) where cuenta = a.cuenta;
+            exception when unique_violation then
+                w_codigo := '1'; w_mensaje := 'REMESA YA FUE PAGADA'; w_referencia := null;
+            end;
+        end if;
+        open c for select w_codigo as codigo, w_mensaje as mensaje, w_referencia as referencia;
+    else
+        raise exception '[sp_rm_dep_cta]  OPERACION % NO VALIDA', i_operacion;
+    end if;
+    return next c;
+end $$;
+
+-- Unique codes: the next number of a service, as i_posiciones digits with leading zeros (more when it
+-- has outgrown them). A service not yet known starts at 1.
+create table rm_codigo_unico (servicio varchar(30) primary key, ultimo bigint not null);
+insert into rm_codigo_unico values ('REMESA', 0);
+create function sp_genera_codigo_unico(i_servicio varchar default 'REMESA', i_posiciones integer default 5)
+returns table (codigo varchar)
+language plpgsql as $$
+declare
+    w_ultimo bigint;
+begin
+    insert into cob_remesas.rm_codigo_unico as u values (trim(i_servicio), 1)
+    on conflict (servicio) do update set ultimo = u.ultimo + 1
+    returning u.ultimo into w_ultimo;
+    codigo := case when length(w_ultimo::text) >= coalesce(i_posiciones, 0) then w_ultimo::text
+                   else lpad(w_ultimo::text, i_posiciones, '0') end;
+    return next;
+end $$;

@@ -145,3 +145,27 @@ returns table (nombre varchar, dpi varchar, cedula varchar) language sql as $$
                             and (i_apellido1 is null or e.apellido1 = upper(i_apellido1)) and (i_apellido2 is null or e.apellido2 = upper(i_apellido2)))
      order by e.ente
 $$;
+
+-- The desktop environment's connection table (part 004): each tag's connection string, kept in
+-- Base64 as the program decodes it, by environment. A caller that names no environment gets
+-- every row. Every tag points at the TDS stand-in.
+create table cadenas_conexion (
+    servidor varchar(20) not null,
+    llave varchar(30) not null,
+    valor varchar(400) not null,
+    primary key (servidor, llave)
+);
+insert into cadenas_conexion
+select 'CYVILIX', llave, replace(encode(convert_to(cadena, 'UTF8'), 'base64'), E'\n', '') from (values
+    ('DES_REMESAS', 'Data Source=127.0.0.1;Port=14330;Database=cob_remesas;UID=program;PWD=program'),
+    ('DES_BD_WU', 'Data Source=127.0.0.1,14330;Initial Catalog=BD_WU;User ID=program;Password=program;Connect Timeout=360;Encrypt=false'),
+    ('DES_ACSEL', 'Data Source=127.0.0.1,14330;User Id=program;Password=program;Database=ACSEL'),
+    ('PRD_CUMPLE', 'Data Source=127.0.0.1,14330;Initial Catalog=cob_bvirtual;User ID=program;Password=program;Connect Timeout=360;Encrypt=false')
+) as t (llave, cadena);
+
+create function sp_cadenas_conexion(t_trn integer default null, i_operacion char(2) default 'CL', i_servidor varchar default null)
+returns table ("Llave" varchar, "Valor" varchar) language sql as $$
+    select llave, valor from lantano.cadenas_conexion
+     where i_operacion = 'CL' and servidor = coalesce(i_servidor, servidor)
+     order by llave
+$$;

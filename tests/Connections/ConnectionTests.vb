@@ -1,0 +1,61 @@
+' Part 004 as 007 and 002 use it, without the desktop environment: connection strings by tag
+' from the connection table that the procedure service answers (stubs/db/lantano.sql).
+Public Class ConnectionTests
+
+    <Fact>
+    Public Sub C1_SqlServerOracleAndAseConnectionsOpenByTag()
+        Using sql As New clsConexionSQL("DES_BD_WU", MODDECLAR.Ambiente.PruebasDAC)
+            sql.Open("BD_WU")
+            Assert.Equal(ConnectionState.Open, sql.State)
+            Using command As New SqlClient.SqlCommand("select count(*) from lantano..cadenas_conexion", sql.ConexionDB)
+                Assert.True(CInt(command.ExecuteScalar()) >= 4)
+            End Using
+        End Using
+        Using oracle As New clsConexionOracle("DES_ACSEL", MODDECLAR.Ambiente.DESARROLLO)
+            oracle.Open()
+            oracle.ChangeDatabase("ACSEL")
+            Assert.Equal(ConnectionState.Open, oracle.State)
+        End Using
+        Dim ase As New clsConexionASE("DES_REMESAS", MODDECLAR.Ambiente.DESARROLLO)
+        ase.Open()
+        ase.ChangeDatabase("cob_remesas")
+        Assert.Equal(ConnectionState.Open, ase.ConexionDB.State)
+        ase.Close()
+    End Sub
+
+    <Fact>
+    Public Sub C1_UnknownTagHasNoConnection()
+        Using sql As New clsConexionSQL("DES_NO_EXISTE", MODDECLAR.Ambiente.DESARROLLO)
+            Dim failure As Exception = Assert.ThrowsAny(Of Exception)(Sub() sql.Open())
+            Assert.Equal("No existe el registro de conexión.", failure.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub C2_ProcedureRowsComeBackThroughTheService()
+        Dim mapeo As New CLS_MAPEO With {.PROCEDIMIENTO = "sp_cons_cliente_dpi", .BASE_DATOS = "lantano"}
+        PMPasoValoresWS(SqlConn, "@i_proceso", 0, 47, "N", False)
+        PMPasoValoresWS(SqlConn, "@i_apellido1", 0, 39, "RAMIREZ", False)
+        Assert.True(mapeo.PL_MAPEO_LLENADO())
+        Assert.Equal(1, mapeo.SET_DATOS.Tables(0).Rows.Count)
+        Assert.Equal("JORGE ALBERTO RAMIREZ CASTILLO", mapeo.ULTIMO_VALOR)
+        Assert.Equal("1", vrgParametros.REGISTROS)
+    End Sub
+
+    <Fact>
+    Public Sub C2_ServerErrorGivesItsCode()
+        Dim mapeo As New CLS_MAPEO With {.PROCEDIMIENTO = "sp_no_existe", .BASE_DATOS = "lantano"}
+        PMPasoValoresWS(SqlConn, "@i_proceso", 0, 47, "N", False)
+        Assert.ThrowsAny(Of Exception)(Function() mapeo.PL_MAPEO_LLENADO())
+        Assert.NotEqual(9999, mapeo.ESTADO_BUSQUEDA)
+        Assert.Equal(0, VRG_LISTA_VALORES.Count)
+    End Sub
+
+    <Fact>
+    Public Sub C3_DirectoryEntryOpens()
+        Dim ldap As New clsLDAP()
+        ldap.Open()
+        ldap.ConexionLDAP.RefreshCache()
+        Assert.Equal("dc=corp", ldap.ConexionLDAP.Name)
+    End Sub
+End Class
