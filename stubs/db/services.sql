@@ -195,3 +195,13 @@ insert into remesas_red.remesa (tx_identifier, sender_name, beneficiary_name, ad
     ('5000000001', 'ROBERTO CARLOS MENDEZ', 'CARLOS ENRIQUE LOPEZ GARCIA', '5 AVENIDA 10-20 ZONA 1', '55501234', 'GUATEMALA', 'GUATEMALA', 'GUATEMALA', 'GUATEMALA', 900.00, 'GTQ'),
     ('5000000002', 'ANA MARIA RUIZ', 'LUIS FERNANDO SOTO', '3 CALLE 4-5 ZONA 2', '55507777', 'MIXCO', 'MIXCO', 'GUATEMALA', 'GUATEMALA', 250.00, 'DLS'),
     ('5000000003', 'PEDRO PABLO ORTIZ', 'JUANA MARIA ORTIZ', 'ALDEA EL ROSARIO', '55509999', 'SAN MARCOS', 'SAN MARCOS', 'SAN MARCOS', 'GUATEMALA', 400.00, 'GTQ');
+
+-- The bank's SMS/e-mail notification gateway (GestorSMS): every notification it accepted, with what
+-- the sender gave (moneda and tipo_envio by enum name; tipo_envio EMAIL or SMS).
+drop schema if exists gestor_sms cascade;
+create schema gestor_sms;
+create table gestor_sms.notificacion (
+    id serial primary key, codigo_cliente varchar(30), producto varchar(40), canal varchar(10), cuenta varchar(30), moneda varchar(20),
+    mensaje text not null, monto_tran varchar(20), oficina varchar(10), tipo_envio varchar(5) not null, destino varchar(200) not null,
+    fecha varchar(20), secuencial varchar(30), recibido timestamp not null default localtimestamp
+);

@@ -1,3 +1,6 @@
+' Part 004 keeps its connection table and queued parameters module-wide, so its tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' Part 004 as 007 and 002 use it, without the desktop environment: connection strings by tag
 ' from the connection table that the procedure service answers (stubs/db/lantano.sql).
 Public Class ConnectionTests
