@@ -2,7 +2,8 @@
 # Starts Program: installs what is missing, builds, starts the stand-ins (PostgreSQL with the
 # bank's databases from stubs/db, the TDS stand-in on 127.0.0.1:14330, the counterparties that
 # answer the message queues, the card authorizer on 127.0.0.1:9101) and then the host (a
-# patched xsp4 on 127.0.0.1:8080 serving / = part 006, /DepCtaRM = part 007, /Cumple = part 002), with the
+# patched xsp4 on 127.0.0.1:8080 serving / = part 006, /DepCtaRM = part 007, /Cumple = part 002,
+# /GanasGanas = part 001), with the
 # counterparties' services on 127.0.0.1:8090, the mail server on 127.0.0.1:2525, the directory
 # (slapd) on 127.0.0.1:3890 and a display (Xvfb :99). Stop it with ./stop.sh.
 set -eu
@@ -78,7 +79,8 @@ export DISPLAY=:99
 
 # The ASP.NET application domain loads the patched xsp4 from the site's own bin/.
 sites="/:$root/006_wspagosenlinea/src,/DepCtaRM:$root/007_wsTALLETRADepCtaRM/src,/Cumple:$root/002_NotificacionesCumpleaeros/src"
-for site in 006_wspagosenlinea/src 007_wsTALLETRADepCtaRM/src 002_NotificacionesCumpleaeros/src stubs/services; do
+sites="$sites,/GanasGanas:$root/001_wsGanasGanas/src"
+for site in 006_wspagosenlinea/src 007_wsTALLETRADepCtaRM/src 002_NotificacionesCumpleaeros/src 001_wsGanasGanas/src stubs/services; do
     cp run/xsp4/xsp4.exe run/xsp4/XspTlsStub.dll "$site/bin/"
 done
 
