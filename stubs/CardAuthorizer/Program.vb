@@ -6,22 +6,13 @@
 ' and extra-financings (5001) raise it within the limits, and each reversal (6020, 6023, 5002)
 ' undoes its transaction; 5003 gives the card's extra-financing standing.
 ' Usage: CardAuthorizer [port] (its data: see stubs/Db.vb).
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
-Imports System.Threading
 
 Module Program
     Sub Main(ByVal args As String())
         Dim port As Integer = If(args.Length > 0, Integer.Parse(args(0)), 9101)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Console.WriteLine("CardAuthorizer listening on 127.0.0.1:" & port)
-        Do
-            Dim client As TcpClient = listener.AcceptTcpClient()
-            Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-            worker.Start()
-        Loop
+        Listen(port, "CardAuthorizer listening on 127.0.0.1:" & port, AddressOf Serve)
     End Sub
 
     Private Sub Serve(ByVal client As TcpClient)

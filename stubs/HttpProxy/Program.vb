@@ -11,14 +11,7 @@ Imports System.Threading
 Module Program
     Sub Main(ByVal args As String())
         Dim port As Integer = If(args.Length > 0, Integer.Parse(args(0)), 3128)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Console.WriteLine("HttpProxy listening on 127.0.0.1:" & port)
-        Do
-            Dim client As TcpClient = listener.AcceptTcpClient()
-            Dim worker As New Thread(Sub() Forward(client)) With {.IsBackground = True}
-            worker.Start()
-        Loop
+        Listen(port, "HttpProxy listening on 127.0.0.1:" & port, AddressOf Forward)
     End Sub
 
     ' Reads the request head, sends it to the target with an origin-form request line, then copies

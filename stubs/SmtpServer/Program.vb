@@ -4,7 +4,6 @@
 ' unstuffed), after two lines X-Envelope-From and X-Envelope-To that give its envelope.
 ' Usage: SmtpServer [port] [folder]
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
@@ -19,14 +18,7 @@ Module Program
         Dim port As Integer = If(args.Length > 0, Integer.Parse(args(0)), 25)
         Folder = Path.GetFullPath(If(args.Length > 1, args(1), "mail"))
         Directory.CreateDirectory(Folder)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Console.WriteLine("SmtpServer listening on 127.0.0.1:" & port & ", keeping the mail in " & Folder)
-        Do
-            Dim client As TcpClient = listener.AcceptTcpClient()
-            Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-            worker.Start()
-        Loop
+        Listen(port, "SmtpServer listening on 127.0.0.1:" & port & ", keeping the mail in " & Folder, AddressOf Serve)
     End Sub
 
     Private Sub Serve(ByVal client As TcpClient)

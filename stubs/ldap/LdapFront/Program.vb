@@ -18,13 +18,7 @@ Module Program
     Sub Main(args As String())
         Dim listenPort = Integer.Parse(args(0))
         slapdPort = Integer.Parse(args(1))
-        Dim listener As New TcpListener(IPAddress.Loopback, listenPort)
-        listener.Start()
-        Console.WriteLine($"LDAP bind-name front on 127.0.0.1:{listenPort} -> slapd on 127.0.0.1:{slapdPort}")
-        Do
-            Dim client = listener.AcceptTcpClient()
-            Task.Run(Sub() Serve(client))
-        Loop
+        Listen(listenPort, $"LDAP bind-name front on 127.0.0.1:{listenPort} -> slapd on 127.0.0.1:{slapdPort}", AddressOf Serve)
     End Sub
 
     Private Sub Serve(client As TcpClient)
