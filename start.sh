@@ -54,10 +54,6 @@ echo $! > run/pids/mq
 nohup dotnet stubs/CardAuthorizer/bin/Debug/CardAuthorizer.dll 9101 > run/logs/authorizer.log 2>&1 &
 echo $! > run/pids/authorizer
 
-# The bank's outbound web proxy, on 127.0.0.1:3128.
-nohup dotnet stubs/HttpProxy/bin/Debug/HttpProxy.dll 3128 > run/logs/proxy.log 2>&1 &
-echo $! > run/pids/proxy
-
 # The bank's mail server, on 127.0.0.1:2525; each message it takes is kept in run/mail.
 nohup dotnet stubs/SmtpServer/bin/Debug/SmtpServer.dll 2525 "$root/run/mail" > run/logs/smtp.log 2>&1 &
 echo $! > run/pids/smtp

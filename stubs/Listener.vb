@@ -1,4 +1,4 @@
-' What the socket stand-ins share (linked into stubs/CardAuthorizer, stubs/HttpProxy,
+' What the socket stand-ins share (linked into stubs/CardAuthorizer,
 ' stubs/SmtpServer and stubs/ldap/LdapFront): accept connections on 127.0.0.1 and serve each on a
 ' thread of its own.
 Imports System.Net

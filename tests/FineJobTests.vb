@@ -17,10 +17,11 @@ Public Class FineJobTests
         Assert.Equal("0.00", Host.Field(clean, "QN10-VALOR-TOTAL-MULTA"))
     End Sub
 
-    ' 998 consults both and logs each consult; the method gives nothing back.
+    ' 998 consults both and logs each consult; the teller gets the Senecasa reply.
     <Fact>
     Public Sub LogsBothConsultsOfAPlate()
-        Assert.Null(Host.XMLInText(Host.Request("998", "", "0", "CODIGO-DE-PLACA", "1", "NO.-DE-PLACA", "000777", "QA10-RE-INGRESO-NO.-PLACA", "", "QN10-VALOR-TOTAL-MULTA", "")))
+        Dim reply = Host.XMLIn(Host.Request("998", "", "0", "CODIGO-DE-PLACA", "1", "NO.-DE-PLACA", "000777", "QA10-RE-INGRESO-NO.-PLACA", "", "QN10-VALOR-TOTAL-MULTA", ""))
+        Assert.Equal("Monto total de multas para esta placa: 40.00", Host.Field(reply, "Dialogo"))
         Assert.Equal("1:0.00|3:40.00", Host.Stored("cob_remesas", "select string_agg(tipo || ':' || valor, '|' order by tipo) from bv_consulta_multa where placa = '1000777'"))
     End Sub
 
@@ -29,10 +30,12 @@ Public Class FineJobTests
         Dim all As String = Host.Field(Host.XMLIn(Host.Request("940", "", "0", "CODIGO-DE-PLACA", "1", "NO.-DE-PLACA", "123ABC")), "Dialogo")
         Assert.Contains("El monto total de multas es el siguiente Q 750.00", all)
         Assert.Contains("Remision: A-100201, fecha: 02/10/2026, nombre consignado: CARLOS LOPEZ, monto: Q250.00", all)
+        Assert.Contains("El monto total de multas es el siguiente Q 125.50", all)
         ' The WebMethod takes the plate type as the city names it.
         Dim byName As String = Host.Invoke("WebService1.asmx", Host.ServiceNamespace, "ConsultaMultas", "TipoPlaca", "M", "NoPlaca", "0M987")
         Assert.Contains("Remision: B-300400", byName)
         Assert.Contains("El vehículo ingresado no tiene multas en la municipalidad de Guatemala", byName)
+        Assert.Contains("El vehículo ingresado no tiene multas en Senecasa", byName)
     End Sub
 
     ' The plate types as the code compares them (as text against numbers).

@@ -20,7 +20,7 @@ Public Class ConsultaMulta
 
         xmlresp = wsSenecasa.consultaMultas(jTellerXml)
         Insertar_Consulta(TipoConsulta.Senecasa, xmlresp)
-
+        Return xmlresp
     End Function
 
     Public Function Insertar_Consulta(ByVal Tipo As TipoConsulta, ByVal xml As String)

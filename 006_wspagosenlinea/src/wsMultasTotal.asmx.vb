@@ -154,11 +154,9 @@ Public Class wsMultasTotal
             If drSqlEmetra.HasRows Then
                 drSqlEmetra.Read()
 
-                If drSqlEmetra.GetValue(1) = "X" Then
-                    strConsultaMultasTotal = strConsultaMultasTotal & "El propietario del vehículo se debe presentar personalmente en SENECASA"
-                Else
-                    strConsultaMultasTotal = strConsultaMultasTotal & String.Format("El monto total de multas es el siguiente Q {0:n2}{1}", drSqlEmetra.GetValue(0), vbCrLf)
-                End If
+                ' The amount is stored in whole cents, as wsSenecasa reads it.
+                Dim montoSenecasa As String = CStr(drSqlEmetra.GetValue(0))
+                strConsultaMultasTotal = strConsultaMultasTotal & String.Format("El monto total de multas es el siguiente Q {0}{1}", FormatNumber(Mid(montoSenecasa, 1, montoSenecasa.Length - 2) + "." + Right(montoSenecasa, 2)), vbCrLf)
             Else
                 strConsultaMultasTotal = strConsultaMultasTotal & "El vehículo ingresado no tiene multas en Senecasa" & vbCrLf
             End If
