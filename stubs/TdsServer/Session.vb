@@ -11,6 +11,8 @@ Friend Class Session
     Private ReadOnly _variables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
     ' DONE in a batch, DONEINPROC in sp_executesql.
     Private _doneToken As Integer = &HFD
+    ' A transaction that the client began (TM_BEGIN_XACT) and has not yet ended.
+    Private _inTransaction As Boolean
 
     Public Sub New(ByVal client As TcpClient, ByVal postgres As String)
         _client = client
@@ -22,10 +24,13 @@ Friend Class Session
             Dim s As NetworkStream = _client.GetStream()
             Try
                 Do
-                    Dim type As Byte
-                    Dim m As Byte() = ReadMessage(s, type)
+                    Dim type, status As Byte
+                    Dim m As Byte() = ReadMessage(s, type, status)
                     If m Is Nothing Then Exit Do
                     Try
+                        ' A reused pooled connection: the session is reset first, and what is open is
+                        ' rolled back unless the client keeps its transaction.
+                        If (status And (ResetConnection Or ResetConnectionSkipTran)) <> 0 Then ResetSession((status And ResetConnection) <> 0)
                         Dim w As New TokenWriter()
                         Select Case type
                             Case PreLogin : Send(s, PreLoginReply())
@@ -34,9 +39,11 @@ Friend Class Session
                                 Dim headers As Integer = BitConverter.ToInt32(m, 0)
                                 RunBatch(Encoding.Unicode.GetString(m, headers, m.Length - headers), New List(Of RpcParameter), w, &HFD)
                                 w.Done(&HFD, TokenWriter.DoneFinal, 0, 0)
+                                CommitOutsideClientTransaction(m)
                                 Send(s, w.ToArray())
                             Case Rpc
                                 RunRpc(m, w)
+                                CommitOutsideClientTransaction(m)
                                 Send(s, w.ToArray())
                             Case TransactionManager
                                 Transaction(m, w)
@@ -128,7 +135,31 @@ Friend Class Session
                 Execute("rollback")
                 w.EnvChange(10, TokenWriter.BVarByte({}), descriptor)
         End Select
+        _inTransaction = (request = 5)
         w.Done(&HFD, TokenWriter.DoneFinal, 0, 0)
+    End Sub
+
+    ' As sp_reset_connection: the login database and no variables; rollback ends an open transaction.
+    Private Sub ResetSession(ByVal rollback As Boolean)
+        If rollback AndAlso _inTransaction Then
+            Execute("rollback")
+            _inTransaction = False
+        End If
+        _variables.Clear()
+        If _database <> _loginDatabase.ToLowerInvariant() Then SetSearchPath(_loginDatabase.ToLowerInvariant())
+    End Sub
+
+    ' A request whose transaction descriptor (ALL_HEADERS type 2) is zero is not in the client's
+    ' transaction: its work is committed by the time its reply is sent.
+    Private Sub CommitOutsideClientTransaction(ByVal m As Byte())
+        If Not _inTransaction Then Return
+        Dim pos As Integer = 4
+        While pos < BitConverter.ToInt32(m, 0)
+            If BitConverter.ToUInt16(m, pos + 4) = 2 AndAlso BitConverter.ToInt64(m, pos + 6) <> 0 Then Return
+            pos += BitConverter.ToInt32(m, pos)
+        End While
+        Execute("commit")
+        _inTransaction = False
     End Sub
 
     Private Sub Execute(ByVal sql As String)

@@ -6,13 +6,18 @@ Friend Module Packets
     Public Const SqlBatch As Byte = 1, Rpc As Byte = 3, Reply As Byte = 4, Attention As Byte = 6
     Public Const TransactionManager As Byte = 14, Login7 As Byte = 16, PreLogin As Byte = 18
 
-    ' A whole message: packets are read until the one whose status has the end-of-message bit.
-    Public Function ReadMessage(ByVal s As Stream, ByRef type As Byte) As Byte()
+    ' Bits of a packet's status beside end-of-message (1): the client reuses a pooled connection.
+    Public Const ResetConnection As Byte = 8, ResetConnectionSkipTran As Byte = 16
+
+    ' A whole message: packets are read until the one whose status has the end-of-message bit;
+    ' status is the first packet's.
+    Public Function ReadMessage(ByVal s As Stream, ByRef type As Byte, ByRef status As Byte) As Byte()
         Dim body As New MemoryStream()
         Do
             Dim header As Byte() = ReadExact(s, 8)
             If header Is Nothing Then Return Nothing
             type = header(0)
+            If body.Length = 0 Then status = header(1)
             Dim length As Integer = (CInt(header(2)) << 8) Or header(3)
             Dim data As Byte() = ReadExact(s, length - 8)
             If data Is Nothing Then Return Nothing
