@@ -45,13 +45,19 @@ Public Class ConnectionTests
         Assert.Equal("1", vrgParametros.REGISTROS)
     End Sub
 
+    ' A procedure's error reaches the caller as its code and message, from either method.
     <Fact>
     Public Sub C2_ServerErrorGivesItsCode()
-        Dim mapeo As New CLS_MAPEO With {.PROCEDIMIENTO = "sp_no_existe", .BASE_DATOS = "lantano"}
-        PMPasoValoresWS(SqlConn, "@i_proceso", 0, 47, "N", False)
-        Assert.ThrowsAny(Of Exception)(Function() mapeo.PL_MAPEO_LLENADO())
-        Assert.NotEqual(9999, mapeo.ESTADO_BUSQUEDA)
-        Assert.Equal(0, VRG_LISTA_VALORES.Count)
+        Dim mapeo As New CLS_MAPEO With {.PROCEDIMIENTO = "sp_inf_complemento", .BASE_DATOS = "lantano"}
+        For Each ejecuta As Func(Of Boolean) In New Func(Of Boolean)() {AddressOf mapeo.PL_EJECUTA_SP, AddressOf mapeo.PL_MAPEO_LLENADO}
+            PMPasoValoresWS(SqlConn, "@t_trn", 0, 56, 7301, False)
+            PMPasoValoresWS(SqlConn, "@i_operacion", 0, 47, "C", False)
+            PMPasoValoresWS(SqlConn, "@i_prestamo", 0, 39, "PR-0000", False)
+            Assert.ThrowsAny(Of Exception)(Function() ejecuta())
+            Assert.Equal(50000, mapeo.ESTADO_BUSQUEDA)
+            Assert.Contains("[sp_inf_complemento]  No existe el prestamo PR-0000", mapeo.MENSAJE_BUSQUEDA)
+            Assert.Equal(0, VRG_LISTA_VALORES.Count)
+        Next
     End Sub
 
     <Fact>
