@@ -1,12 +1,12 @@
 ' Job W16: VISA cards (payment, cash advance, extra-financing) through wsVISA. The card database
 ' holds no licence, so every operation that asks for one answers the licence refusal; the work behind
-' the check is called directly in tests/Direct.
+' the check runs in tests/Direct.
 Public Class VisaJobTests
 
     Private Const Card As String = "4552100012345678"
 
-    Private Shared Function Payment(ByVal validacion As String, ByVal card As String) As String
-        Return Host.Request("815", validacion, "0", "QN16-NO.-DE-RECIBO-TARJETA", card, "NO.-DE-BOLETA", "123", "EFECTIVO", "100.00", "CHEQUE-PROPIO", "0",
+    Private Shared Function Payment(ByVal validacion As String, ByVal card As String, Optional ByVal code As String = "815") As String
+        Return Host.Request(code, validacion, "0", "QN16-NO.-DE-RECIBO-TARJETA", card, "NO.-DE-BOLETA", "123", "EFECTIVO", "100.00", "EFECTIVO-ELECTRONICO", "0", "CHEQUE-PROPIO", "0",
                             "CHEQUES-O-BANCOS", "0", "CHEQUES-DEL-EXTERIOR", "0", "QN10-VALOR", "100.00", "NOMBRE", "", "NUEVO-SALDO", "",
                             "QN11-SALDO-ANTERIOR", "", "PAGO-MINIMO", "")
     End Function
@@ -19,7 +19,9 @@ Public Class VisaJobTests
         Assert.Equal("TIPO DE TARJETA NO VALIDA PARA ESTA TRANSACCION", Host.Field(Host.XMLIn(Payment("", "5401230099887766")), "texto_error"))
         Dim paid = Host.XMLIn(Payment("S", Card))
         Assert.Equal("PAGO NO ACEPTADO Usted no está autorizado para utilizar este servicio", Host.Field(paid, "texto_error"))
-        Assert.Equal(0L, Host.Stored("visa", "select count(*) from movimiento where clase = 'A'"))
+        ' A dollar card's cash passes the cash check, made by the card, and reaches the licence.
+        Assert.Equal("PAGO NO ACEPTADO Usted no está autorizado para utilizar este servicio", Host.Field(Host.XMLIn(Payment("S", Card, "1815")), "texto_error"))
+        Assert.Equal(0L, Host.Stored("visa", "select count(*) from movimiento where clase = 'A' and documento = '1" & "123".PadLeft(16, "0"c) & "'"))
     End Sub
 
     <Fact>

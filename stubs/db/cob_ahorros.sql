@@ -18,8 +18,9 @@ insert into ah_cuenta values (3, '3020011223', 70450, 'SOFIA ISABEL MORALES', 'A
 create table cb_tasa (moneda integer primary key, tasa numeric(19,4) not null);
 insert into cb_tasa values (1, 7.7500);
 
--- US-dollar cash operations ('N'): the account's client and the amount at today's rate; return
--- status 1 when the account is unknown or no dollars were given.
+-- US-dollar cash operations ('N' by account, 'C' by the card in i_cta_banco): the account's client
+-- and the amount at today's rate; return status 1 when the account or dollar card is unknown or no
+-- dollars were given.
 create function sp_monto_maximo_dolares(
     s_date varchar, i_opcion char(1), t_trn integer, i_efectivod double precision default 0,
     i_producto integer default null, i_cta_banco varchar default null,
@@ -33,7 +34,12 @@ begin
         return_status := 1;
         return;
     end if;
-    if i_cta_banco is not null then
+    if i_opcion = 'C' then
+        if not exists (select 1 from visa.tarjeta t where t.numero = i_cta_banco and t.organizacion = 194) then
+            return_status := 1;
+            return;
+        end if;
+    elsif i_cta_banco is not null then
         select * into c from ah_cuenta where producto = i_producto and cta_banco = i_cta_banco;
         if not found then
             return_status := 1;

@@ -1,1 +1,0 @@
-<%@ WebService Language="vb" Class="Services.wsProcesaTrama" %>
