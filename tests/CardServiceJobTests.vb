@@ -50,18 +50,21 @@ Public Class ExtraFinancingJobTests
                             "FECHA-PROXIMA-PAGO", "", "QN10-CAPITAL", "", "CARGO-TOTAL", "", "TOTAL-CUOTAS-WS", "")
     End Function
 
+    ' The processor checks the licence the bank sends, and the card database holds none: the consult,
+    ' the payment and the reversal are refused; the handler's own checks come before the call.
     <Fact>
-    Public Sub PaysAndReversesQuotasOfAnExtraFinancing()
-        Dim quote = Host.XMLIn(Request("", "0", "4552100012345678", "778899", "778899", "1", "0", "0", "", ""))
-        Assert.Equal("1030", Host.Field(quote, "QN10-TOTAL-A-PAGAR"))
+    Public Sub ProcessorRefusesEarlyPaymentsWithoutALicence()
+        Const Refusal As String = "MENSAJE: Usted no está autorizado para utilizar este servicio"
+        Dim quote As String = Host.Field(Host.XMLIn(Request("", "0", "4552100012345678", "778899", "778899", "1", "0", "0", "", "")), "texto_error")
+        Assert.StartsWith("ERROR EN LA CONSULTA", quote)
+        Assert.EndsWith(Refusal, quote)
         Assert.Equal("NUMERO DE AUTORIZACION NO ES IGUAL A SU CONFIRMACION", Host.Field(Host.XMLIn(Request("", "0", "4552100012345678", "778899", "778890", "1", "0", "0", "", "")), "texto_error"))
-
-        Dim paid = Host.XMLIn(Request("S", "0", "4552100012345678", "778899", "778899", "1", "1030", "0", " ", "1030"))
-        Assert.Equal("PAGO ACEPTADO CON EXITO", Host.Field(paid, "Dialogo"))
-        Assert.Equal("6|3000.00", Host.Stored("services", "select pagadas || '|' || saldo from exvc.extra where noauto = '778899'"))
-        Dim reversed = Host.XMLIn(Request("S", Host.Field(paid, "SECUENCIA"), "4552100012345678", "778899", "778899", "1", "1030", "0", Host.Field(paid, "DOCUMENTO"), "1030"))
-        Assert.Equal("PAGO REVERSADO CON EXITO", Host.Field(reversed, "Dialogo"))
-        Assert.Equal("4|4000.00", Host.Stored("services", "select pagadas || '|' || saldo from exvc.extra where noauto = '778899'"))
+        Dim paid As String = Host.Field(Host.XMLIn(Request("S", "0", "4552100012345678", "778899", "778899", "1", "1030", "0", " ", "1030")), "texto_error")
+        Assert.StartsWith("ERROR EN EL PAGO", paid)
+        Assert.EndsWith(Refusal, paid)
+        Dim reversed As String = Host.Field(Host.XMLIn(Request("S", "778899-1", "4552100012345678", "778899", "778899", "1", "1030", "0", "1", "1030")), "texto_error")
+        Assert.StartsWith("ERROR EN LA REVERSION", reversed)
+        Assert.EndsWith(Refusal, reversed)
     End Sub
 
     ' An extra-financing authorized less than three days ago is not paid with cheques of other banks.

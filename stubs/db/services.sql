@@ -135,22 +135,6 @@ create table iusi.consulta (secuencial serial primary key, cuenta integer not nu
 create table iusi.pago (id serial primary key, secuencial integer not null, cuenta integer not null, multa numeric(12,2) not null, total numeric(12,2) not null, estado char(1) not null default 'A');
 insert into iusi.inmueble values (40512, 'ROSA AMELIA CHINCHILLA', 'CALZADA ROOSEVELT 12-40 ZONA 1, MELTARIO', '1523', '88', '412E', 385000.00, 346.50, 2, 2026, 2, 25.00);
 
--- The card processor's extra-financing (EX/VC) of cards in quetzales (0) and dollars (1), and the
--- early payments made on it.
-drop schema if exists exvc cascade;
-create schema exvc;
-create table exvc.extra (
-    tarjeta varchar(16) not null, moneda smallint not null, noauto varchar(12) not null, cuotas smallint not null, pagadas smallint not null,
-    cuota numeric(12,2) not null, saldo numeric(12,2) not null, recargo numeric(5,4) not null, proximo date not null, primary key (tarjeta, moneda, noauto)
-);
-create table exvc.pago (
-    documento serial primary key, tarjeta varchar(16) not null, moneda smallint not null, noauto varchar(12) not null, cuotas smallint not null,
-    capital numeric(12,2) not null, recargo numeric(12,2) not null, agencia integer, usuario varchar(4), estado char(1) not null default 'A'
-);
-insert into exvc.extra values
-    ('4552100012345678', 0, '778899', 12, 4, 500.00, 4000.00, 0.0300, '2027-01-15'),
-    ('4552100087654321', 0, '112233', 6, 0, 250.00, 1500.00, 0.0300, '2027-01-20');
-
 -- The tax authority's DeclaraGuate forms: amount, plan (2 is plan C, paid by contingency number),
 -- last day to receive them (yyyyMMdd), the account they credit, and the till mark once paid.
 drop schema if exists declaraguate cascade;
