@@ -25,8 +25,10 @@ Public Class CardServiceJobTests
         Dim reversed = Host.XMLIn(Payment("S", Host.Field(paid, "SECUENCIA"), "150", "0", reference))
         Assert.Equal("0", Host.Field(reversed, "retorno"))
         Assert.Equal(2750D, CDec(Host.Stored("brinotia_ws", "select saldo from tarjeta where numero = '" & Card & "'")))
-        ' A second reversal finds the first one recorded and succeeds without the card service.
+        ' A second reversal finds the first one recorded and succeeds without the card service: no new row.
         Assert.Equal("0", Host.Field(Host.XMLIn(Payment("S", Host.Field(paid, "SECUENCIA"), "150", "0", reference)), "retorno"))
+        Assert.Equal(1L, Host.Stored("brinotia", "select count(*) from bv_pagosbrinotia where pbu_secuencia = '" & reference & "' and pbu_tipooperacion = '70'"))
+        Assert.Equal(2750D, CDec(Host.Stored("brinotia_ws", "select saldo from tarjeta where numero = '" & Card & "'")))
     End Sub
 
     ' Cash and own cheques go together; a foreign cheque goes alone.

@@ -35,6 +35,9 @@ Public Class InsurerJobTests
 
     <Fact>
     Public Sub PaysThePendingNoticeOfAPolicy()
+        ' The holder as the insurer's page writes it, in the program's encoding.
+        Dim holder = Host.XMLIn(Host.Request("1984", "C", "0", "RAMO", "VIDA-v200", "POLIZA", "0", "Moneda", "US", "Tipo", "N", "NOMBRE", ""))
+        Assert.Equal("Ana Peña Ávila", Host.Field(holder, "NOMBRE"))
         Dim consult = Host.XMLIn(Host.Request("1984", "", "0", "RAMO", "VIDA-v200", "POLIZA", "0", "Moneda", "US", "AVISODECOBRO", "", "VALOR", ""))
         Assert.Equal("2001|250.75", Host.Field(consult, "AVISODECOBRO") & "|" & Host.Field(consult, "VALOR"))
         ' The payment writes retorno before it knows the result: the request carries the node.
@@ -48,7 +51,7 @@ Public Class InsurerJobTests
         Assert.StartsWith("TrueJUAN PEREZ LOPEZ DE 312/31/2026", Host.Invoke("WebService1.asmx", Host.ServiceNamespace, "strConsultaSegurosDaldevio", "strNoControl", "1001", "strMoneda", "Q", "strPassKey", "<PASSKEY>"))
     End Sub
 
-    Private Shared ReadOnly Claim As String() = {"NO-CELULAR", "55551234", "FECHA-OCURRENCIA", "15032026", "DIAGNOSTICO", "PANTALLA ROTA", "VALOR-RECLAMABLE", "1500.00",
+    Private Shared ReadOnly Claim As String() = {"NO-CELULAR", "55551234", "FECHA-OCURRENCIA", "15032026", "DIAGNOSTICO", "PANTALLA DAÑADA", "VALOR-RECLAMABLE", "1500.00",
         "QA10-NIT", "1234567-8", "SERIE-DE-FACTURA", "A", "NO.-FACTURA", "1001", "VALOR-FACTURA", "1120.00", "IVA--F4-AYUDA-", "S", "NOMBRES", "", "APELLIDOS", "",
         "FECHA-DE-NACIMIENTO", "", "SEXO", "", "RECLAMO", "", "TOTAL", "", "VALOR-NETO", "", "IVA-NO-CUBIERTO", "", "IVA-CUBIERTO", ""}
 
@@ -62,7 +65,7 @@ Public Class InsurerJobTests
 
         Dim settled = Host.XMLIn(Host.Request("985", "S", "0", Claim))
         Assert.Equal("1120.00|Q 1,000.00|Q 120.00", Host.Field(settled, "TOTAL") & "|" & Host.Field(settled, "VALOR-NETO") & "|" & Host.Field(settled, "IVA-CUBIERTO"))
-        Assert.Equal(True, Host.Stored("services", "select finiquitado from seguro_celular.reclamo where siniestro = " & Host.Field(settled, "RECLAMO")))
+        Assert.Equal("true|PANTALLA DAÑADA", Host.Stored("services", "select finiquitado || '|' || diagnostico from seguro_celular.reclamo where siniestro = " & Host.Field(settled, "RECLAMO")))
         Assert.Equal("380.00", Host.Field(Host.XMLIn(Host.Request("985", "", "0", Claim)), "VALOR-RECLAMABLE"))
     End Sub
 End Class

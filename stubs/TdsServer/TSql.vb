@@ -1,6 +1,6 @@
 ' Part of the database stand-in (see Program.vb): reads the T-SQL the program sends and writes the
 ' PostgreSQL that does the same, for the idioms the program uses: db..name and db.dbo.name,
-' isnull, getdate, len, datediff in days, case @v when <number>, convert with a style, top, select 'alias' = expr and
+' isnull, getdate, len, datediff in days, case @v when <number>, name = <number>, convert with a style, top, select 'alias' = expr and
 ' expr [as] 'alias', @@identity, N'text' and [name]; + on strings is the operator of stubs/db/public.sql.
 Friend Enum TokKind
     Space
@@ -177,6 +177,15 @@ Friend Module TSql
                 If w < toks.Count AndAlso toks(w).Is("when") AndAlso v < toks.Count AndAlso toks(v).Kind = TokKind.Num Then
                     r.Add(t) : r.Add(New Tok(TokKind.Space, " ")) : r.Add(New Tok(TokKind.Word, "cast(" & following.Text & " as numeric)"))
                     i = n + 1 : Continue While
+                End If
+            End If
+            If t.Kind = TokKind.Word AndAlso following IsNot Nothing AndAlso following.Is("=") Then
+                ' name = 70: T-SQL turns a string into the number it is compared with; the number goes
+                ' as a literal of the column's own type, so a string column compares as text.
+                Dim v As Integer = NextSolid(toks, n + 1)
+                If v < toks.Count AndAlso toks(v).Kind = TokKind.Num AndAlso toks(v).Text.All(AddressOf Char.IsDigit) Then
+                    r.Add(t) : r.Add(New Tok(TokKind.Sym, " = ")) : r.Add(New Tok(TokKind.Str, Quote(toks(v).Text)))
+                    i = v + 1 : Continue While
                 End If
             End If
             If t.Is("select") Then

@@ -25,7 +25,7 @@ alter sequence cobro_numreling_seq restart with 700001;
 
 insert into poliza values
   ('AUTO', 'A100', '1', 'Juan Perez Lopez', 'Q'),
-  ('VIDA', 'V200', '0', 'Ana Gomez Ruiz', 'US');
+  ('VIDA', 'V200', '0', 'Ana Peña Ávila', 'US');
 insert into factura values
   (1001, 'AUTO', 'A100', '1', 'Q', 'JUAN PEREZ LOPEZ DE LA CRUZ', '3', date '2026-12-31', 55001, 1500.50, 'PEN'),
   (2001, 'VIDA', 'V200', '0', '$', 'ANA GOMEZ RUIZ', '12', date '2026-11-30', 55002, 250.75, 'PEN'),

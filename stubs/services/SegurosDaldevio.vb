@@ -14,7 +14,10 @@ Public MustInherit Class SegurosDaldevioPagina
         End Get
     End Property
 
+    ' The program writes its form values and reads the page in Windows-1252.
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
+        context.Request.ContentEncoding = Text.Encoding.GetEncoding(1252)
+        context.Response.ContentEncoding = Text.Encoding.GetEncoding(1252)
         context.Response.ContentType = "text/xml"
         context.Response.Write(Answer(context.Request.Form))
     End Sub

@@ -39,7 +39,7 @@ Public Class Service_Transaction
             Else
                 Db.Execute("update brinotia_ws.transaccion set estado = 'R' where referencia = @p0", d.REFERENCE)
                 Db.Execute("update brinotia_ws.tarjeta set saldo = saldo + @p1 where numero = @p0", d.PLASTICO, payment("monto"))
-                result.RSP_CODE = "00" : result.RETURN_MESSAGE = "Reversada"
+                result.RSP_CODE = "00" : result.RETURN_MESSAGE = "Ok"
             End If
         End If
         Return answer
