@@ -6,7 +6,7 @@ create schema mq;
 set search_path to mq;
 
 create table mq_secuencial (servicio varchar(20) primary key, ultimo integer not null);
-insert into mq_secuencial values ('EEGSA', 0), ('CONS_EEGSA', 500000), ('TELEFONICA', 0), ('JALLERIA', 0), ('COMCEL', 0);
+insert into mq_secuencial values ('EEGSA', 0), ('CONS_EEGSA', 500000), ('TELEFONICA', 0), ('JALLERIA', 0);
 
 create table mq_mensaje (
     numero serial primary key, servicio varchar(20) not null, id varchar(30) not null, tipo varchar(4) not null,

@@ -34,7 +34,6 @@ Public Class LORLETIX_mod
     <WebMethod()>
     Public Function Ejecutar(ByVal opcion As String, ByVal Xml As String) As String
         Dim j As New JTeller(Xml)
-        If opcion <> j.Attribute("code") Then Return j.Answer("1", "OPCION " & opcion & " NO CORRESPONDE A LA TRANSACCION", "N", "0")
         Return Forms.Process(j, j.Amount("QN10-VALOR"))
     End Function
 End Class
