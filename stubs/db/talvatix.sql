@@ -33,14 +33,7 @@ create function spemx_insertaremisiones(
     i_mmonto numeric, i_agencia_pago integer, i_vusuario varchar, out o_did_consulta numeric, out o_vmsg varchar, out return_status integer)
 language plpgsql as $$
 begin
-    if exists (select 1 from pago_remision where serie = i_cserieremision and remision = i_vremision) then
-        return_status := 1;
-        o_vmsg := 'La remision ' || i_cserieremision || '-' || i_vremision || ' ya fue pagada';
-        return;
-    end if;
-    insert into pago_remision (id_consulta, serie, remision, tipo_pago, medio, placa, tipo_placa, monto, agencia, usuario)
-    values (i_cid_consulta, i_cserieremision, i_vremision, 'PV', i_cmediodepago, i_cplaca, i_vtipodeplaca, i_mmonto, i_agencia_pago, i_vusuario)
-    returning id into o_did_consulta;
-    o_vmsg := '';
-    return_status := 0;
+    select r.o_did_consulta, r.o_vmsg, r.return_status into o_did_consulta, o_vmsg, return_status
+    from talvatix.spemx_insertaremision(i_cserieremision, 'PV', i_vremision, i_cmediodepago, i_cplaca, i_vtipodeplaca, i_mmonto, i_agencia_pago, i_vusuario) r;
+    update pago_remision set id_consulta = i_cid_consulta where id = o_did_consulta;
 end $$;
