@@ -127,15 +127,17 @@ Friend Class Session
         Select Case request
             Case 5
                 Execute("begin")
+                _inTransaction = True
                 w.EnvChange(8, descriptor, TokenWriter.BVarByte({}))
             Case 7
                 Execute("commit")
+                _inTransaction = False
                 w.EnvChange(9, TokenWriter.BVarByte({}), descriptor)
             Case 8
                 Execute("rollback")
+                _inTransaction = False
                 w.EnvChange(10, TokenWriter.BVarByte({}), descriptor)
         End Select
-        _inTransaction = (request = 5)
         w.Done(&HFD, TokenWriter.DoneFinal, 0, 0)
     End Sub
 
