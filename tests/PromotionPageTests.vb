@@ -25,7 +25,7 @@ Public Class PromotionPageTests
     End Function
 
     Private Shared Function Captcha(ByVal html As String) As String
-        Return Regex.Match(html, "src=""(captcha/captcha\d{14}\.jpeg)""").Groups(1).Value
+        Return Regex.Match(html, "src=""(captcha/captcha\d{14}[0-9a-f]{32}\.jpeg)""").Groups(1).Value
     End Function
 
     Private Shared Function Hidden(ByVal html As String, ByVal name As String) As String
@@ -34,6 +34,7 @@ Public Class PromotionPageTests
 
     <Fact>
     Public Sub P1_FormShowsACaptchaAndAWrongOneGetsANewOne()
+        Assert.NotEqual("", Captcha(Host.Fetch("Cumple/index.aspx")))
         Dim first As String = Page()
         Dim image As String = Captcha(first)
         Using client As New WebClient()

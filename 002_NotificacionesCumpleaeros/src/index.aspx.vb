@@ -37,7 +37,7 @@ Partial Class index
 
         Dim objAlphaNumericRegEx As New Regex("android|iphone|ipad|ipod|blackberry|symbianos", RegexOptions.IgnoreCase)
 
-        Dim b As Boolean = objAlphaNumericRegEx.IsMatch(UsergAgent)
+        Dim b As Boolean = objAlphaNumericRegEx.IsMatch(If(UsergAgent, ""))
 
         If Not IsPostBack Then
             CreateCaptchaImage()
@@ -53,7 +53,7 @@ Partial Class index
     Public Sub CreateCaptchaImage()
         Dim objAlphaNumericRegEx As New Regex("android|iphone|ipad|ipod|blackberry|symbianos", RegexOptions.IgnoreCase)
         Dim isMobile As Boolean = False
-        Dim Mins As String = Now.ToString("ddMMyyyyhhmmss")
+        Dim Mins As String = Now.ToString("ddMMyyyyHHmmss") & Guid.NewGuid().ToString("N")
 
         Dim CaptchaCode As String = GetRandomText()
 
@@ -71,6 +71,7 @@ Partial Class index
 
         Dim brush As New SolidBrush(Color.Gray)
         Dim brushFont As New SolidBrush(Color.White)
+        Try
 
         Dim Xpos As Integer = 0
 
@@ -80,7 +81,9 @@ Partial Class index
 
         'Imprime los caracteres
         For i As Integer = 0 To CaptchaCode.Length - 1
-            Canvas.DrawString(CaptchaCode(i).ToString(), New Font("Tahoma", 10 + rand.[Next](15, 20), FontStyle.Italic), brushFont, New PointF(10 + Xpos, 10))
+            Using captchaFont As New Font("Tahoma", 10 + rand.[Next](15, 20), FontStyle.Italic)
+                Canvas.DrawString(CaptchaCode(i).ToString(), captchaFont, brushFont, New PointF(10 + Xpos, 10))
+            End Using
             Xpos = Xpos + 28
         Next
 
@@ -96,9 +99,14 @@ Partial Class index
         'Creación de la imagen
         CaptchaBitMap.Save(CapthaPath, ImageFormat.Jpeg)
 
+        Finally
         'Liberación de recursos
+        brushFont.Dispose()
+        brush.Dispose()
+        Pen.Dispose()
         Canvas.Dispose()
         CaptchaBitMap.Dispose()
+        End Try
     End Sub
 
 
@@ -141,10 +149,13 @@ Partial Class index
     ''' <param name="g"></param>
     ''' <remarks></remarks>
     Private Sub DrawRandomLines(g As Graphics)
-        Dim redBrush As New SolidBrush(Color.Black)
-        For i As Integer = 0 To 19
-            g.DrawLines(New Pen(redBrush, 1), GetRandomPoints())
-        Next
+        Using redBrush As New SolidBrush(Color.Black)
+            For i As Integer = 0 To 19
+                Using linePen As New Pen(redBrush, 1)
+                    g.DrawLines(linePen, GetRandomPoints())
+                End Using
+            Next
+        End Using
     End Sub
 
     ''' <summary>
@@ -220,7 +231,11 @@ Partial Class index
 
         Catch ex As Exception
             obtieneVigenciaCodigo(codigo, fechaVigencia)
-            obtieneEstadoCodigo(codigo, estado)
+            Try
+                obtieneEstadoCodigo(codigo, estado)
+            Catch
+                estado = ""
+            End Try
             If fechaVigencia = "1" And estado = "A" Then
                 Response.Write("<script language=""javascript"">alert('Codigo activado correctamente!!!');</script>")
             Else
@@ -246,6 +261,7 @@ Partial Class index
             End Using
         Catch ex As Exception
             IngresaLog(System.DateTime.Now & " Codigo incorrecto en index se redirige a pagina error " & codigo & "Error: " & ex.Message)
+            Throw
         End Try
     End Sub
 
@@ -307,8 +323,10 @@ Partial Class index
                 CreateCaptchaImage()
                 Image1.ImageUrl = "~/captcha/" & imgName
             End If
+        Catch ex As System.Threading.ThreadAbortException
         Catch ex As Exception
-
+            IngresaLog(System.DateTime.Now & " Error inesperado en registro completo Error: " & ex.Message)
+            Response.Redirect("ErrorMessage.aspx")
         Finally
 
         End Try
@@ -397,6 +415,8 @@ Partial Class index
                 End Using
             End Using
         Catch ex As Exception
+            IngresaLog(System.DateTime.Now & " Error al obtener los datos del cliente: " & ex.Message)
+            Throw
         End Try
     End Sub
 
@@ -443,7 +463,7 @@ Partial Class index
         cuerpo += "</html> "
 
         fecha = System.DateTime.Now.ToString("dd/MM/yyyy")
-        idPromocion = System.DateTime.Now.ToString("yyyyMMddhhmmss")
+        idPromocion = System.DateTime.Now.ToString("yyyyMMddHHmmss")
 
         resultadoEmail = envioEmail.enviarMensaje(dpi, "Mercadeo", "16", dpi, TipoMoneda.Quetzales, cuerpo, "0.0", "16", TipoMensaje.EMAIL, correoDestino, fecha, idPromocion)
         IngresaLog(System.DateTime.Now & " Notifica Email en registro completo")
@@ -469,17 +489,20 @@ Partial Class index
                 End Using
             End Using
         Catch ex As Exception
+            IngresaLog(System.DateTime.Now & " Error al obtener el estado del codigo: " & ex.Message)
+            Throw
         End Try
     End Sub
 
 
     Public Sub IngresaLog(ByVal texto As String)
-        Dim sw As StreamWriter = New StreamWriter("c:\Cumpleaños\Cumpleañeros" & Now.ToString("yyyyMMdd") & ".txt", True)
+        Dim sw As StreamWriter = Nothing
         Try
+            sw = New StreamWriter("c:\Cumpleaños\Cumpleañeros" & Now.ToString("yyyyMMdd") & ".txt", True)
             sw.WriteLine(texto)
         Catch ex As Exception
         Finally
-            sw.Close()
+            If sw IsNot Nothing Then sw.Close()
             sw = Nothing
         End Try
     End Sub
