@@ -1097,6 +1097,7 @@ Protected Shared Sub init(ByVal _confMgr As IUFSConfigMgr, ByVal _securityMgr As
     Dim _errorMapFileLoc As String
     Dim _idx As Integer
 
+    SyncLock GetType(UFSPaymentClient)
     If (Not _initialized_B) Then
         _payClientPropHM = New Hashtable
 
@@ -1128,6 +1129,7 @@ Protected Shared Sub init(ByVal _confMgr As IUFSConfigMgr, ByVal _securityMgr As
         _initialized_B = True
         _logger_U.debug("Initialization complete")
     End If
+    End SyncLock
 End Sub
 
 
@@ -1361,6 +1363,7 @@ Protected Function getUFSRetrieveTxResp(ByVal _retrieveResponse As RetrieveRespo
     _retTxResp.securityAnswer = _retrieveResponse.securityAnswer
     _retTxResp.securityQuestion = _retrieveResponse.securityQuestion
     _retTxResp.senderFirstName = _retrieveResponse.senderFirstName
+    _retTxResp.senderLastName = _retrieveResponse.senderLastName
     _retTxResp.senderMidName = _retrieveResponse.senderMidName
     _retTxResp.senderName = _retrieveResponse.senderName
     _retTxResp.senderSecondLastName = _retrieveResponse.senderSecondLastName
@@ -1492,6 +1495,8 @@ Private Shared Sub ErrorMapInit(ByVal _fileLoc As String)
         _tmpString = "Unexpected exception " + _e.Message + " while opening or reading property file " + _fileLoc
         _logger_U.[error](_tmpString)
         Throw New UFSConfigMgrException(_tmpString)
+    Finally
+        _fileInStream.Close()
     End Try
 End Sub
 End Class
