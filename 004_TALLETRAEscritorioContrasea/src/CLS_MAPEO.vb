@@ -145,9 +145,12 @@ Public Class CLS_MAPEO
             If pmparametros.Count() <= 0 Then
                 Return False
             End If
-            ' When this check fails, _vrl_tabla keeps the result of the previous call.
+            ' When this check fails, nothing is loaded and False is returned.
             If FLValidaServicioWeb() Then
                 _vrl_tabla = vrlWS.WMEjcutaProcedimiento(vrlWSMap, False)
+            Else
+                VRG_LISTA_VALORES.Clear()
+                Return False
             End If
 
             If _vrl_tabla.Tables.Count <= 0 Then
@@ -194,7 +197,7 @@ Public Class CLS_MAPEO
             End If
             ' The grid is late-bound, so any object with DataSource and Tag works. Tag gets the
             ' row count of the bound table.
-            If Not vrlObjetoGrid Is Nothing Then
+            If Not vrlObjetoGrid Is Nothing AndAlso vrlTablaDatos.Tables.Count > 0 Then
                 vrlObjetoGrid.DataSource = vrlTablaDatos.Tables(INDICE_TABLA)
                 vrlObjetoGrid.Tag = vrlTablaDatos.Tables(INDICE_TABLA).Rows.Count
             End If
@@ -257,8 +260,10 @@ Public Class CLS_MAPEO
 
             If FLValidaServicioWeb() Then
                 _vrl_tabla = vrlWS.WMEjcutaProcedimiento(vrlWSMap, True)
+                Return True
             End If
-            Return True
+            VRG_LISTA_VALORES.Clear()
+            Return False
         Catch ex As Exception
             VRG_LISTA_VALORES.Clear()
 
