@@ -70,6 +70,7 @@ Public Class clsConexionOracle
                 vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
             Case Ambiente.BCTS5
                 _vrlAmbiente = "BCTS5"
+                vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
             Case Ambiente.Daldevio
                 _vrlAmbiente = "DALDEVIO"
                 vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
@@ -144,6 +145,9 @@ Public Class clsConexionOracle
 
     Public Sub Open() Implements System.Data.IDbConnection.Open
         Try
+            If _ObjConexion IsNot Nothing Then
+                _ObjConexion.Dispose()
+            End If
             If Not vrlDesconectado Then
                 ' Each call builds a new OracleConnection and replaces the reference held here.
                 _ObjConexion = New OracleConnection(FGCadenaConexion(_vrlTagConexion, TipoCadenaConexion.Oracle))
@@ -161,7 +165,7 @@ Public Class clsConexionOracle
             Try
                 'Realiza esta llamada para verificar si la conexión fue cerrada 
                 'en lugar de comprobarla directamente
-                _ObjConexion.ChangeDatabase(_vrldbName)
+                _ObjConexion.ChangeDatabase(If(_vrldbName, _ObjConexion.Database))
                 'Sino hubiera conexión se dispara la excepción en el Catch
                 Return _ObjConexion.State
             Catch ex As Exception
@@ -199,7 +203,9 @@ Public Class clsConexionOracle
                             Open()
                             ' Open replaced the connection object, so the remembered database name
                             ' is applied again.
-                            ChangeDatabase(_vrldbName)
+                            If _vrldbName IsNot Nothing Then
+                                ChangeDatabase(_vrldbName)
+                            End If
                         Catch desc As Exception
                             Throw New Exception(vrlMensaje, desc.InnerException)
                         End Try
