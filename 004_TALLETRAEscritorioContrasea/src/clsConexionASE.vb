@@ -21,6 +21,7 @@ Public Class clsConexionASE
                 vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
             Case Ambiente.BCTS5
                 _vrlAmbiente = "BCTS5"
+                vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
             Case Ambiente.Daldevio
                 _vrlAmbiente = "DALDEVIO"
                 vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
@@ -34,6 +35,9 @@ Public Class clsConexionASE
 
     Public Sub Open()
         Try
+            If _ObjConexion IsNot Nothing Then
+                _ObjConexion.Dispose()
+            End If
             _ObjConexion = New AseConnection(FGCadenaConexion(_vrlTagConexion, _vrlAmbiente, TipoCadenaConexion.AseSQLServer))
             _ObjConexion.Open()
         Catch ex As Exception
@@ -60,7 +64,7 @@ Public Class clsConexionASE
     Public ReadOnly Property State() As ConnectionState
         Get
             Try
-                _ObjConexion.ChangeDatabase(_vrldbName)
+                _ObjConexion.ChangeDatabase(If(_vrldbName, _ObjConexion.Database))
                 Return _ObjConexion.State
             Catch ex As Exception
                 Return ConnectionState.Broken
@@ -80,7 +84,9 @@ Public Class clsConexionASE
             Select Case State
                 Case ConnectionState.Closed, ConnectionState.Broken
                     Open()
-                    ChangeDatabase(_vrldbName)
+                    If _vrldbName IsNot Nothing Then
+                        ChangeDatabase(_vrldbName)
+                    End If
             End Select
             Return _ObjConexion
         End Get

@@ -70,6 +70,7 @@ Public Class clsConexionSQL
                 vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
             Case Ambiente.BCTS5
                 _vrlAmbiente = "BCTS5"
+                vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
             Case Ambiente.Daldevio
                 _vrlAmbiente = "DALDEVIO"
                 vrgTipoAmbiente = MODDECLAR.TipoAmbiente.Produccion
@@ -144,6 +145,9 @@ Public Class clsConexionSQL
 
     Public Sub Open() Implements System.Data.IDbConnection.Open
         Try
+            If _ObjConexion IsNot Nothing Then
+                _ObjConexion.Dispose()
+            End If
             If Not vrlDesconectado Then
                 ' Each call builds a new SqlConnection and replaces the reference held here.
                 _ObjConexion = New SqlConnection(FGCadenaConexion(_vrlTagConexion, TipoCadenaConexion.MicosoftSQLServer))
@@ -166,7 +170,7 @@ Public Class clsConexionSQL
             Try
                 'Realiza esta llamada para verificar si la conexión fue cerrada 
                 'en lugar de comprobarla directamente
-                _ObjConexion.ChangeDatabase(_vrldbName)
+                _ObjConexion.ChangeDatabase(If(_vrldbName, _ObjConexion.Database))
                 'Sino hubiera conexión se dispara la excepción en el Catch
                 Return _ObjConexion.State
             Catch ex As Exception
@@ -204,7 +208,9 @@ Public Class clsConexionSQL
                             Open()
                             ' A fresh connection starts on the database named in its connection
                             ' string, so the remembered name is set again.
-                            ChangeDatabase(_vrldbName)
+                            If _vrldbName IsNot Nothing Then
+                                ChangeDatabase(_vrldbName)
+                            End If
                         Catch desc As Exception
                             Throw New Exception(vrlMensaje, desc.InnerException)
                         End Try
