@@ -69,7 +69,10 @@ Public Class NETLogger
             objLoggerSingleton = New NETLogger
             objLoggerSingleton.instanceName = _paramName
         End If
-        Return objLoggerSingleton
+        If objLoggerSingleton.instanceName = _paramName Then Return objLoggerSingleton
+        Dim objLogger As New NETLogger(_paramName)
+        objLogger.Appenders = objLoggerSingleton.Appenders
+        Return objLogger
     End Function
 
 
