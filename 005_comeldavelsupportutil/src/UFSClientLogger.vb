@@ -318,7 +318,7 @@ Public Class UFSClientLogger
             ' Caps how many rotated files are renamed. It is later cast to Short, so it must be at
             ' most 32767.
             fileAppender_t_fa.MaxBackupIndex = CInt(getProperty(_configProp, _logType + LOG_FILENUM))
-        Catch ex As FormatException
+        Catch ex As InvalidCastException
             System.Console.WriteLine(GlobalConstants.INVALID_VALUE_MSG + " " + _logType + LOG_FILENUM)
             Throw New UFSInvalidValueForConfigParam(GlobalConstants.INVALID_VALUE_MSG + " " + _logType + LOG_FILENUM)
         End Try
@@ -326,7 +326,7 @@ Public Class UFSClientLogger
         Try
             ' Read through Long and then Integer, so a size above 2147483647 makes CInt overflow.
             fileAppender_t_fa.MaximumFileSize = CInt(CLng(getProperty(_configProp, _logType + LOG_FILESIZE)))
-        Catch ex As FormatException
+        Catch ex As InvalidCastException
             System.Console.WriteLine(GlobalConstants.INVALID_VALUE_MSG + " " + _logType + LOG_FILESIZE)
             Throw New UFSInvalidValueForConfigParam(GlobalConstants.INVALID_VALUE_MSG + " " + _logType + LOG_FILESIZE)
         End Try
