@@ -93,6 +93,8 @@ Public Class ConsultaMulta
             cmd.ExecuteNonQuery()
         Catch ex As Exception
 
+        Finally
+            cnx.Close()
         End Try
 
     End Function
