@@ -68,11 +68,11 @@ Public Class EEGSAI
                 End If
 
                 ' This is the COM object's method, not the private RegistroConsultaEEGSA of this
-                ' class. The date is rebuilt month first, and CDate reads it by the current
-                ' culture's date order.
+                ' class. The date is built from its year, month and day fields, whatever the
+                ' current culture's date order.
                 resp = mq.RegistroConsultaEEGSA(CInt(id), CDbl(quita_ceros(Mid(res, 4, 10))),
                             Mid(res, 14, 10), CDbl(quita_ceros(Mid(res, 24, 12))),
-                            CDate(Mid(res, 40, 2) & "/" & Mid(res, 42, 2) & "/" & Mid(res, 36, 4)),
+                            New DateTime(CInt(Mid(res, 36, 4)), CInt(Mid(res, 40, 2)), CInt(Mid(res, 42, 2))),
                             Mid(res, 44, 35), Mid(res, 79, 40),
                             CDbl(FormatNumber(quita_ceros(Mid(res, 119, 11) & "." & Mid(res, 130, 2)), 2)),
                             CDbl(FormatNumber(quita_ceros(Mid(res, 132, 11) & "." & Mid(res, 143, 2)), 2)),
@@ -334,11 +334,11 @@ Public Class EEGSAI
             parameter.Direction = System.Data.ParameterDirection.ReturnValue
             myCMD.Parameters.Add(parameter)
 
-            myCMD.Connection.Open()
+            If myCON.State <> System.Data.ConnectionState.Open Then myCMD.Connection.Open()
             myCMD.ExecuteNonQuery()
             ObtenerSecuencial = CLng(myCMD.Parameters.Item("RETURN_VALUE").Value)
         Catch ex As Exception
-            ObtenerSecuencial = ex.Message
+            Throw
         Finally
             myCON.Close()
             myCON = Nothing
