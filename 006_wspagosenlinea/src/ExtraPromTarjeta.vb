@@ -269,7 +269,7 @@ Public Class ExtraPromTarjeta
 
                     ' The rate is padded to four digits: 5 gives "0005", 150 gives "0150". A
                     ' scaled rate of 1000 or more matches no case and adds no digits.
-                    Select Case sTasaTmp
+                    Select Case CInt(sTasaTmp)
                         Case Is < 10 : StrAtributoRetorno = StrAtributoRetorno & "000" & CInt(sTasaTmp)
                         Case Is < 100 : StrAtributoRetorno = StrAtributoRetorno & "00" & CInt(sTasaTmp)
                         Case Is < 1000 : StrAtributoRetorno = StrAtributoRetorno & "0" & CInt(sTasaTmp)
