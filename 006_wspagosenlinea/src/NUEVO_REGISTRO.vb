@@ -161,11 +161,12 @@ Public Class NUEVO_REGISTRO
     ''' </summary>
     Private Sub ConsultasBD(ByVal scommand As AseCommand)
         Try
-            Dim sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
-            scommand.Connection = sConexion
-            sConexion.Open()
-            scommand.ExecuteNonQuery()
-            sConexion.Close()
+            Using sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
+                scommand.Connection = sConexion
+                sConexion.Open()
+                scommand.ExecuteNonQuery()
+                sConexion.Close()
+            End Using
 
         Catch ex As Exception
 
