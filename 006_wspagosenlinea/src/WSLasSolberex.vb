@@ -51,16 +51,16 @@ Public Class WSLasSolberex
 
                 ' Mid truncates to the node widths (25, 25, 40, 20) and returns shorter values
                 ' unchanged.
-                nodo.Item("NOMBRE--20-").InnerXml = Mid(nombre, 1, 25)
-                nodo.Item("APELLIDO").InnerXml = Mid(apellido, 1, 25)
-                nodo.Item("DIRECCION").InnerXml = Mid(direccion, 1, 40)
-                nodo.Item("ZONA-DE-SERVICIO").InnerXml = zona
-                nodo.Item("ULTIMO-MES-PAGADO").InnerXml = cobro
+                nodo.Item("NOMBRE--20-").InnerText = Mid(nombre, 1, 25)
+                nodo.Item("APELLIDO").InnerText = Mid(apellido, 1, 25)
+                nodo.Item("DIRECCION").InnerText = Mid(direccion, 1, 40)
+                nodo.Item("ZONA-DE-SERVICIO").InnerText = zona
+                nodo.Item("ULTIMO-MES-PAGADO").InnerText = cobro
                 nodo.Item("VALIDACION").InnerXml = "N"
                 ' For example, a balance of 1234.5 becomes "1,234.50" under an en-US culture.
                 nodo.Item("CEROS1").InnerXml = String.Format("{0:n2}", importe)
                 nodo.Item("CEROS").InnerXml = "0"
-                nodo.Item("MUNICIPIO").InnerXml = Mid(municipio, 1, 20)
+                nodo.Item("MUNICIPIO").InnerText = Mid(municipio, 1, 20)
                 addJTellerNodes(doc, CStr(0), "", "S", nombre.ToUpper.Trim & " " & apellido & " saldo a pagar es Q." & String.Format("{0:n2}", importe))
 
             Else
