@@ -15,6 +15,8 @@ Public Class DispatcherTests
         Assert.Equal("1", Host.Field(reply, "retorno"))
         Assert.Equal("N", Host.Field(reply, "VALIDACION"))
         Assert.Equal("Transacción no válida para llamar al web service", Host.Field(reply, "texto_error"))
+        ' A handled code whose branch gives no answer gets the same refusal.
+        Assert.Equal("Transacción no válida para llamar al web service", Host.Field(Host.XMLIn(Host.Request("111", "", "0")), "texto_error"))
     End Sub
 
     <Fact>

@@ -148,6 +148,14 @@ Public Class BillerJobTests
         Assert.EndsWith(" NADA-1 NO EXISTE", Host.Field(unknown, "texto_error"))
     End Sub
 
+    ' Code 351 consults through wsCxCA (ReceivablesTests); its payment and reversal go to the delegacion service.
+    <Fact>
+    Public Sub PaysAndReversesThroughCode351()
+        Dim paid = Host.XMLIn(Host.Request("351", "S", "0", "NO.-POLIZA", "DS-900", "QN10-VALOR", "40.00"))
+        Assert.Equal("0", Host.Field(paid, "retorno"))
+        Assert.Equal("0", Host.Field(Host.XMLIn(Host.Request("351", "S", Host.Field(paid, "SECUENCIA"), "NO.-POLIZA", "DS-900", "QN10-VALOR", "40.00")), "retorno"))
+    End Sub
+
     ' W44 TIGO top-up (343): the consult answers nothing, the top-up adds credit.
     <Fact>
     Public Sub TopsUpATigoPrepaidLine()

@@ -577,7 +577,7 @@ Public Class PAGOSENLINEA
                     Return wsCxCA_ConsultaPrevia.FncConsultaUnaVidaFeliz(xml)
                 End If
                 ' Delegacion Seguros para CARRERA COBAN
-            ElseIf strCodTranstaccion = "351" Then
+            ElseIf strCodTranstaccion = "351" AndAlso node1("VALIDACION").innerXml = "" AndAlso node1("SECUENCIA").innerXml = "0" Then
                 If node1("VALIDACION").innerXml = "" And node1("SECUENCIA").innerXml = "0" Then
                     Return wsCxCA_ConsultaPrevia.FncConsultaCarreraCoban(xml)
                 End If
@@ -864,19 +864,24 @@ Public Class PAGOSENLINEA
                     Return xmlDocument.InnerXml
                 End If
             End If
+            jTellerCommon.addJTellerNodes(xmlDocument, "1", "Transacción no válida para llamar al web service", "N", "0")
+            strResult = xmlDocument.InnerXml
             node1 = Nothing
         Catch ex As Exception
-            Dim strCodError As String = xmlDocument.ChildNodes(1).Attributes("code").InnerText
+            Dim nodeError As XmlNode = xmlDocument.DocumentElement
+            If nodeError Is Nothing Then nodeError = xmlDocument.AppendChild(xmlDocument.CreateElement("error"))
+            Dim strCodError As String = ""
+            If Not nodeError.Attributes("code") Is Nothing Then strCodError = nodeError.Attributes("code").InnerText
             If strCodError = "815" Or strCodError = "819" Or strCodError = "1815" Or strCodError = "1819" Then
                 common.writeToBULog("ERROR EN TARJETA TALLETRA|" & ex.Message & "|" & ex.StackTrace & "|" & xml)
             End If
             Dim objError As XmlElement
             objError = xmlDocument.CreateElement("retorno")
             objError.InnerText = "1"
-            xmlDocument.ChildNodes(1).AppendChild(objError)
+            nodeError.AppendChild(objError)
             objError = xmlDocument.CreateElement("texto_error")
             objError.InnerText = "<![CDATA[Proviene de XMLIn" & ex.Message & "  *  " & strResult & "]]>"
-            xmlDocument.ChildNodes(1).AppendChild(objError)
+            nodeError.AppendChild(objError)
             strResult = xmlDocument.OuterXml
 
         Finally
