@@ -45,6 +45,7 @@ Public Class jTellerCommon
 
         ' The cases are numeric, so typ is compared as a number and "01" matches 1. Unmatched
         ' values come back unchanged.
+        If Not IsNumeric(typ) Then Return typ
         Select Case typ
             Case 1 : Return "P"
             Case 2 : Return "C"
