@@ -186,7 +186,9 @@ Public Class liqLanrorio
             Throw New Exception(ex.Message)
         Finally
             dr = Nothing
-            cmd.Dispose()
+            If cmd IsNot Nothing Then
+                cmd.Dispose()
+            End If
             cmd = Nothing
             conn.Dispose()
             conn.Close()
