@@ -9,8 +9,8 @@ Public Class nuevo_modelo
 
     ''' <summary>
     ''' Returns the current value of the single 'unico' counter row and stores that value plus one.
-    ''' It returns 0 when the row is missing or when any step throws, so 0 never marks a real
-    ''' number.
+    ''' It returns 0 when the row is missing, when the counter changed after the read, or when any
+    ''' step throws, so 0 never marks a real number.
     ''' </summary>
     Public Function Secuencial(ByVal Formulario As String) As String
         Dim SecuencialBV As Int32
@@ -26,7 +26,7 @@ Public Class nuevo_modelo
         sConexion = New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
 
         scommand = New AseCommand("SELECT si_actual FROM bv_secuenciales_lorletix WHERE si_formulario = 'unico'", sConexion)
-        scommand_Secuencial = New AseCommand("UPDATE bv_secuenciales_lorletix SET si_actual = @i_si_actual WHERE si_formulario = 'unico'", sConexion)
+        scommand_Secuencial = New AseCommand("UPDATE bv_secuenciales_lorletix SET si_actual = @i_si_actual WHERE si_formulario = 'unico' AND si_actual = @i_si_anterior", sConexion)
 
         Dim si_actual As Integer
 
@@ -63,8 +63,9 @@ Public Class nuevo_modelo
             scommand_Secuencial.CommandType = CommandType.Text
 
             scommand_Secuencial.Parameters.Add("@i_si_actual", si_actual)
+            scommand_Secuencial.Parameters.Add("@i_si_anterior", SecuencialBV)
 
-            scommand_Secuencial.ExecuteNonQuery()
+            If scommand_Secuencial.ExecuteNonQuery() = 0 Then Return 0
 
             sConexion.Close()
 
@@ -75,6 +76,8 @@ Public Class nuevo_modelo
         Catch ex As Exception
             Return 0
 
+        Finally
+            sConexion.Close()
         End Try
     End Function
 
@@ -89,7 +92,7 @@ Public Class nuevo_modelo
 
             strSQL = "INSERT INTO bv_pagos_lorletix_nv (pi_notransaccion, pi_estado, pi_xml_in_consultap, pi_xml_trn_jt) VALUES (@i_pi_notransaccion, 13, @i_pi_xml_in_consultap, @i_pi_trxjt)"
 
-            Dim sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
+            Using sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
             Dim scommand As New AseCommand(strSQL, sConexion)
 
             sConexion.Open()
@@ -102,6 +105,7 @@ Public Class nuevo_modelo
             scommand.ExecuteNonQuery()
 
             sConexion.Close()
+            End Using
 
         Catch Ex As Exception
         End Try
@@ -117,7 +121,7 @@ Public Class nuevo_modelo
 
             strSQL = "UPDATE bv_pagos_lorletix_nv SET pi_xml_in_solicitar = @i_pi_xml_in_solicitar, pi_estado = 12 WHERE pi_notransaccion = @i_pi_notransaccion"
 
-            Dim sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
+            Using sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
             Dim scommand As New AseCommand(strSQL, sConexion)
 
             sConexion.Open()
@@ -129,6 +133,7 @@ Public Class nuevo_modelo
             scommand.ExecuteNonQuery()
 
             sConexion.Close()
+            End Using
 
         Catch Ex As Exception
         End Try
@@ -145,7 +150,7 @@ Public Class nuevo_modelo
             strSQL = "UPDATE bv_pagos_lorletix_nv SET pi_xml_in_consultar = @i_pi_xml_in_consultar, pi_xml_out_consultar = @i_pi_xml_out_consultar, pi_xml_out_consultap = @i_pi_xml_out_consultap, pi_estado = 10, pi_sessionid = @i_pi_sessionid "
             strSQL = strSQL + "WHERE pi_notransaccion = @i_pi_notransaccion"
 
-            Dim sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
+            Using sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
             Dim scommand As New AseCommand(strSQL, sConexion)
 
             sConexion.Open()
@@ -160,6 +165,7 @@ Public Class nuevo_modelo
             scommand.ExecuteNonQuery()
 
             sConexion.Close()
+            End Using
 
         Catch Ex As Exception
         End Try
@@ -177,7 +183,7 @@ Public Class nuevo_modelo
             strSQL = "UPDATE bv_pagos_lorletix_nv SET pi_xml_in_pago = @i_pi_xml_in_pago, pi_estado = 9 "
             strSQL = strSQL + "WHERE pi_sessionid = @i_pi_sessionid"
 
-            Dim sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
+            Using sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
             Dim scommand As New AseCommand(strSQL, sConexion)
 
             sConexion.Open()
@@ -189,6 +195,7 @@ Public Class nuevo_modelo
             scommand.ExecuteNonQuery()
 
             sConexion.Close()
+            End Using
 
         Catch Ex As Exception
         End Try
@@ -204,7 +211,7 @@ Public Class nuevo_modelo
             strSQL = "UPDATE bv_pagos_lorletix_nv SET pi_xml_in_pagor = @i_pi_xml_in_pagor, pi_xml_out_pagor = @i_pi_xml_out_pagor, pi_xml_out_pago = @i_pi_xml_out_pago, pi_estado = 8 "
             strSQL = strSQL + "WHERE pi_sessionid = @i_pi_sessionid"
 
-            Dim sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
+            Using sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
             Dim scommand As New AseCommand(strSQL, sConexion)
 
             sConexion.Open()
@@ -218,8 +225,10 @@ Public Class nuevo_modelo
             scommand.ExecuteNonQuery()
 
             sConexion.Close()
+            End Using
 
         Catch Ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -233,7 +242,7 @@ Public Class nuevo_modelo
             strSQL = "UPDATE bv_pagos_lorletix_nv SET pi_xml_in_reversar = @i_pi_xml_in_reversar, pi_xml_out_reversar = @i_pi_xml_out_reversar, pi_xml_out_reversa = @i_pi_xml_out_reversa, pi_estado = 6 "
             strSQL = strSQL + "WHERE pi_notransaccion = @i_pi_notransaccion"
 
-            Dim sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
+            Using sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
             Dim scommand As New AseCommand(strSQL, sConexion)
 
             sConexion.Open()
@@ -247,6 +256,7 @@ Public Class nuevo_modelo
             scommand.ExecuteNonQuery()
 
             sConexion.Close()
+            End Using
 
         Catch Ex As Exception
         End Try
@@ -265,7 +275,7 @@ Public Class nuevo_modelo
             strSQL = "UPDATE bv_pagos_lorletix_nv SET pi_xml_in_reversa = @i_pi_xml_in_reversa, pi_estado = 7 "
             strSQL = strSQL + "WHERE pi_notransaccion = @i_pi_notransaccion"
 
-            Dim sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
+            Using sConexion As New AseConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("SybaseCxCA"))
             Dim scommand As New AseCommand(strSQL, sConexion)
 
             sConexion.Open()
@@ -277,6 +287,7 @@ Public Class nuevo_modelo
             scommand.ExecuteNonQuery()
 
             sConexion.Close()
+            End Using
 
         Catch Ex As Exception
         End Try
@@ -330,6 +341,8 @@ Public Class nuevo_modelo
         Catch Ex As Exception
             Return 0
 
+        Finally
+            sConexion.Close()
         End Try
     End Function
 
