@@ -86,6 +86,7 @@ Public Class wsAbastos
                 returnCode = False
             End If
         Catch
+            Throw
         Finally
             servicio = Nothing
             xmlD = Nothing
@@ -111,6 +112,7 @@ Public Class wsAbastos
                 returnCode = False
             End If
         Catch
+            Throw
         Finally
             servicio = Nothing
         End Try
