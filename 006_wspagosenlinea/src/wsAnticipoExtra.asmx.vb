@@ -184,6 +184,7 @@ Public Class wsAnticipoExtra
             Dim Parametro01 As New SqlClient.SqlParameter("@NOAUTORIZA", numcuota01)
             'Variables 
             Dim intValida As Integer = 0
+            Try
             With cmd
                 .CommandType = CommandType.StoredProcedure
                 .Parameters.Clear()
@@ -191,6 +192,10 @@ Public Class wsAnticipoExtra
                 .Parameters.Add(Parametro01)
                 intValida = CInt(cmd.ExecuteScalar)
             End With
+            Finally
+                cmd.Dispose()
+                Conexion.Close()
+            End Try
             'fin validacion para una sola consulta
             If intValida >= 3 Then
                 respuesta = wsExtra.AnticipoPago01(Medio.Cajas, NoTarjeta01, Moneda, Efectivo01, Bcheque01, Bcheque02, Bcheque03, numcuota01, TipoPago, CorreFechas, CobraCargo, Licencia, buser, bsucur)
@@ -218,7 +223,7 @@ Public Class wsAnticipoExtra
                 str = String.Format("EL PAGO ANTICIPADO NO PUEDE SER APLICADO, NO CUMPLE CON POLITICAS")
                 jTellerCommon.addJTellerNodes(doc, 1, str, "N")
             Else
-                str = String.Format("ERROR EN EL PAGO{0}MENSAJE: {1}", Chr(13) & Chr(10), respuesta(0).Descripcion)
+                str = String.Format("ERROR EN EL PAGO{0}MENSAJE: {1}", Chr(13) & Chr(10), "EL PAGO ANTICIPADO NO PUEDE SER APLICADO, NO CUMPLE CON POLITICAS")
                 jTellerCommon.addJTellerNodes(doc, 1, str, "N")
             End If
         Catch ex As Exception
