@@ -66,7 +66,7 @@ Public Class wsAsePrincipal
                     If Convert.ToBoolean(strFieldList(0)) = False Then
                         Throw New Exception(strFieldList(1))
                     End If
-                    xmlTree.Item("NOMBRE").InnerXml = strFieldList(1)
+                    xmlTree.Item("NOMBRE").InnerText = strFieldList(1)
                     xmlTree.Item("CUOTA").InnerXml = strFieldList(2)
                     xmlTree.Item("FECHA-VENCIMIENTO").InnerXml = strFieldList(3)
                     xmlTree.Item("NO.-FACTURA").InnerXml = strFieldList(4)

@@ -56,14 +56,14 @@ Public Class wsAseguradora
                         oDOMXML.LoadXml(strXML)
                         If bRespuesta Then
                             'Construye el XML con la información necesaria para JTeller
-                            .Item("NOMBRES").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/Nombre").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/Nombre").InnerText.Trim)
-                            .Item("APELLIDOS").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/Apellido").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/Apellido").InnerText.Trim)
-                            .Item("NO-DE-ORDEN").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/TipoId").InnerText = ".", "A01", oDOMXML.SelectSingleNode("//transaction/TipoId").InnerText)
-                            .Item("NO.-DE-CEDULA").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/NumId").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/NumId").InnerText.Trim)
-                            .Item("DESCRIPCION").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/Descripcion").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/Descripcion").InnerText.Trim)
-                            .Item("FECHA-TRANSACCION").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/FechTran").InnerText.Trim.Length = 0, "01011900", oDOMXML.SelectSingleNode("//transaction/FechTran").InnerText.Trim)
-                            .Item("FECHA-CONSTITUCION").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/FechCons").InnerText.Trim.Length = 0, "01011900", oDOMXML.SelectSingleNode("//transaction/FechCons").InnerText.Trim)
-                            .Item("ESTADO").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/Cell").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/Cell").InnerText.Trim)
+                            .Item("NOMBRES").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/Nombre").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/Nombre").InnerText.Trim)
+                            .Item("APELLIDOS").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/Apellido").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/Apellido").InnerText.Trim)
+                            .Item("NO-DE-ORDEN").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/TipoId").InnerText = ".", "A01", oDOMXML.SelectSingleNode("//transaction/TipoId").InnerText)
+                            .Item("NO.-DE-CEDULA").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/NumId").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/NumId").InnerText.Trim)
+                            .Item("DESCRIPCION").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/Descripcion").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/Descripcion").InnerText.Trim)
+                            .Item("FECHA-TRANSACCION").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/FechTran").InnerText.Trim.Length = 0, "01011900", oDOMXML.SelectSingleNode("//transaction/FechTran").InnerText.Trim)
+                            .Item("FECHA-CONSTITUCION").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/FechCons").InnerText.Trim.Length = 0, "01011900", oDOMXML.SelectSingleNode("//transaction/FechCons").InnerText.Trim)
+                            .Item("ESTADO").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/Cell").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/Cell").InnerText.Trim)
                             .Item("FECHA-DE-NACIMIENTO").InnerXml = strFechaNacimiento
                             .Item("SEXO").InnerXml = "M"
                             .Item("DIRECCION").InnerXml = "."
@@ -109,17 +109,17 @@ Public Class wsAseguradora
                         End If
 
                         'Construye las parámetros
-                        strParametros = "celular=" & CodificaValor(.Item("NO-CELULAR").InnerXml.Trim)
+                        strParametros = "celular=" & CodificaValor(.Item("NO-CELULAR").InnerText.Trim)
                         strParametros = strParametros & "&Accion=ActualizacionCel"
-                        strParametros = strParametros & "&tipo_id=" & CodificaValor(.Item("NO-DE-ORDEN").InnerXml.Trim)
-                        strParametros = strParametros & "&nombre=" & CodificaValor(.Item("NOMBRES").InnerXml.Trim)
-                        strParametros = strParametros & "&apellido=" & CodificaValor(.Item("APELLIDOS").InnerXml.Trim)
-                        strParametros = strParametros & "&num_id=" & CodificaValor(.Item("NO.-DE-CEDULA").InnerXml.Trim)
+                        strParametros = strParametros & "&tipo_id=" & CodificaValor(.Item("NO-DE-ORDEN").InnerText.Trim)
+                        strParametros = strParametros & "&nombre=" & CodificaValor(.Item("NOMBRES").InnerText.Trim)
+                        strParametros = strParametros & "&apellido=" & CodificaValor(.Item("APELLIDOS").InnerText.Trim)
+                        strParametros = strParametros & "&num_id=" & CodificaValor(.Item("NO.-DE-CEDULA").InnerText.Trim)
                         ' Mid is 1-based: characters 1-2, 3-4 and 5-8 give dd/MM/yyyy.
                         strParametros = strParametros & "&fecha_nac=" & CodificaValor(Mid(strFechaDeNacimiento, 1, 2) & "/" & Mid(strFechaDeNacimiento.Trim, 3, 2) & "/" & Mid(strFechaDeNacimiento, 5, 4))
-                        strParametros = strParametros & "&sexo=" & CodificaValor(.Item("SEXO").InnerXml.Trim)
-                        strParametros = strParametros & "&direccion=" & CodificaValor(.Item("DIRECCION").InnerXml.Trim)
-                        strParametros = strParametros & "&cons=" & CodificaValor(.Item("CONSTITUCION").InnerXml.Trim)
+                        strParametros = strParametros & "&sexo=" & CodificaValor(.Item("SEXO").InnerText.Trim)
+                        strParametros = strParametros & "&direccion=" & CodificaValor(.Item("DIRECCION").InnerText.Trim)
+                        strParametros = strParametros & "&cons=" & CodificaValor(.Item("CONSTITUCION").InnerText.Trim)
                         ' Agency and teller are integers, so they are appended without
                         ' CodificaValor.
                         strParametros = strParametros & "&agencia=" & bAgencia
@@ -161,11 +161,11 @@ Public Class wsAseguradora
                             ' reads the same node, so it must exist.
                             strFechaNacReclamo = IIf(oDOMXML.SelectSingleNode("//transaction/fecha_nac").InnerText.Trim.Length = 0, "01011900", Mid(oDOMXML.SelectSingleNode("//transaction/fecha_nac").InnerText, 1, 2) & Mid(oDOMXML.SelectSingleNode("//transaction/fecha_nac").InnerText, 4, 2) & Mid(oDOMXML.SelectSingleNode("//transaction/fecha_nac").InnerText, 7, 4))
 
-                            .Item("NOMBRES").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/nombre").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/nombre").InnerText.Trim)
-                            .Item("APELLIDOS").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/apellido").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/apellido").InnerText.Trim)
+                            .Item("NOMBRES").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/nombre").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/nombre").InnerText.Trim)
+                            .Item("APELLIDOS").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/apellido").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/apellido").InnerText.Trim)
                             .Item("FECHA-DE-NACIMIENTO").InnerXml = strFechaNacReclamo
-                            .Item("SEXO").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/sexo").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/sexo").InnerText.Trim)
-                            .Item("VALOR-RECLAMABLE").InnerXml = IIf(oDOMXML.SelectSingleNode("//transaction/disponible").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/disponible").InnerText.Trim)
+                            .Item("SEXO").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/sexo").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/sexo").InnerText.Trim)
+                            .Item("VALOR-RECLAMABLE").InnerText = IIf(oDOMXML.SelectSingleNode("//transaction/disponible").InnerText.Trim.Length = 0, " ", oDOMXML.SelectSingleNode("//transaction/disponible").InnerText.Trim)
                             'Inicializa estos campos nulos en el host
                             .Item("DIAGNOSTICO").InnerXml = " "
                             .Item("QA10-NIT").InnerXml = " "
@@ -193,7 +193,7 @@ Public Class wsAseguradora
                         Dim vNit
 
                         strFecha = .Item("FECHA-OCURRENCIA").InnerXml.Trim
-                        strNit = .Item("QA10-NIT").InnerXml.Trim
+                        strNit = .Item("QA10-NIT").InnerText.Trim
                         strNitPrefi = ""
                         strNitLetra = ""
 
@@ -216,22 +216,22 @@ Public Class wsAseguradora
 
                         'Construye las parámetros
                         strParametros = "Accion=CreaReclamo"
-                        strParametros = strParametros & "&celular=" & CodificaValor(.Item("NO-CELULAR").InnerXml.Trim)
-                        strParametros = strParametros & "&diagnostico=" & CodificaValor(.Item("DIAGNOSTICO").InnerXml.Trim)
+                        strParametros = strParametros & "&celular=" & CodificaValor(.Item("NO-CELULAR").InnerText.Trim)
+                        strParametros = strParametros & "&diagnostico=" & CodificaValor(.Item("DIAGNOSTICO").InnerText.Trim)
                         ' The occurrence date is also sent as the invoice date further down.
                         strParametros = strParametros & "&ocurrencia=" & CodificaValor(Mid(strFecha, 1, 2) & "/" & Mid(strFecha.Trim, 3, 2) & "/" & Mid(strFecha, 5, 4))
-                        strParametros = strParametros & "&reclamo=" & CodificaValor(.Item("VALOR-RECLAMABLE").InnerXml)
+                        strParametros = strParametros & "&reclamo=" & CodificaValor(.Item("VALOR-RECLAMABLE").InnerText)
                         strParametros = strParametros & "&agencia=" & bAgencia
                         strParametros = strParametros & "&cajero=" & iCajero
                         ' The identifier type is fixed to NIT.
                         strParametros = strParametros & "&cTipoId=NIT"
                         strParametros = strParametros & "&nit=" & CodificaValor(strNitPrefi)
                         strParametros = strParametros & "&dVerificador=" & CodificaValor(strNitLetra)
-                        strParametros = strParametros & "&serieFact=" & CodificaValor(.Item("SERIE-DE-FACTURA").InnerXml.Trim)
-                        strParametros = strParametros & "&nFactura=" & CodificaValor(.Item("NO.-FACTURA").InnerXml.Trim)
+                        strParametros = strParametros & "&serieFact=" & CodificaValor(.Item("SERIE-DE-FACTURA").InnerText.Trim)
+                        strParametros = strParametros & "&nFactura=" & CodificaValor(.Item("NO.-FACTURA").InnerText.Trim)
                         strParametros = strParametros & "&FechaFactura=" & CodificaValor(Mid(strFecha, 1, 2) & "/" & Mid(strFecha.Trim, 3, 2) & "/" & Mid(strFecha, 5, 4))
-                        strParametros = strParametros & "&MontoFact=" & CodificaValor(.Item("VALOR-FACTURA").InnerXml.Trim)
-                        strParametros = strParametros & "&IndicIva=" & CodificaValor(.Item("IVA--F4-AYUDA-").InnerXml.Trim)
+                        strParametros = strParametros & "&MontoFact=" & CodificaValor(.Item("VALOR-FACTURA").InnerText.Trim)
+                        strParametros = strParametros & "&IndicIva=" & CodificaValor(.Item("IVA--F4-AYUDA-").InnerText.Trim)
 
                         ' Claim creation goes through Actualizacion, so an empty CError is
                         ' accepted as success.
@@ -324,14 +324,16 @@ Public Class wsAseguradora
             dataStream.Write(data, 0, data.Length())
             dataStream.Close()
             Respond = req.GetResponse()
-            ' Code page 1252 matches the encoding CodificaValor uses for request values.
-            encode = System.Text.Encoding.GetEncoding(1252)
+            Try
+                ' Code page 1252 matches the encoding CodificaValor uses for request values.
+                encode = System.Text.Encoding.GetEncoding(1252)
 
-            readStream = New System.IO.StreamReader(Respond.GetResponseStream(), encode)
+                readStream = New System.IO.StreamReader(Respond.GetResponseStream(), encode)
 
-            wstrXmlRespuesta = readStream.ReadToEnd()
-
-            Respond.Close()
+                wstrXmlRespuesta = readStream.ReadToEnd()
+            Finally
+                Respond.Close()
+            End Try
             readStream.Close()
             domRespuesta.LoadXml(wstrXmlRespuesta)
 
@@ -387,13 +389,15 @@ Public Class wsAseguradora
             dataStream.Write(data, 0, data.Length())
             dataStream.Close()
             Respond = req.GetResponse()
-            encode = System.Text.Encoding.GetEncoding(1252)
+            Try
+                encode = System.Text.Encoding.GetEncoding(1252)
 
-            readStream = New System.IO.StreamReader(Respond.GetResponseStream(), encode)
+                readStream = New System.IO.StreamReader(Respond.GetResponseStream(), encode)
 
-            wstrXmlRespuesta = readStream.ReadToEnd()
-
-            Respond.Close()
+                wstrXmlRespuesta = readStream.ReadToEnd()
+            Finally
+                Respond.Close()
+            End Try
             readStream.Close()
             domRespuesta.LoadXml(wstrXmlRespuesta)
 
@@ -447,13 +451,15 @@ Public Class wsAseguradora
             dataStream.Write(data, 0, data.Length())
             dataStream.Close()
             Respond = req.GetResponse()
-            encode = System.Text.Encoding.GetEncoding(1252)
+            Try
+                encode = System.Text.Encoding.GetEncoding(1252)
 
-            readStream = New System.IO.StreamReader(Respond.GetResponseStream(), encode)
+                readStream = New System.IO.StreamReader(Respond.GetResponseStream(), encode)
 
-            wstrXmlRespuesta = readStream.ReadToEnd()
-
-            Respond.Close()
+                wstrXmlRespuesta = readStream.ReadToEnd()
+            Finally
+                Respond.Close()
+            End Try
             readStream.Close()
             domRespuesta.LoadXml(wstrXmlRespuesta)
 
