@@ -11,11 +11,11 @@ Public Class CLS_FUNCIONES_BOBEDAS
     'XML
     Private Shared VRL_CABEZA_XML As String = "transaction/"
     'SQL SERVER
-    Private Shared OBJ_SQL_CONECCION As SqlConnection
+    <ThreadStatic()> Private Shared OBJ_SQL_CONECCION As SqlConnection
     Private Shared asdf As SqlConnection
-    Private Shared OBJ_SQL_READER As SqlDataReader
-    Private Shared OBJ_SQL_COMMAND As SqlCommand
-    Private Shared VRL_RESPUESTA_SP As Integer
+    <ThreadStatic()> Private Shared OBJ_SQL_READER As SqlDataReader
+    <ThreadStatic()> Private Shared OBJ_SQL_COMMAND As SqlCommand
+    <ThreadStatic()> Private Shared VRL_RESPUESTA_SP As Integer
 
     'FUNCIONES COMUNES
     Private Shared Function PL_LEER_XML_NODO(ByVal PMNodo As String, ByVal PMXmlDocumento As XmlDocument) As String

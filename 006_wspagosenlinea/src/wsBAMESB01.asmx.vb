@@ -11,9 +11,9 @@ Imports System.Security
 
 Public Class wsBAMESB01
 
-    Private Shared NoAgencia As String
-    Private Shared NoCajero As String
-    Private Shared NoTran As String
+    <ThreadStatic()> Private Shared NoAgencia As String
+    <ThreadStatic()> Private Shared NoCajero As String
+    <ThreadStatic()> Private Shared NoTran As String
 
     Public Shared Function TransaccionESB(ByVal jTellerXML As String) As String
 
@@ -61,6 +61,7 @@ Public Class wsBAMESB01
                 MyFile = New StreamReader(XmlFile)
 
                 XmlPlanoIn = MyFile.ReadToEnd
+                MyFile.Close()
 
                 ' Each setting is a "|"-separated list of "a^b" pairs. For input, "X^Y" replaces
                 ' "%Y%" with the text of request element X. For output, a is the path under
