@@ -147,7 +147,7 @@ Public Class wsChqD
 			 & "exec cob_sbancarios..sp_busca_cheque_cliente @i_user          = " & valorSql(cajero) & ",@i_ofi           = " & valorSql(noAgencia) _
 			 & ",@i_moneda        = " & valorSql(moneda) & ",@i_tipo_cuenta   = " & valorSql(tipoCuenta) _
 			 & ",@i_valorchq   = " & valorSql(valorCheque) & "," & whereClausa _
-			 & "@o_ii_serie      = @w_serie out,@o_ii_cheque     = @w_cheque out" _
+			 & "@o_ii_serie      = @w_serie out" _
 			 & ",@o_ii_cheque     = @w_cheque out" _
 			 & ",@o_nombre        = @w_nombre out,@o_cod_cliente   = @w_cod_cliente out" _
 			 & ",@o_nom_ciudad   = @w_nom_ciudad out,@o_fecha   = @w_fecha out" _
