@@ -31,8 +31,9 @@ Public Class wsComcel
             If Mid(hilera, 1, 1) = "-" Then
                 hilera = Mid(hilera, 2, Len(hilera))
                 hilera_temporal = "-"
+            Else
+                hilera = Mid(hilera, 2, Len(hilera))
             End If
-            hilera = Mid(hilera, 2, Len(hilera))
         Loop
         If Mid(hilera, 1, 1) = "." Then
             hilera = "0" & hilera
@@ -294,9 +295,9 @@ Public Class wsComcel
                 Elem("SECUENCIA").InnerXml = Trim(secuencial)
 
                 If CDbl(tipo_pago) = TipoPagoComcel.Prepago Then
-                    If Mid(resultado, 1, 5) <> "ERROR" Then
+                    If Mid(resultado, 1, 5) <> "ERROR" And resultado <> "-1" Then
                         ' A prepaid reply carries its result code at positions 63-64, and "00" is
-                        ' the only accepted code. Only codes 01 to 05 have a message for the
+                        ' the only accepted code. Codes 01 to 05 have their own message for the
                         ' teller.
                         If Mid(resultado, 63, 2) = "00" Then
 
@@ -325,6 +326,8 @@ Public Class wsComcel
                                 jTellerCommon.addJTellerNodes(Doc_XML, CStr(1), "REVERSION NO CORRESPONDE A RECARGA", "N", "0")
                             ElseIf Mid(resultado, 63, 2) = "05" Then
                                 jTellerCommon.addJTellerNodes(Doc_XML, CStr(1), "CANTIDAD INVALIDA", "N", "0")
+                            Else
+                                jTellerCommon.addJTellerNodes(Doc_XML, CStr(1), "PAGO NO ACEPTADO EN COMCEL", "N", "0")
                             End If
                         End If
                     Else
@@ -352,7 +355,7 @@ Public Class wsComcel
 
                 ElseIf CDbl(tipo_pago) = TipoPagoComcel.Postpago Then
 
-                    If Mid(resultado, 1, 5) <> "ERROR" Then
+                    If Mid(resultado, 1, 5) <> "ERROR" And resultado <> "-1" Then
                         ' A postpaid reply puts the result code at 107-108, the authorization
                         ' number at 109-114 and, on rejection, the carrier's text at 115-154.
                         If Mid(resultado, 107, 2) = "00" Then
@@ -564,8 +567,15 @@ Public Class wsComcel
                             jTellerCommon.addJTellerNodes(Doc_XML, CStr(0), "", "S", "0")
                         Else
 
-                            ' A rejected postpaid reversal writes nothing, so the row keeps estado
-                            ' -20.
+                            ' A rejected postpaid reversal writes estado 0 with the carrier's
+                            ' reply.
+                            sql = "UPDATE cob_remesas..bv_pagos_comcel SET estado = 0,fecha_respuesta_reversa = GETDATE(),mensaje_respuesta_reversa = @mensaje_respuesta where secuencial = @secuencial"
+                            cmd.CommandText = sql
+                            cmd.Parameters.Clear()
+                            AgregarParametro(cmd, "@mensaje_respuesta", resultado)
+                            AgregarParametro(cmd, "@secuencial", CLng(secuencial))
+                            cmd.ExecuteNonQuery()
+
                             jTellerCommon.addJTellerNodes(Doc_XML, CStr(1), Trim(Mid(resultado, 115, 40)), "N", "0")
                         End If
                     Else

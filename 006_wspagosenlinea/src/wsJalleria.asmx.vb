@@ -19,8 +19,9 @@ Public Class wsJalleria
             If Mid(hilera, 1, 1) = "-" Then
                 hilera = Mid(hilera, 2, Len(hilera))
                 negativo = "-"
+            Else
+                hilera = Mid(hilera, 2, Len(hilera))
             End If
-            hilera = Mid(hilera, 2, Len(hilera))
         End While
 
         ' el siguiente ciclo verifica si existe un punto, al inicio de la hilera
