@@ -92,7 +92,7 @@ Public Class wsCxCA_ConsultaPrevia
                 ' replaced. A nine-character name gains eleven trailing spaces, and a 25-character
                 ' name loses its last five. The value is parsed as markup, so an & or < in the
                 ' name throws and ends in the error reply.
-                jnodo.Item("NOMBRE").InnerXml = strNombre
+                jnodo.Item("NOMBRE").InnerText = strNombre
                 ' The money value is converted to text under the current culture, so the decimal
                 ' separator follows the server's regional settings.
                 jnodo.Item("MONTO").InnerXml = p_Total_Pagar.Value
@@ -208,7 +208,7 @@ Public Class wsCxCA_ConsultaPrevia
 
                 'Pagos de otros Servicios
                 strNombre = p_Nombres.Value.ToString.PadRight(20, " ").Substring(0, 20).Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N")
-                jnodo.Item("NOMBRE").InnerXml = strNombre
+                jnodo.Item("NOMBRE").InnerText = strNombre
                 jnodo.Item("MONTO").InnerXml = p_Total_Pagar.Value
                 jnodo.Item("CEROS").InnerXml = "0"
                 jnodo.Item("CEROS1").InnerXml = "0"
@@ -300,7 +300,7 @@ Public Class wsCxCA_ConsultaPrevia
                 'Pagos de otros Servicios
                 strNombre = p_Nombres.Value.ToString.PadRight(20, " ").Substring(0, 20).Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N")
 
-                jnodo.Item("NOMBRE-DEUDOR").InnerXml = strNombre
+                jnodo.Item("NOMBRE-DEUDOR").InnerText = strNombre
                 jnodo.Item("TOTAL").InnerXml = p_Total_Pagar.Value
                 jnodo.Item("CEROS").InnerXml = "0"
                 jnodo.Item("CEROS1").InnerXml = "0"
@@ -392,7 +392,7 @@ Public Class wsCxCA_ConsultaPrevia
                 'Pagos de otros Servicios
                 strNombre = p_Nombres.Value.ToString.PadRight(20, " ").Substring(0, 20).Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N")
 
-                jnodo.Item("NOMBRE-DEUDOR").InnerXml = strNombre
+                jnodo.Item("NOMBRE-DEUDOR").InnerText = strNombre
                 jnodo.Item("TOTAL").InnerXml = p_Total_Pagar.Value
                 jnodo.Item("CEROS").InnerXml = "0"
                 jnodo.Item("CEROS1").InnerXml = "0"
@@ -501,7 +501,7 @@ Public Class wsCxCA_ConsultaPrevia
                 'Pagos 
                 strNombre = p_Nombres.Value.ToString.PadRight(20, " ").Substring(0, 20).Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N")
 
-                jnodo.Item("NOMBRE-DE-USAURIO").InnerXml = strNombre
+                jnodo.Item("NOMBRE-DE-USAURIO").InnerText = strNombre
                 ' Operator text is trimmed and its accents replaced, but it is not cut to a fixed
                 ' width.
                 jnodo.Item("OPERADOR").InnerXml = p_Operador.Value.ToString.Trim.Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N")
@@ -592,7 +592,7 @@ Public Class wsCxCA_ConsultaPrevia
                 strNombre = drResultados.Item("Nombres").ToString.Trim.Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u")
                 strApellidos = drResultados.Item("Apellidos").ToString.Trim.Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u")
 
-                jnodo.Item("NOMBRE--20-").InnerXml = strNombre
+                jnodo.Item("NOMBRE--20-").InnerText = strNombre
                 jnodo.Item("APELLIDOS--20-").InnerXml = strApellidos
 
                 ' Row values are converted to text by VB. A null column throws in that conversion
@@ -673,7 +673,7 @@ Public Class wsCxCA_ConsultaPrevia
 
                 strNombre = drResultados.Item("Nombres").ToString.Trim.Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u")
 
-                jnodo.Item("NOMBRE-DEL-ALUMNO").InnerXml = strNombre
+                jnodo.Item("NOMBRE-DEL-ALUMNO").InnerText = strNombre
 
                 jnodo.Item("GRADO").InnerXml = drResultados.Item("Grado")
                 jnodo.Item("MES").InnerXml = drResultados.Item("UltimoMes")
@@ -751,7 +751,7 @@ Public Class wsCxCA_ConsultaPrevia
                 ' 30-character cap.
                 strNombre = strNombre.Trim().ToUpper().Replace("'", " ").Replace("&", " ").Replace("Ñ", "N")
 
-                jnodo.Item("NOMBRE--20-").InnerXml = strNombre
+                jnodo.Item("NOMBRE--20-").InnerText = strNombre
 
                 ' The identifier the teller entered is overwritten by the one stored with the
                 ' record.
@@ -842,7 +842,7 @@ Public Class wsCxCA_ConsultaPrevia
 
                 strNombre = drResultados.Item("Nombres").ToString.Trim.Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u")
 
-                jnodo.Item("NOMBRE-DEL-ALUMNO").InnerXml = strNombre
+                jnodo.Item("NOMBRE-DEL-ALUMNO").InnerText = strNombre
 
 
                 ' These column names (Grado, Mes, Curso, Gira, mora, Total) differ from the other
@@ -1364,7 +1364,7 @@ Public Class wsCxCA_ConsultaPrevia
                         ' in the error reply.
                         dTotalPorPagar = dTotalPorPagar + drResultados.Item("sa_valor")
 
-                        strCuotasPendientes = strCuotasPendientes + FechaCuota(drResultados.Item("sa_fecha_cuota")) & " " & drResultados.Item("sa_concepto") & " " & String.Format("   Total...: {0:N2}", drResultados.Item("sa_valor").ToString) + vbNewLine
+                        strCuotasPendientes = strCuotasPendientes + FechaCuota(drResultados.Item("sa_fecha_cuota")) & " " & drResultados.Item("sa_concepto") & " " & String.Format("   Total...: {0:N2}", drResultados.Item("sa_valor")) + vbNewLine
 
                         ' Verificar Cuotas a pagar
 
@@ -1374,7 +1374,7 @@ Public Class wsCxCA_ConsultaPrevia
                             ' count. Example: rows of 100, 120 and 150 with N = 2 add 220 here,
                             ' while the pending total reaches 370.
                             dTotalPorPagarTmp = dTotalPorPagarTmp + drResultados.Item("sa_valor")
-                            strTotalApagar = strTotalApagar + FechaCuota(drResultados.Item("sa_fecha_cuota")) & " " & drResultados.Item("sa_concepto") & " " & String.Format("   Total...: {0:N2}", drResultados.Item("sa_valor").ToString) + vbNewLine
+                            strTotalApagar = strTotalApagar + FechaCuota(drResultados.Item("sa_fecha_cuota")) & " " & drResultados.Item("sa_concepto") & " " & String.Format("   Total...: {0:N2}", drResultados.Item("sa_valor")) + vbNewLine
                         End If
 
                         intC = intC + 1
@@ -1388,7 +1388,7 @@ Public Class wsCxCA_ConsultaPrevia
                     jnodo.Item("CUOTAS-A-PAGAR").InnerXml = strCuota.ToString
 
                     ' The name is capped at forty characters to fit NOMBRE-40-.
-                    jnodo.Item("NOMBRE-40-").InnerXml = Mid(strNombre, 1, 40)
+                    jnodo.Item("NOMBRE-40-").InnerText = Mid(strNombre, 1, 40)
                     jnodo.Item("CEROS2").InnerXml = "0"
                     ' MONTO carries only the installments selected for payment, not the whole
                     ' pending total.
@@ -1678,7 +1678,7 @@ Public Class wsCxCA_ConsultaPrevia
                 strNombre = p_Nombres.Value.ToString.PadRight(40, " ").Substring(0, 40).Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N")
                 ' The name was padded and cut to forty characters, not twenty, so a
                 ' thirty-character name gains ten trailing spaces.
-                jnodo.Item("NOMBRE-DE-LA-EMPRESA").InnerXml = strNombre
+                jnodo.Item("NOMBRE-DE-LA-EMPRESA").InnerText = strNombre
                 jnodo.Item("VALOR").InnerXml = p_Total_Pagar.Value
                 jnodo.Item("CEROS").InnerXml = "0"
                 jnodo.Item("CEROS1").InnerXml = "0"
@@ -1800,7 +1800,7 @@ Public Class wsCxCA_ConsultaPrevia
                 jnodo.Item("FECHA-VENCIMIENTO").InnerXml = p_FechaVencimiento.Value
                 ' The name is padded to forty and cut to thirty-nine characters, and then accents
                 ' of both cases and ñ are replaced. A ten-character name gains twenty-nine spaces.
-                jnodo.Item("NOMBRE-DEL-CLIENTE").InnerXml = p_NombreCliente.Value.ToString.PadRight(40, " ").Substring(0, 39).Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N").Replace("Á", "A").Replace("É", "E").Replace("Í", "I").Replace("Ó", "O").Replace("Ú", "U")
+                jnodo.Item("NOMBRE-DEL-CLIENTE").InnerText = p_NombreCliente.Value.ToString.PadRight(40, " ").Substring(0, 39).Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N").Replace("Á", "A").Replace("É", "E").Replace("Í", "I").Replace("Ó", "O").Replace("Ú", "U")
                 jnodo.Item("CONCEPTO").InnerXml = p_Concepto.Value
                 ' TOTAL repeats the installment value.
                 jnodo.Item("TOTAL").InnerXml = p_ValorCuota.Value
@@ -1916,8 +1916,8 @@ Public Class wsCxCA_ConsultaPrevia
                 jnodo.Item("CEROS4").InnerXml = " "
                 jnodo.Item("DPI").InnerXml = p_Dpi.Value
                 jnodo.Item("VALOR").InnerXml = p_Valor.Value
-                ' The name is assigned as markup without escaping or accent replacement.
-                jnodo.Item("NOMBRE").InnerXml = p_Nombre.Value
+                ' The name is assigned as escaped text without accent replacement.
+                jnodo.Item("NOMBRE").InnerText = p_Nombre.Value
 
                 Dim strMensaje = "Contrato: " + strContrato + vbNewLine + "DPI: " & p_Dpi.Value & vbNewLine + "Nombre del Cliente: " & p_Nombre.Value & vbNewLine + "Valor: " & System.Math.Round(CDec(p_Valor.Value), 2)
                 jTellerCommon.addJTellerNodes(jXML, 0, "", "S", strMensaje)
@@ -2023,7 +2023,7 @@ Public Class wsCxCA_ConsultaPrevia
                 'Pagos de otros Servicios
                 strNombre = p_Nombres.Value.ToString.PadRight(20, " ").Substring(0, 20).Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace("ñ", "n").Replace("Ñ", "N")
 
-                jnodo.Item("NOMBRE-Y-APELLIDO").InnerXml = strNombre
+                jnodo.Item("NOMBRE-Y-APELLIDO").InnerText = strNombre
                 ' These outputs go in as returned. A null one throws in the conversion to text and
                 ' ends in the error reply.
                 jnodo.Item("JORNADA").InnerXml = p_Jornada.Value
@@ -2135,8 +2135,8 @@ Public Class wsCxCA_ConsultaPrevia
                 Return jXML.InnerXml
             End If
 
-            jnodo.Item("NOMBRE").InnerXml = p_nombre.Value
-            jnodo.Item("DIRECCION").InnerXml = p_direccion.Value
+            jnodo.Item("NOMBRE").InnerText = p_nombre.Value
+            jnodo.Item("DIRECCION").InnerText = p_direccion.Value
             jnodo.Item("CUOTA-ANTERIOR").InnerXml = p_cuotaanterior.Value
             jnodo.Item("CUOTA-DEL-MES").InnerXml = p_cuotadelmes.Value
             jnodo.Item("TOTAL-A-PAGAR").InnerXml = p_totalapagar.Value
