@@ -356,9 +356,9 @@ Public Class wsDeclaraGuate
     ''' are sent only when NoTransaccion is given. Errors are logged, not raised.
     ''' </summary>
     Private Shared Sub RegistraPagoDeclaraGuate(ByVal NoFormulario As String, ByVal NoContingencia As String, ByVal FechaMaxima As String, ByVal FechaEnvio As DateTime, Optional ByVal NoTransaccion As String = Nothing, Optional ByVal CuentaAcreditar As Integer = 0, Optional ByVal NoPlan As Integer = 0, Optional ByVal Monto As Decimal = 0)
+        Dim cn As New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
         Try
             Dim cmd As SqlCommand
-            Dim cn As New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
             cn.Open()
             cmd = New SqlCommand("psp_RegistroNuevaTransaccionDG", cn)
             cmd.CommandType = CommandType.StoredProcedure
@@ -378,6 +378,8 @@ Public Class wsDeclaraGuate
             cn.Dispose()
         Catch ex As Exception
             common.writeToBULog("Error inserta DeclaraGuate: " & ex.Message & vbCrLf & ex.StackTrace)
+        Finally
+            cn.Dispose()
         End Try
     End Sub
     ''' <summary>
@@ -385,11 +387,11 @@ Public Class wsDeclaraGuate
     ''' first row is read.
     ''' </summary>
     Private Shared Function BuscaPagoDeclaraGuateConsulta(ByVal NoFormulario As String, ByVal NoContingencia As String, ByVal Agencia As Integer) As DeclaraGuate.ConsultaDeclaraGuateData
+        Dim cn As New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
+        Dim reg As New DeclaraGuate.ConsultaDeclaraGuateData
         Try
             Dim cmd As SqlCommand
-            Dim cn As New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
             Dim dr As System.Data.SqlClient.SqlDataReader
-            Dim reg As New DeclaraGuate.ConsultaDeclaraGuateData
             cn.Open()
             cmd = New SqlCommand("psp_BuscaTransaccionDG_V2", cn)
             cmd.CommandType = CommandType.StoredProcedure
@@ -417,6 +419,11 @@ Public Class wsDeclaraGuate
             Return reg
         Catch ex As Exception
             common.writeToBULog("Error inserta DeclaraGuate: " & ex.Message & vbCrLf & ex.StackTrace)
+            reg.Codigo = 999
+            reg.Mensaje = "No se puede recuperar información"
+            Return reg
+        Finally
+            cn.Dispose()
         End Try
 
     End Function
@@ -426,11 +433,11 @@ Public Class wsDeclaraGuate
     ''' transaction number is left empty for the caller to fill.
     ''' </summary>
     Private Shared Function BuscaPagoDeclaraGuatePago(ByVal NoFormulario As String, ByVal NoContingencia As String, ByVal Agencia As Integer) As DeclaraGuate.PagoDeclaraGuateCajaData
+        Dim reg As New DeclaraGuate.PagoDeclaraGuateCajaData
+        Dim cn As New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
         Try
             Dim cmd As SqlCommand
-            Dim cn As New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
             Dim dr As System.Data.SqlClient.SqlDataReader
-            Dim reg As New DeclaraGuate.PagoDeclaraGuateCajaData
             cn.Open()
             cmd = New SqlCommand("psp_BuscaTransaccionDG_V2", cn)
             cmd.CommandType = CommandType.StoredProcedure
@@ -456,6 +463,11 @@ Public Class wsDeclaraGuate
             Return reg
         Catch ex As Exception
             common.writeToBULog("Error inserta DeclaraGuate: " & ex.Message & vbCrLf & ex.StackTrace)
+            reg.Codigo = 999
+            reg.Mensaje = "No se puede recuperar información"
+            Return reg
+        Finally
+            cn.Dispose()
         End Try
     End Function
 
@@ -465,10 +477,10 @@ Public Class wsDeclaraGuate
     ''' </summary>
     Private Shared Function InsertarTransaccion(ByVal Formulario As String, ByVal Contingencia As String, _
                                            ByVal Agencia As Integer, ByVal Cajero As Integer, ByVal Mensaje As String) As Integer
+        Dim cn As System.Data.SqlClient.SqlConnection
         Try
             Dim sql As String
             Dim cmd As System.Data.SqlClient.SqlCommand
-            Dim cn As System.Data.SqlClient.SqlConnection
             Dim Secuencial As Integer = 0
             sql = ""
             sql = sql & "insert into DGControlTransacciones_V2 (secuencial,agencia,cajero,estado,fecha,NoFormulario,NoContingencia,mensaje_envio_consulta) "
@@ -478,6 +490,9 @@ Public Class wsDeclaraGuate
             cmd = New SqlCommand(sql, cn)
             ' The key comes from a separate call. It is not produced by the insert itself.
             Secuencial = GetSecuencial("DG")
+            If Secuencial = 0 Then
+                Return 0
+            End If
             cmd.CommandType = CommandType.Text
             cmd.Parameters.Clear()
             cmd.Parameters.Add("@i_secuencial", Secuencial)
@@ -494,6 +509,8 @@ Public Class wsDeclaraGuate
         Catch ex As Exception
             common.writeToBULog("Error inserta DeclaraGuate: " & ex.Message & vbCrLf & ex.StackTrace)
             Return 0
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
     End Function
 
@@ -502,9 +519,9 @@ Public Class wsDeclaraGuate
     ''' function ends without a Return and an Integer defaults to 0.
     ''' </summary>
     Private Shared Function GetSecuencial(ByVal Servicio As String) As Integer
+        Dim cn As System.Data.SqlClient.SqlConnection
         Try
             Dim cmd As System.Data.SqlClient.SqlCommand
-            Dim cn As System.Data.SqlClient.SqlConnection
             Dim dr As System.Data.SqlClient.SqlDataReader
             Dim Secuencial As Integer = 0
             cn = New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
@@ -523,6 +540,8 @@ Public Class wsDeclaraGuate
             Return Secuencial
         Catch ex As Exception
             common.writeToBULog("Error GetSecuencial " & ex.Message & vbCrLf & ex.StackTrace)
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
     End Function
 
@@ -591,6 +610,8 @@ Public Class wsDeclaraGuate
         Catch ex As Exception
             common.writeToBULog("Error actualizando registro DeclaraGuate secuencial" & Secuencial & ": " & ex.Message & vbCrLf & ex.StackTrace)
             Return 0
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
     End Function
 
@@ -599,10 +620,10 @@ Public Class wsDeclaraGuate
     ''' so callers never read a failure as "not paid".
     ''' </summary>
     Private Shared Function ValidacionDeclaraGuate(ByVal NoFormulario As String, ByVal NoContingencia As String, ByVal Agencia As Integer) As Integer
+        Dim cn As New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
         Try
             Dim secuencial As Integer
             Dim cmd As SqlCommand
-            Dim cn As New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings.Get("sqlServerCLARO"))
             Dim dr As System.Data.SqlClient.SqlDataReader
             cn.Open()
             cmd = New SqlCommand("psp_ValidaTransaccionDG", cn)
@@ -623,6 +644,8 @@ Public Class wsDeclaraGuate
         Catch ex As Exception
             common.writeToBULog("Error Validacion Transaccion DeclaraGuate: " & ex.Message & vbCrLf & ex.StackTrace)
             Throw
+        Finally
+            cn.Dispose()
         End Try
     End Function
 
