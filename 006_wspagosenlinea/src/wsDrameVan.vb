@@ -189,9 +189,9 @@ Public Class wsDrameVan
             ' ****** EL CONTROL DE LA CAJA SE HARA DESDE ESTA LOCALIDAD, CAMBIO PROVISIONAL
             jTeller.ChildNodes.Item(1).Attributes.GetNamedItem("cajero").InnerXml = "1"
             If formatearTotal Then
-                ' Under a culture that groups with commas, {0:n} gives 1234.5 as "1,234.50",
+                ' With invariant culture, which groups with commas, {0:n} gives 1234.5 as "1,234.50",
                 ' and removing the commas leaves "1234.50".
-                jTeller.ChildNodes.Item(1).Item("TOTAL").InnerXml = String.Format("{0:n}", Convert.ToDouble(jTeller.ChildNodes.Item(1).Item("TOTAL").InnerXml)).Replace(",", "")
+                jTeller.ChildNodes.Item(1).Item("TOTAL").InnerXml = String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:n}", Convert.ToDouble(jTeller.ChildNodes.Item(1).Item("TOTAL").InnerXml, System.Globalization.CultureInfo.InvariantCulture)).Replace(",", "")
             End If
             ' Cambio para actualizar el campo VALIDACION de PCMTRN a S, indicando que el pago
             ' estpa siendo procesado y no se envea a reversar debido a un timeout de Interconnect
@@ -228,7 +228,7 @@ Public Class wsDrameVan
 
                 itemBase.Item("SECUENCIA").InnerXml = itemSalida.Item("SECUENCIA").InnerXml
 
-                If Not itemBase.Item("MENSAJE1") Is Nothing Then
+                If Not itemBase.Item("MENSAJE1") Is Nothing AndAlso Not itemSalida.Item("MENSAJE1") Is Nothing Then
                     itemBase.Item("MENSAJE1").InnerXml = itemSalida.Item("MENSAJE1").InnerXml
                 End If
 
@@ -246,7 +246,7 @@ Public Class wsDrameVan
         Catch ex As XmlException
             common.writeToBULog("Error : " & ex.Message & " " & ex.StackTrace & vbCrLf & jRetorno.InnerXml)
             ' The error text depends on whether the partner result is blank.
-            If cbxml.result.Trim.Length = 0 Then
+            If cbxml Is Nothing OrElse cbxml.result Is Nothing OrElse cbxml.result.Trim.Length = 0 Then
                 jTellerCommon.addJTellerNodes(jTeller, "1", "DRAMEVAN NO RETORNO MENSAJE. RETORNO: " & jRetorno.InnerXml & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, "N", "0")
             Else
                 jTellerCommon.addJTellerNodes(jTeller, "1", "ERROR EN MENSAJE DE RETORNO DE DRAMEVAN: " & jRetorno.InnerXml & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, "N", "0")
@@ -276,6 +276,7 @@ Public Class wsDrameVan
         Dim command As AseCommand
         Dim connDrameVan As AseConnection
         Dim txDrameVan As Boolean = False
+        Dim transDrameVan As AseTransaction = Nothing
         Dim xmlPosteos2 As XmlDocument = New XmlDocument
 
         Try
@@ -374,10 +375,22 @@ Public Class wsDrameVan
             ' The connection opens only after the whole batch is built, so a parse error never
             ' opens it.
             connDrameVan.Open()
+            transDrameVan = connDrameVan.BeginTransaction()
+            txDrameVan = True
+            command.Transaction = transDrameVan
             command.CommandText = sentInsert
             command.ExecuteNonQuery()
+            transDrameVan.Commit()
+            txDrameVan = False
         Catch ex As Exception
             common.writeToBULog("Error : " & ex.Message & " " & ex.StackTrace)
+            If txDrameVan Then
+                Try
+                    transDrameVan.Rollback()
+                Catch exRollback As Exception
+                    common.writeToBULog("Error : " & exRollback.Message & " " & exRollback.StackTrace)
+                End Try
+            End If
         Finally
             If Not connDrameVan Is Nothing Then
                 connDrameVan.Dispose()
