@@ -29,6 +29,9 @@ Public Class wsFHA
             ctaBanco = Trim(CType(node.Item("QN10-NO.-DE-PRESTAMO"), XmlElement).InnerXml)
             ReDim aData(9)
             aData = getFHAData(xmlDoc, ctaBanco, agencia, cajero, moneda)
+            If aData Is Nothing Then
+                Return xmlDoc.InnerXml
+            End If
             ' Every named child must exist under the root. A missing one makes node.Item return
             ' Nothing, and the Catch replies with the error.
             CType(node.Item("QN10-CAPITAL"), XmlElement).InnerXml = aData(0)
@@ -134,7 +137,9 @@ Public Class wsFHA
 
         Finally
             oReader = Nothing
-            MysqlCommand.Dispose()
+            If Not MysqlCommand Is Nothing Then
+                MysqlCommand.Dispose()
+            End If
             MysqlCommand = Nothing
             MysqlConexion.Dispose()
             MysqlConexion.Close()
