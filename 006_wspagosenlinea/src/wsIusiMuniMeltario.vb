@@ -75,6 +75,9 @@ Public Class wsIusiMuniMeltario
                             Return Reversion(CInt(strTipoConsulta), strTipoPago, strCuenta, strFinca, strFolio, strLibro, strMultaOriginal, strTotalOriginal, strAgencia, strCajero, strSecuencialPago, xmldocTransaccion)
                         End If
                     End If
+                Case Else
+                    addJTellerNodes(xmldocTransaccion, "1", "Valor de validación no reconocido: " & strValidacion, "N", "0")
+                    Return xmldocTransaccion.InnerXml
             End Select
 
         Catch ex As Exception
@@ -125,9 +128,9 @@ Public Class wsIusiMuniMeltario
                     arrResultado = Split(strMensaje, "@")
 
 
-                    ' Three or more "@" segments are treated as a combined reply. One or two
-                    ' segments are split as a single "|" record.
-                    If UBound(arrResultado) > 1 Then
+                    ' Two or more "@" segments are treated as a combined reply. A single
+                    ' segment is split as a single "|" record.
+                    If UBound(arrResultado) > 0 Then
                         ' Field 0 of each segment is its record tag. IU takes the first segment
                         ' unless it is not tagged IU, and any other payment type prefers the CN
                         ' segment.
@@ -183,8 +186,8 @@ Public Class wsIusiMuniMeltario
 
                     ' Only agency 9999 receives the DRAMERIX detail nodes.
                     If strAgencia = "9999" Then
-                        xmlTransaccionCaja("transaction")("DRAMERIX-NOMBRE").InnerXml = arrDatos(2)
-                        xmlTransaccionCaja("transaction")("DRAMERIX-DIRECCION").InnerXml = arrDatos(3)
+                        xmlTransaccionCaja("transaction")("DRAMERIX-NOMBRE").InnerText = arrDatos(2)
+                        xmlTransaccionCaja("transaction")("DRAMERIX-DIRECCION").InnerText = arrDatos(3)
                         ' For example, "1234.5" becomes "Q 1,234.50" under an en-US culture. A
                         ' non-numeric fee throws, and the whole lookup reports an error.
                         xmlTransaccionCaja("transaction")("DRAMERIX-CUOTA-TRIM").InnerXml = String.Format("Q {0:n2}", CDbl(arrDatos(8)))
