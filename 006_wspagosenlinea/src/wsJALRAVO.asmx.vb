@@ -40,10 +40,11 @@ Public Class wsJALRAVO
             End If
 
             Dim Cmd As SqlCommand
-            Dim Cnn As New SqlConnection(StrConn)
+            Using Cnn As New SqlConnection(StrConn)
             Cnn.Open()
 
             Cmd = New SqlCommand(CmdTxt, Cnn)
+            Using Cmd
             Cmd.Parameters.Clear()
             Cmd.Parameters.Add("@BIN", bin)
             encontrado = CInt(Cmd.ExecuteScalar())
@@ -57,7 +58,9 @@ Public Class wsJALRAVO
             End If
 
             Cmd.Dispose()
+            End Using
             Cnn.Close()
+            End Using
 
         Catch ex As Exception
             ' Bad XML, a missing node, a too-short number or a database error is logged and
