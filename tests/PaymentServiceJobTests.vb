@@ -37,8 +37,10 @@ Public Class PaymentServiceJobTests
 
         Dim consult = Host.XMLIn(Receipt("964", "", "0", "3480.25", "0", "999", "0"))
         Assert.Equal("FINCA EL PARAISO S.A.", Host.Field(consult, "NOMBRE-PATRONO").Trim())
+        ' Cash leaves the check number empty, as the refusal of a check number asks.
+        Assert.Equal("FINCA EL PARAISO S.A.", Host.Field(Host.XMLIn(Receipt("964", "", "0", "3480.25", "0", "999", "")), "NOMBRE-PATRONO").Trim())
         Dim requested As String() = {"NO-TRANSACCION", Host.Field(consult, "NO-TRANSACCION"), "NO-OPERACION", Host.Field(consult, "NO-OPERACION")}
-        Dim paid = Host.XMLIn(Receipt("964", "S", "0", "3480.25", "0", "999", "0", requested))
+        Dim paid = Host.XMLIn(Receipt("964", "S", "0", "3480.25", "0", "999", "", requested))
         Assert.Equal("PAGO REALIZADO CON EXITO", Host.Field(paid, "Dialogo"))
         Assert.Equal("C|true", Host.Stored("services", "select o.estado || '|' || r.pagado from lorletix_ws.operacion o join lorletix_ws.recibo r on r.numero = o.numero where o.id = " & Host.Field(paid, "SECUENCIA")))
 

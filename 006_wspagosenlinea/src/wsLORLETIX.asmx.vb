@@ -123,7 +123,7 @@ Public Class wsLORLETIX
                 ' A cash payment must have check number 0 and bank code 999. The mixed rule above
                 ' guarantees that no check amount reaches this branch.
                 If importeEfectivo <> 0 Then
-                    If CDbl(ch_numeroCheque) <> 0 Then
+                    If CDbl("0" & Trim(ch_numeroCheque)) <> 0 Then
                         jTellerCommon.addJTellerNodes(xmlInput, "1", "Debe dejar vacío el numero de cheque.", "N", "0")
                         Return xmlInput.InnerXml
                     End If
@@ -295,7 +295,7 @@ Public Class wsLORLETIX
                 End If
 
                 If importeEfectivo <> 0 Then
-                    If CDbl(ch_numeroCheque) <> 0 Then
+                    If CDbl("0" & Trim(ch_numeroCheque)) <> 0 Then
                         jTellerCommon.addJTellerNodes(xmlInput, "1", "Debe dejar vacío el numero de cheque.", "N", "0")
                         Return xmlInput.InnerXml
                     End If
@@ -537,7 +537,7 @@ Public Class wsLORLETIX
                 End If
 
                 If importeEfectivo <> 0 Then
-                    If CDbl(ch_numeroCheque) <> 0 Then
+                    If CDbl("0" & Trim(ch_numeroCheque)) <> 0 Then
                         jTellerCommon.addJTellerNodes(xmlInput, "1", "Debe dejar vacío el numero de cheque.", "N", "0")
                         Return xmlInput.InnerXml
                     End If
@@ -688,7 +688,7 @@ Public Class wsLORLETIX
                 End If
 
                 If importeEfectivo <> 0 Then
-                    If CDbl(ch_numeroCheque) <> 0 Then
+                    If CDbl("0" & Trim(ch_numeroCheque)) <> 0 Then
                         jTellerCommon.addJTellerNodes(xmlInput, "1", "Debe dejar vacío el numero de cheque.", "N", "0")
                         Return xmlInput.InnerXml
                     End If
