@@ -131,9 +131,9 @@ Public Class wsMaximoDolar
                         CDbl(Nodo_JTeller.Attributes("code").InnerText) = 150 Or _
                         CDbl(Nodo_JTeller.Attributes("code").InnerText) = 167 Or _
                         CDbl(Nodo_JTeller.Attributes("code").InnerText) = 168 Then
-                        ' Setting InnerXml parses the value as markup, so a name containing
-                        ' characters like & or < throws here and ends in the error reply.
-                        Nodo_JTeller("NOMBRES").InnerXml = IIf(Param_nombre_cliente.Value Is Convert.DBNull, " ", Param_nombre_cliente.Value)
+                        ' Setting InnerText stores the value as plain text, so characters like
+                        ' & or < in the name are escaped in the reply.
+                        Nodo_JTeller("NOMBRES").InnerText = CStr(IIf(Param_nombre_cliente.Value Is Convert.DBNull, " ", Param_nombre_cliente.Value))
                     End If
 
                     ' For codes 85 and 185 the client's own name is kept. It is only blanked to a
