@@ -22,6 +22,8 @@ Public Class QueueJobTests
         Assert.Equal("0", Host.Field(paid, "retorno"))
         Dim secuencia As String = Host.Field(paid, "SECUENCIA")
         Assert.Equal("10|150.75", Host.Stored("cob_remesas", "select estado || '|' || total_operacion from bv_pagos_eegsa where secuencial = " & secuencia))
+        ' The same payment again the same day answers the one already made instead of paying twice.
+        Assert.Equal(secuencia, Host.Field(Host.XMLIn(Electricity("S", "0", "1234567", "12345678", "150.75")), "SECUENCIA"))
         Assert.Equal("0", Host.Field(Host.XMLIn(Electricity("S", secuencia, "1234567", "12345678", "150.75")), "retorno"))
         Assert.Equal("-10|R", Host.Stored("cob_remesas", "select b.estado || '|' || p.estado from bv_pagos_eegsa b, eegsa_mq.pago p where b.secuencial = " & secuencia & " and p.factura = 12345678"))
     End Sub

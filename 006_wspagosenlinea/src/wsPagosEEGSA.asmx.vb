@@ -192,6 +192,8 @@ Public Class wsEegsa
             End If
             valor = Trim(xmlDocNode.Item("QN10-VALOR").InnerXml)
 
+            Agencia = xmlDoc.ChildNodes.Item(1).Attributes("agencia").InnerText
+            cajero = Mid(xmlDoc.ChildNodes.Item(1).Attributes("cajero").InnerText, 1, 4)
             Dim vResults() As String
             vResults = Split(ManejoPagoLibre(Agencia, cajero, factura, correlativo, "", "C"), ";")
             NoPagoLibre = vResults(0)
@@ -203,9 +205,6 @@ Public Class wsEegsa
             SaldoAnterior = 0.0
             CargoMes = Trim(xmlDocNode.Item("CARGO-DEL-MES").InnerXml)
             Saldo = Trim(xmlDocNode.Item("SALDO-EEGSA").InnerXml)
-
-            Agencia = xmlDoc.ChildNodes.Item(1).Attributes("agencia").InnerText
-            cajero = Mid(xmlDoc.ChildNodes.Item(1).Attributes("cajero").InnerText, 1, 4)
 
             validacion = Trim(xmlDocNode.Item("VALIDACION").InnerXml)
 
@@ -253,7 +252,7 @@ Public Class wsEegsa
                     MsgLocal = rowLocal("mensaje_respuesta_pago")
                     If (rowLocal("estado")) = 10 Then
                         If rowLocal("total_operacion") = CDbl(valor) _
-                            AndAlso rowLocal("efectivo") = CDbl(efectivo) _
+                            AndAlso rowLocal("efectivo") = CDec(efectivo) - CDec(ValorExen) _
                             AndAlso rowLocal("cheques_banco") = CDbl(cheques_banco) _
                             AndAlso rowLocal("cheques_otros_bancos") = CDbl(cheques_otros_bancos) _
                             AndAlso rowLocal("exencion_iva") = CDbl(ValorExen) Then
@@ -423,7 +422,7 @@ Public Class wsEegsa
 
                 xmlDocNode.Item("SECUENCIA").InnerXml = Trim(secuencial)
                 'Si la BV no genera time-out
-                If Mid(respBVData, 1, 3).Trim() <> "1" And Mid(respBVData, 1, 5) <> "ERROR" Then
+                If Mid(respBVData, 1, 3).Trim() <> "1" And Mid(respBVData, 1, 5) <> "ERROR" And respBVData <> "-1" Then
                     If NoPagoLibre = "1" Then
 
                         Dim arrDatosVolver() As String = vResults(1).Split("/")
@@ -493,6 +492,9 @@ Public Class wsEegsa
                     cmdEegsaBv.Parameters.Add("@mensaje", respBVData.Replace("'", ""))
                     cmdEegsaBv.ExecuteNonQuery()
                     jTellerCommon.addJTellerNodes(xmlDoc, 0, "", "S", rechequelyr)
+                ElseIf respBVData = "-1" Then
+                    xmlDocNode.Item("SECUENCIA").InnerXml = " "
+                    jTellerCommon.addJTellerNodes(xmlDoc, 1, "NO EXISTE RESPUESTA DE EEGSA, FAVOR INTENTE NUEVAMENTE.", "N", "0")
                 Else
                     If (Mid(respBVData, 1, 5) = "ERROR") Then
                         If (TipoPago <> 7) Then
@@ -568,8 +570,10 @@ Public Class wsEegsa
                         Else
                             jTellerCommon.addJTellerNodes(xmlDoc, 1, "FACTURA NO EXISTE, INGRESE EL NÚMERO DE REFERENCIA BANCOS EN LA CASILLA NÚMERO DE FACTURA.", "N", "0")
                         End If
-                        ManejoPagoLibre(Agencia, cajero, factura, correlativo, MontoRecuperacion, "I")
-                        jTellerCommon.addJTellerNodes(xmlDoc, 1, "FACTURA NO EXISTE. INGRESE NUEVAMENTE LOS DATOS CORRECTOS.", "N", "0")
+                        If causa <> "1" Then
+                            ManejoPagoLibre(Agencia, cajero, factura, correlativo, MontoRecuperacion, "I")
+                            jTellerCommon.addJTellerNodes(xmlDoc, 1, "FACTURA NO EXISTE. INGRESE NUEVAMENTE LOS DATOS CORRECTOS.", "N", "0")
+                        End If
 
                     ElseIf Mid(respBVData, jTellerParamListLen - 3, 4) = "0015" Then
                         'mala con reversa.
@@ -936,10 +940,10 @@ Public Class wsEegsa
                     Dim estadoresp64 As String = "0"
                     Dim TipoEstadoResp64 As String = "00"
 
-                    If Not Mid(tmp_tmp_respuesta, 1, 5) = "ERROR" Then
-                        estadoresp64 = tmp_tmp_respuesta.Substring(145, 13)
+                    If Not Mid(tmp_tmp_respuesta, 1, 5) = "ERROR" And tmp_tmp_respuesta <> "-1" Then
+                        estadoresp64 = Mid(tmp_tmp_respuesta, 145, 13)
                         TipoEstadoResp64 = Mid(estadoresp64, 12, 2)
-                        estadoresp64 = CInt(Mid(estadoresp64, 1, 11))
+                        estadoresp64 = CInt(Val(Mid(estadoresp64, 1, 11)))
                     Else
                         jTellerCommon.addJTellerNodes(xmlDoc, 1, "ERROR EN ENVIO DE CONSULTA A EEGSA", "N", "0")
                         Return xmlDoc.InnerXml
@@ -948,7 +952,7 @@ Public Class wsEegsa
                     'Respuesta saldo con correlativo y contador ingresados.
                     If (Len(tmp_tmp_respuesta) > 0 And Not Mid(tmp_tmp_respuesta, 1, 5) = "ERROR" And Not estadoresp64 & "." & TipoEstadoResp64 = "0.00") Then
                         'Si hay saldo en 64.
-                        If (Not tmp_tmp_respuesta.Substring(10, 13).Replace(",", Nothing).Trim() = "0000000000000") Then
+                        If (Not Mid(tmp_tmp_respuesta, 11, 13).Replace(",", Nothing).Trim() = "0000000000000") Then
                             jTellerCommon.addJTellerNodes(xmlDoc, 1, "Cancele saldo de factura de energía antes de intentar realizar el pago de reconexión", "", "")
                             Return xmlDoc.InnerXml
                         End If
@@ -998,6 +1002,11 @@ Public Class wsEegsa
                         common.llenarNodosParaEvitarNull(xmlDoc)
                         jTellerCommon.addJTellerNodes(xmlDoc, "1", "", "N", "PAGO DE RECONEXION FUERA DE HORARIO")
                     Case Else
+                        If Mid(respCorData, 1, 5) = "ERROR" Then
+                            common.llenarNodosParaEvitarNull(xmlDoc)
+                            jTellerCommon.addJTellerNodes(xmlDoc, "1", "", "N", "SISTEMA NO DISPONIBLE ACTUALMENTE")
+                            Exit Select
+                        End If
                         If Len(respCorData) >= 89 Then
                             code = Mid(respCorData, 89, 4)
                         End If
@@ -1464,6 +1473,11 @@ Public Class wsEegsa
         Catch ex As Exception
             MsgGlobal = "[ERROR][" & ex.Message & "]"
             dt = New DataTable
+            Throw
+        Finally
+            If Not cnx Is Nothing Then
+                cnx.Close()
+            End If
         End Try
 
         Return dt
@@ -1503,6 +1517,10 @@ Public Class wsEegsa
             Return sp_mensaje.Value
         Catch ex As Exception
             Return ("Error al ejecutar la transacción por: " & ex.Message)
+        Finally
+            If Not sqlcn Is Nothing Then
+                sqlcn.Close()
+            End If
         End Try
     End Function
 
