@@ -180,9 +180,9 @@ Public Class wsPrestamos
             Connection = Nothing
         End Try 
         End If
-        ' Reached only on the blank-name path. "hh" is the 12-hour hour, so 14:05:09 is written as
-        ' 020509.
-        nodo("SECUENCIA").InnerXml = Now().ToString("yyyyMMddhhmmss")
+        ' Reached only on the blank-name path. "HH" is the 24-hour hour, so 14:05:09 is written as
+        ' 140509.
+        nodo("SECUENCIA").InnerXml = Now().ToString("yyyyMMddHHmmss")
         Return xmlDoc.OuterXml
 
     End Function

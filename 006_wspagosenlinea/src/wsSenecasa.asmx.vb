@@ -325,7 +325,7 @@ Public Class wsTarjeta5B
 
             'Parametro obligatorios de entrada y salida de la transaccion
             cmd.Parameters.Add("@i_correlativo", AseDbType.BigInt)
-            cmd.Parameters("@i_correlativo").Value = Now.ToString("yyyyMMddhhmmss")
+            cmd.Parameters("@i_correlativo").Value = Now.ToString("yyyyMMddHHmmss")
 
             'Parametro obligatorios de entrada y salida de la transaccion
             cmd.Parameters.Add("@i_fecha", AseDbType.DateTime)
