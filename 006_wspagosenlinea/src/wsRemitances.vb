@@ -181,8 +181,8 @@ Public Class wsRemitances
             Catch ex As Exception
                 MsgBox(ex.Message)
             End Try
+            sql.Dispose()
         End If
-        sql.Dispose()
         sqlConect.Close()
         sqlConect.Dispose()
         GetNewFileSeq = liSeq
@@ -248,6 +248,9 @@ Public Class wsRemitances
             Case "V"
                 sSeqField = "SET VOIDSEQ = " & CStr(aiSequence)
             Case Else
+                sql.Dispose()
+                sqlConect.Close()
+                sqlConect.Dispose()
                 Return False
         End Select
         sql.CommandText = "UPDATE RM_DRAWER " & _
@@ -334,6 +337,7 @@ Public Class wsRemitances
         ' overwrites any file already there. LockRead keeps other processes from reading the input
         ' while it is open.
         FileOpen(liFile, asInputFilePath & asFileName, OpenMode.Input, OpenAccess.Read, OpenShare.LockRead)
+        Try
         loFileStream = New StreamWriter(asOutputFilePath & asFileName)
 
         ' Each input line yields exactly one confirmation line, in input order, whatever its
@@ -459,8 +463,10 @@ Public Class wsRemitances
             '*** escribe output file
             ConfirmationFileProntoEnvios(loFileStream, HostStatus, "", gasInputLine(2), gasInputLine(1), Now, Now, gasInputLine(12), Now, Now, lsMessage, "", "", gasInputLine(0), "Guatemala")
         Loop
+        Finally
         FileClose(liFile)
-        loFileStream.Close()
+        If loFileStream IsNot Nothing Then loFileStream.Close()
+        End Try
         loFileStream = Nothing
         ' Only lines whose insert returned 0 are counted. Lines reported CPO are not.
         ProcessFileProntoEnvios = Invalidos
@@ -481,6 +487,7 @@ Public Class wsRemitances
         End If
         loFileStream = New StreamWriter(asOutputFilePath & asOutpuFile)
         sqlConect = GetConnection()
+        Try
         sql = New SqlCommand()
         sql.Connection = sqlConect
         ' adDate is joined in with &, which uses the current culture's short date format. Rows
@@ -512,6 +519,7 @@ Public Class wsRemitances
             reader = sql.ExecuteReader()
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return 0
         End Try
 
         ' GetString throws on NULL. Every row therefore needs CREATEDDT, CREATEDTIME and
@@ -605,7 +613,13 @@ Public Class wsRemitances
         Loop
         reader.Close()
         reader = Nothing
+        Finally
+        If reader IsNot Nothing Then reader.Close()
         loFileStream.Close()
+        sql.Dispose()
+        sqlConect.Close()
+        sqlConect.Dispose()
+        End Try
         loFileStream = Nothing
         Return li
     End Function
@@ -641,12 +655,12 @@ Public Class wsRemitances
         ' In a custom format "/" is the culture's date separator, so slashes appear only where the
         ' culture uses them.
         lsConfirmaLine = lsConfirmaLine & vbTab & asFechaEntrega.ToString("dd/MM/yyyy") ' 5
-        ' hh is a 12-hour clock with no AM/PM marker, so 14:05:09 prints as 02:05:09.
-        lsConfirmaLine = lsConfirmaLine & vbTab & asHoraEntrega.ToString("hh:mm:ss")
+        ' HH is a 24-hour clock, so 14:05:09 prints as 14:05:09.
+        lsConfirmaLine = lsConfirmaLine & vbTab & asHoraEntrega.ToString("HH:mm:ss")
         lsConfirmaLine = lsConfirmaLine & vbTab & asNombreBenef.PadRight(50, " ") ' 7
         lsConfirmaLine = lsConfirmaLine & vbTab & Mid(asTipoConfirm, 1, 3) ' 8
         lsConfirmaLine = lsConfirmaLine & vbTab & asFechaDigi.ToString("dd/MM/yyyy") ' 9
-        lsConfirmaLine = lsConfirmaLine & vbTab & asHoraDigi.ToString("hh:mm:ss") ' 10
+        lsConfirmaLine = lsConfirmaLine & vbTab & asHoraDigi.ToString("HH:mm:ss") ' 10
         lsConfirmaLine = lsConfirmaLine & vbTab & asNota1.PadRight(50, " ") ' 11
         lsConfirmaLine = lsConfirmaLine & vbTab & asNota2.PadRight(50, " ") ' 12
         lsConfirmaLine = lsConfirmaLine & vbTab & asNota3.PadRight(50, " ") ' 13
@@ -729,10 +743,10 @@ Public Class wsRemitances
                 liCustID = sql.ExecuteScalar
             Catch ex As Exception
                 MsgBox(ex.Message)
-                Return False
+                liCustID = 0
             End Try
+            sql.Dispose()
         End If
-        sql.Dispose()
         sqlConect.Close()
         sqlConect.Dispose()
         If liCustID > 0 Then
@@ -763,11 +777,11 @@ Public Class wsRemitances
                 li = sql.ExecuteScalar
             Catch ex As Exception
                 MsgBox(ex.Message)
-                Return False
+                li = 0
             End Try
             sqlConect.Close()
+            sql.Dispose()
         End If
-        sql.Dispose()
         sqlConect.Close()
         sqlConect.Dispose()
         If li > 0 Then
@@ -887,7 +901,7 @@ Public Class wsRemitances
 
             Catch ex As Exception
                 MsgBox(ex.Message)
-                Return -1
+                liError = -1
             End Try
 
             sql.Dispose()
@@ -989,11 +1003,13 @@ Public Class wsRemitances
 
             Catch ex As Exception
                 MsgBox(ex.Message)
-                Return -1
+                liError = -1
             End Try
-            Return liError
+            sql.Dispose()
+            sqlConect.Close()
         End If
         sqlConect.Dispose()
+        Return liError
     End Function
     Public Function InsertNewRemitance(ByRef asRemitid As String, ByVal aiCustId As Integer, ByVal aiBenefId As Integer, ByVal aiUserId As Short, ByVal aiBranchNo As Short, _
                           ByVal aiDrawerNo As Short, ByVal aiOricurrId As Short, ByVal aiDestCurrId As Short, ByVal anAmount As Decimal, ByVal anChargeAmount As Decimal, _
@@ -1103,8 +1119,8 @@ Public Class wsRemitances
                 Debug.WriteLine(ex.Message)
             End Try
             sqlConect.Close()
+            sql.Dispose()
         End If
-        sql.Dispose()
         sqlConect.Dispose()
     End Function
     '**********************************************************************
@@ -1117,7 +1133,8 @@ Public Class wsRemitances
                           ByVal asBenefName As String, ByVal asID As String, ByVal anValor As Decimal, ByVal asCausa As String, _
                           ByVal asCorr As String, ByVal adtFileVoidDate As Date, ByVal asNumeroCuenta As String, ByVal aiBenefID As Integer, ByVal asMensaje As String, _
                           ByVal aiMoneda As Short, ByVal asVoidFileName As String) As Boolean
-        ' Calls sp_update_rm_remitances and returns True when liReturn is 0.
+        ' Calls sp_update_rm_remitances and returns True when the call succeeds and liReturn is 0.
+        Dim lbOk As Boolean
         Dim lsConnectionType As Integer
         Dim lsOpenType As String
         Dim lsUserName As String
@@ -1194,6 +1211,7 @@ Public Class wsRemitances
             Try
                 sql.Connection = sqlConect
                 sql.ExecuteNonQuery()
+                lbOk = True
             Catch ex As Exception
                 MsgBox(ex.Message)
             End Try
@@ -1203,6 +1221,6 @@ Public Class wsRemitances
             sqlConect.Close()
         End If
         sqlConect.Dispose()
-        Return liReturn = 0
+        Return lbOk AndAlso liReturn = 0
     End Function
 End Class
