@@ -100,12 +100,6 @@ Public Class wsRm
             Dim resultado As String
             Dim mensaje As String
 
-            ' The network payout or reversal runs first. A False return ends here with its error
-            ' already in jXml, and nothing is written locally.
-            If ((PagoExtornoRemesaEldavel(jXml, xmlNode, tipo)) = False) Then
-                Return jXml.InnerXml
-            End If
-
             If ValidaCuiDPI(Trim(xmlNode("CLIENTE-UNICO").InnerXml), False) = False Then
                 addJTellerNodes(jXml, "1", "Numero de Cliente Unico invalido ", "N", "0")
                 Return jXml.InnerXml
@@ -148,9 +142,19 @@ Public Class wsRm
             ' The procedure's return code is read back through "select @ret". "0" means success,
             ' and the listed 2080xx codes map to teller messages.
             cmd = New SqlClient.SqlCommand("declare @ret int exec @ret = sp_update_rm_remitances " & strSql & " select @ret", cn)
+            cmd.Transaction = cn.BeginTransaction()
             resultado = CType(cmd.ExecuteScalar(), String)
 
             If resultado = "0" Then
+                ' The network payout or reversal runs once the local update succeeds. The local
+                ' update is committed only when it returns True; a False return rolls it back and
+                ' ends here with its error already in jXml.
+                If ((PagoExtornoRemesaEldavel(jXml, xmlNode, tipo)) = False) Then
+                    cmd.Transaction.Rollback()
+                    Return jXml.InnerXml
+                End If
+                cmd.Transaction.Commit()
+
                 'Verificamos el parametro de la promocion
                 If CType(ConfigurationSettings.AppSettings("PromocionRemesas"), Boolean) Then
                     Dim cmd1 As SqlClient.SqlCommand
@@ -179,6 +183,7 @@ Public Class wsRm
                 xmlNode("SECUENCIA").InnerXml = Trim(xmlNode("IDEXTERNO").InnerXml)
                 addJTellerNodes(jXml, "0", "", "S", "0")
             Else
+                cmd.Transaction.Rollback()
                 ' A code not listed here leaves mensaje unset.
                 Select Case resultado
                     Case "208051"
@@ -1332,10 +1337,8 @@ Public Class wsRm
             Dim remesa As String = Trim(xmlNode("QN12-NUMERO-DE-REMESA").InnerXml)
 
             ' Marks a number as belonging to the payment network: 10 characters starting with "5",
-            ' or 11 characters with "670" in positions 2–4. VB And/Or do not short-circuit, so
-            ' both Substring calls always run. A number shorter than four characters throws, and
-            ' the catch below turns that into an error reply.
-            If remesa.ToString.Substring(0, 1) = "5" And remesa.Length = 10 Or remesa.ToString.Substring(1, 3) = "670" And remesa.Length = 11 Then
+            ' or 11 characters with "670" in positions 2–4.
+            If remesa.Length = 10 AndAlso remesa.ToString.Substring(0, 1) = "5" OrElse remesa.Length = 11 AndAlso remesa.ToString.Substring(1, 3) = "670" Then
                 Dim codeBank As String = "1301"
                 Dim strSql As String
                 Dim Remitid As Integer
@@ -1373,6 +1376,8 @@ Public Class wsRm
                     End If
                     cn.Close()
                 End If
+                reader.Close()
+                cn.Close()
 
                 'Creamos el objeto config para eldavel'
                 Dim objConfig As com.eldavel.support.common.UFSBasicConfigMgr = com.eldavel.support.common.UFSBasicConfigMgr.getInstance(ConfigurationSettings.AppSettings.Get("ConfigFileUT"))
@@ -1459,12 +1464,15 @@ Public Class wsRm
                         customid = objRemitance.UpdateCustomer(customid, codeBank, firstname, middlename, lastname, " ", " ", " ", " ", " ", " ", 82, " ", 0, 0, " ", " ", "I", 0, "", Now, Remitid)
                         objRemitance.CheckExternalBeneficiary(0, beneficiaryid)
 
-                        ' The beneficiary split reuses firstname and lastname. With fewer than two
-                        ' words they keep the sender's values. Three or more words put the first
-                        ' two into the first name.
+                        ' The beneficiary split reuses firstname and lastname. A single word
+                        ' becomes the first name with an empty last name. Three or more words put
+                        ' the first two into the first name.
                         lastnamed = objRemitance.CheckSpecialCharacters(resp.beneficiaryName).ToString.Split(" ")
 
-                        If lastnamed.GetLength(0) = 2 Then
+                        If lastnamed.GetLength(0) = 1 Then
+                            firstname = lastnamed(0)
+                            lastname = ""
+                        ElseIf lastnamed.GetLength(0) = 2 Then
                             firstname = lastnamed(0)
                             lastname = lastnamed(1)
                         ElseIf lastnamed.GetLength(0) = 3 Then
@@ -1525,7 +1533,7 @@ Public Class wsRm
 
             ' Same recognition rule as in ConsultaRemesaEldavel. Numbers outside it skip the
             ' network and return True, so tranRm goes straight to the local update.
-            If remesa.ToString.Substring(0, 1) = "5" And remesa.Length = 10 Or remesa.ToString.Substring(1, 3) = "670" And remesa.Length = 11 Then
+            If remesa.Length = 10 AndAlso remesa.ToString.Substring(0, 1) = "5" OrElse remesa.Length = 11 AndAlso remesa.ToString.Substring(1, 3) = "670" Then
 
                 'Creamos el objeto config para eldavel'
                 'Inicia Secuencia de Pago de Remesas TELLER
