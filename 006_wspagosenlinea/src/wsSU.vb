@@ -65,15 +65,15 @@ Public Class wsSU
                 InfoCliente.Item("POLIZAFORMATEADA").InnerText = suStrRequest2
             End If
 
-            ' A reply shorter than five characters after trimming throws in Substring. That case
-            ' is reported through the catch.
-            If Left(respuesta.Trim.Substring(0, 5).ToUpper, 5) = "ERROR" Then
+            ' A reply shorter than five characters after trimming is compared as it is and is
+            ' taken as a holder name.
+            If Left(respuesta.Trim.ToUpper, 5) = "ERROR" Then
                 jTellerCommon.addJTellerNodes(xml, "1", "No existe la poliza", "N", "No existe la poliza " & suStr(suRamo, suSubRamo, suOficina, suPoliza, suModulo))
                 InfoCliente.Item("NOMBRE").InnerXml = " "
             Else
                 jTellerCommon.addJTellerNodes(xml, "0", "", "S", "Poliza a nombre de: " + respuesta)
                 ' NOMBRE keeps at most 40 characters of the reply.
-                InfoCliente.Item("NOMBRE").InnerXml = Left(Trim(respuesta), 40)
+                InfoCliente.Item("NOMBRE").InnerText = Left(Trim(respuesta), 40)
 
             End If
 
