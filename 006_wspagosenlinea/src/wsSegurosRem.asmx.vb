@@ -234,7 +234,7 @@ Public Class wsSegurosRem
             sqlCmd.Parameters.Add("@i_direccion_cliente", Trim(jtellerMessageRequest.Item("DIRECCION1-EX").InnerXml) & " " & Trim(jtellerMessageRequest.Item("DIRECCION2-EX").InnerXml))
             sqlCmd.Parameters.Add("@i_nombres_beneficiario", nombre)
             sqlCmd.Parameters.Add("@i_apellidos_beneficiario", apellido)
-            sqlCmd.Parameters.Add("@i_fec_nac_beneficiario", fecha)
+            sqlCmd.Parameters.Add("@i_fec_nac_beneficiario", IIf(Trim(jtellerMessageRequest.Item("FECHA").InnerXml) = "." Or Trim(jtellerMessageRequest.Item("FECHA").InnerXml) = "", DBNull.Value, fecha))
             sqlCmd.Parameters.Add("@i_telefono_beneficiario", Trim(jtellerMessageRequest.Item("TELEFONO-BENEFICARIO").InnerXml))
             sqlCmd.Parameters.Add("@i_direccion_beneficiario", Trim(jtellerMessageRequest.Item("DIRECCION-BENEFICIARIO-1").InnerXml) & " " & Trim(jtellerMessageRequest.Item("DIRECCION-BENEFICIARIO-2").InnerXml))
             sqlCmd.Parameters.Add("@i_cedula_beneficiario", Trim(jtellerMessageRequest.Item("CEDULA").InnerXml))
@@ -371,7 +371,7 @@ Public Class wsSegurosRem
             returnCode = reader(0)
 
             If returnCode <> "0" Then
-                returnMessage = reader(1)
+                returnMessage = Convert.ToString(reader(1))
                 writeToBULog("ERROR >> " & returnMessage)
                 Return False
             Else
@@ -515,6 +515,7 @@ Public Class wsSegurosRem
             outXml = jTellerMsgData.OuterXml
 
         Catch ex As Exception
+            writeToBULog("segurosRemesas EXCEPTION OUT: " & ex.Message)
         End Try
 
 
@@ -764,6 +765,7 @@ Public Class wsSegurosRem
                     "WHERE R.STATUS = 'R' AND R.CUSTID = C.CUSTID AND R.BENEFID = B.BENEFID AND REMITID = @remitId AND R.BRANCHNO " & nroSucursal
                 End If
 
+                Try
                 sqlCnx.Open()
                 sqlCmd = New SqlCommand(sqlQryRem, sqlCnx)
                 sqlCmd.Parameters.Add("@remitId", nocertificado)
@@ -843,7 +845,7 @@ Public Class wsSegurosRem
                         jtellerMessageRequest.Item("DEPARTAMENTO").InnerXml = Trim(reader.Item("DEPARTAMENTO"))
                     End If
 
-                    ' The reader is closed here only on the found path.
+                    ' The reader is closed here on the found path; the Finally below closes it on the others.
                     reader.Close()
                     reader = Nothing
 
@@ -857,6 +859,12 @@ Public Class wsSegurosRem
                 Else
                     addJTellerNodes(jtellerMessageData, 1, "Datos de remesa no encontrados", "N", "0")
                 End If
+                Finally
+                    If Not reader Is Nothing Then
+                        reader.Close()
+                    End If
+                    sqlCnx.Close()
+                End Try
 
                 ' Accent replacement runs whether or not remittance data was found.
                 jtellerMessageRequest.Item("NOMBRE-EMPLEADO").InnerXml = strReplaceInvalidChars(jtellerMessageRequest.Item("NOMBRE-EMPLEADO").InnerXml)
@@ -926,7 +934,8 @@ Public Class wsSegurosRem
 
                 ' The payment is made before the certificate. If inserting the certificate fails,
                 ' the payment is reversed with "S" and SECUENCIA goes back to "0", so a later "S"
-                ' request is taken as a new payment. The reply nodes are added before the reversal
+                ' request is taken as a new payment. If the reversal also fails, SECUENCIA keeps the
+                ' certificate number, so a later "S" request reverses it. The reply nodes are added before the reversal
                 ' runs, so the teller sees the insertion error and not the reversal's outcome.
                 If pagoSeguroRemesa(jtellerMessageData.ChildNodes(1).Attributes("agencia").InnerText, planId, tipoPago, empCode, nocertificado, jtellerMessageData.ChildNodes(1).Attributes("cajero").InnerText, total, branch, returnCode, returnMessage, secuencia, "N") Then
                     ' This parses the original jTellerXml, not the edited document. The NIT and
@@ -940,7 +949,9 @@ Public Class wsSegurosRem
                     Else
                         jtellerMessageRequest.Item("SECUENCIA").InnerXml = "0"
                         addJTellerNodes(jtellerMessageData, 1, returnMessage, "N", "0")
-                        pagoSeguroRemesa(jtellerMessageData.ChildNodes(1).Attributes("agencia").InnerText, planId, tipoPago, empCode, nocertificado, jtellerMessageData.ChildNodes(1).Attributes("cajero").InnerText, total, branch, returnCode, returnMessage, secuencia, "S")
+                        If Not pagoSeguroRemesa(jtellerMessageData.ChildNodes(1).Attributes("agencia").InnerText, planId, tipoPago, empCode, nocertificado, jtellerMessageData.ChildNodes(1).Attributes("cajero").InnerText, total, branch, returnCode, returnMessage, secuencia, "S") Then
+                            jtellerMessageRequest.Item("SECUENCIA").InnerXml = nocertificado
+                        End If
                     End If
                 Else
                     jtellerMessageRequest.Item("SECUENCIA").InnerXml = "0"
