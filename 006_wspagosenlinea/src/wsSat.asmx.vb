@@ -32,24 +32,23 @@ Public Class wsSat
         node = xmlIn.ChildNodes.Item(1)
 
 
-        ' Each Date.Now read takes the clock anew, so the date, the time and the form number can
-        ' come from slightly different instants.
-        Dim anio As String = Date.Now.Year()
-        Dim mes As String = Date.Now.Month.ToString.PadLeft(2, "0")
-        Dim dia As String = Date.Now.Day.ToString.PadLeft(2, "0")
+        ' The date, the time and the form number come from one reading of the clock.
+        Dim f As Date = Date.Now
+        Dim anio As String = f.Year()
+        Dim mes As String = f.Month.ToString.PadLeft(2, "0")
+        Dim dia As String = f.Day.ToString.PadLeft(2, "0")
 
         ' Eight digits: the year, then the zero-padded month and day.
         fechaTransaccion = anio & mes & dia
 
 
-        Dim horas As String = Date.Now.Hour.ToString.PadLeft(2, "0")
-        Dim minuto As String = Date.Now.Minute.ToString.PadLeft(2, "0")
-        Dim segundo As String = Date.Now.Second.ToString.PadLeft(2, "0")
+        Dim horas As String = f.Hour.ToString.PadLeft(2, "0")
+        Dim minuto As String = f.Minute.ToString.PadLeft(2, "0")
+        Dim segundo As String = f.Second.ToString.PadLeft(2, "0")
 
         ' Six digits, for example 9:05:07 gives "090507".
         horaTransaccion = horas & minuto & segundo
 
-        Dim f As Date = Date.Now
 
         Dim horaNumeroFormulario = f.Hour.ToString.PadLeft(2, "0")
         minuto = f.Minute.ToString.PadLeft(2, "0")
@@ -477,20 +476,20 @@ Public Class wsSat
         node = xmlIn.ChildNodes.Item(1)
 
 
-        Dim anio As String = Date.Now.Year()
-        Dim mes As String = Date.Now.Month.ToString.PadLeft(2, "0")
-        Dim dia As String = Date.Now.Day.ToString.PadLeft(2, "0")
+        Dim f As Date = Date.Now
+        Dim anio As String = f.Year()
+        Dim mes As String = f.Month.ToString.PadLeft(2, "0")
+        Dim dia As String = f.Day.ToString.PadLeft(2, "0")
 
         fechaTransaccion = anio & mes & dia
 
 
-        Dim horas As String = Date.Now.Hour.ToString.PadLeft(2, "0")
-        Dim minuto As String = Date.Now.Minute.ToString.PadLeft(2, "0")
-        Dim segundo As String = Date.Now.Second.ToString.PadLeft(2, "0")
+        Dim horas As String = f.Hour.ToString.PadLeft(2, "0")
+        Dim minuto As String = f.Minute.ToString.PadLeft(2, "0")
+        Dim segundo As String = f.Second.ToString.PadLeft(2, "0")
 
         horaTransaccion = horas & minuto & segundo
 
-        Dim f As Date = Date.Now
 
         Dim horaNumeroFormulario = f.Hour.ToString.PadLeft(2, "0")
         minuto = f.Minute.ToString.PadLeft(2, "0")
@@ -628,16 +627,16 @@ Public Class wsSat
 
         fechaHoraTransaccion = horas & minuto & segundo & milisegundo
 
-        Dim anio As String = Date.Now.Year()
-        Dim mes As String = Date.Now.Month.ToString.PadLeft(2, "0")
-        Dim dia As String = Date.Now.Day.ToString.PadLeft(2, "0")
+        Dim anio As String = f.Year()
+        Dim mes As String = f.Month.ToString.PadLeft(2, "0")
+        Dim dia As String = f.Day.ToString.PadLeft(2, "0")
 
         fechaTransaccion = anio & mes & dia
 
 
-        horas = Date.Now.Hour.ToString.PadLeft(2, "0")
-        minuto = Date.Now.Minute.ToString.PadLeft(2, "0")
-        segundo = Date.Now.Second.ToString.PadLeft(2, "0")
+        horas = f.Hour.ToString.PadLeft(2, "0")
+        minuto = f.Minute.ToString.PadLeft(2, "0")
+        segundo = f.Second.ToString.PadLeft(2, "0")
 
         horaTransaccion = horas & minuto & segundo
 

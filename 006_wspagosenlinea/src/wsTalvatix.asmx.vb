@@ -71,14 +71,15 @@ Public Class wsTalvatix
     Public Function strObtenerIdTransaccionTimestamp(ByVal strUsuario As String, ByVal mdpMedio As enMediosDePago) As String
         Dim strRetorno As String
         Dim str(6) As String
-        str(0) = Now.Year.ToString
-        str(1) = Now.Month.ToString.PadLeft(2, "0")
-        str(2) = Now.Day.ToString.PadLeft(2, "0")
+        Dim dtAhora As DateTime = Now
+        str(0) = dtAhora.Year.ToString
+        str(1) = dtAhora.Month.ToString.PadLeft(2, "0")
+        str(2) = dtAhora.Day.ToString.PadLeft(2, "0")
         ' HH gives the 24-hour clock.
-        str(3) = String.Format("{0:HH}", Now).PadLeft(2, "0")
-        str(4) = Now.Minute.ToString.PadLeft(2, "0")
-        str(5) = Now.Second.ToString.PadLeft(2, "0")
-        str(6) = Now.Millisecond.ToString.PadLeft(3, "0")
+        str(3) = String.Format("{0:HH}", dtAhora).PadLeft(2, "0")
+        str(4) = dtAhora.Minute.ToString.PadLeft(2, "0")
+        str(5) = dtAhora.Second.ToString.PadLeft(2, "0")
+        str(6) = dtAhora.Millisecond.ToString.PadLeft(3, "0")
         strRetorno = String.Concat(str)
         strRetorno &= strUsuario.PadLeft(13, "0") & Left(mdpMedio.ToString, 1)
         Return strRetorno
@@ -118,6 +119,7 @@ Public Class wsTalvatix
         ' The second child node is taken as the transaction, so a node such as an XML declaration
         ' must come before it. strConsulta later looks the same element up by the name
         ' "transaction".
+        Try
         Dim xmlN_tran As XmlNode = xmldocTransaccion.ChildNodes.Item(1)
         Dim strCajero As String = xmlN_tran.Attributes("cajero").InnerText
         Dim tdpTipoDePAgo As Integer = CType(xmlN_tran("TIPO-DE-PAGO").InnerXml.Trim, Integer)
@@ -145,7 +147,6 @@ Public Class wsTalvatix
         Agencia = strAgenciaPago
         Dim etdp As enTiposDePago
 
-        Try
             ' An empty VALIDACION means this call runs the payment. "S" confirms a payment made by
             ' an earlier call. Any other value falls through, and the function returns Nothing.
             Select Case Trim(xmlN_tran("VALIDACION").InnerXml)
@@ -532,7 +533,7 @@ Public Class wsTalvatix
             ' carries "Error: " followed by this text.
             Throw New System.Exception(ioError.Message & ioError.StackTrace)
         Finally
-            cntConexion.Close()
+            If Not cntConexion Is Nothing Then cntConexion.Close()
             cntConexion = Nothing
             cmrComando.Dispose()
             cmrComando = Nothing

@@ -642,7 +642,7 @@ Public Class wsTelefonica
                     cadena = cadena & relleno(10 - Len(Trim(no_cuenta)), "0") & Trim(no_cuenta)
                 End If
 
-                cadena = cadena + "044" + relleno(4 - Len(CStr(Date.Now.Year)), "0") + CStr(Date.Now.Year) + relleno(2 - Len(CStr(Date.Now.Month)), "0") + CStr(Date.Now.Month) + relleno(2 - Len(CStr(Date.Now.Day)), "0") + CStr(Date.Now.Day) + relleno(2 - Len(CStr(Date.Now.Hour)), "0") + CStr(Date.Now.Hour) + relleno(2 - Len(CStr(Date.Now.Minute)), "0") + CStr(Date.Now.Minute) + relleno(2 - Len(CStr(Date.Now.Second)), "0") + CStr(Date.Now.Second)
+                cadena = cadena + "044" + Date.Now.ToString("yyyyMMddHHmmss")
 
                 cadena = cadena + "04" + relleno(12 - Len(CantidadSinDecimales(Trim(valor_telefonica))), "0") + CantidadSinDecimales(Trim(valor_telefonica)) + relleno(4 - Len(Trim(caja)), "0") + Trim(caja)
             End If

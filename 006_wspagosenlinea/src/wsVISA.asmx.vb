@@ -125,7 +125,7 @@ Public Class wsVISA
             ' "12ABCD7100503". This id becomes the document number of an extrafinancing and,
             ' through SECUENCIA, the key for its reversal.
             idtransaccion = Agencia + Cajero + jxml.ChildNodes(1).Attributes(4).InnerText _
-            + Now.Hour.ToString.PadLeft(2, "0"c) + Now.Minute.ToString.PadLeft(2, "0"c) + Now.Second.ToString.PadLeft(2, "0"c)
+            + Now.ToString("HHmmss")
 
             'Ejecuta lógica para construc. la trama pag-1
             If tipopago = TipoTransaccion.extrafinanciamiento Then
