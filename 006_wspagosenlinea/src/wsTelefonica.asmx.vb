@@ -172,6 +172,8 @@ Public Class wsTelefonica
 
         Catch ex As Exception
             ConsultaTelefonica = "18009|" & "Existió un problema al realizar la consulta. Por favor intente mas tarde." & "|" & ex.Message
+        Finally
+            cn_telefonica.Close()
         End Try
 
         Return ConsultaTelefonica
@@ -821,14 +823,15 @@ Public Class wsTelefonica
 
     Private Shared Sub IngresaLog(ByVal texto As String)
         Dim strFileName As String = ConfigurationSettings.AppSettings.Get("PathLogWS") + "telefonica" + Date.Now.ToString("yyyyMMdd") + ".txt"
-        Dim sw As StreamWriter = New StreamWriter(strFileName, True)
+        Dim sw As StreamWriter = Nothing
         Try
+            sw = New StreamWriter(strFileName, True)
             sw.WriteLine(texto)
         Catch ex As Exception
 
         End Try
         'Close The File
-        sw.Close()
+        If Not sw Is Nothing Then sw.Close()
         sw = Nothing
     End Sub
 
