@@ -69,7 +69,9 @@ Public Class wsVISA
         Catch ex As Exception
             dsRespuesta.DescError = ex.Message
             dsRespuesta.CodError = 999
+            ConsultaSaldosSerie = dsRespuesta
         Finally
+            If Not myCommand Is Nothing Then myCommand.Connection.Close()
             myCommand = Nothing
         End Try
     End Function
@@ -846,12 +848,13 @@ Public Class wsVISA
                     Respuesta(0).Codigo = CInt(Recibido.Substring(0, 3))
                     Respuesta(0).Atributo = Recibido.Substring(3)
                     If Medio <> VMedio.guateACH Then
-                        ' IIf evaluates both arms. fnObtieneNuevoSaldo therefore always queries
-                        ' the database, and the reply must reach 52 characters even when the other
-                        ' arm is chosen. A shorter reply throws into the Catch below.
-                        Respuesta(0).Monto = Convert.ToDouble(IIf(Not Recibido.Substring(3).StartsWith("TRANSACCION OPERADA"), _
-                            CDbl(Recibido.Substring(38, 14).Trim & "0") + Efectivo + ChequeP + ChequeL, _
-                            fnObtieneNuevoSaldo(Moneda, Tarjeta)))
+                        ' Only the chosen branch runs. A reply without "TRANSACCION OPERADA" must
+                        ' reach 52 characters; a shorter one throws into the Catch below.
+                        If Not Recibido.Substring(3).StartsWith("TRANSACCION OPERADA") Then
+                            Respuesta(0).Monto = CDbl(Recibido.Substring(38, 14).Trim & "0") + Efectivo + ChequeP + ChequeL
+                        Else
+                            Respuesta(0).Monto = fnObtieneNuevoSaldo(Moneda, Tarjeta)
+                        End If
                     End If
                     If Respuesta(0).Codigo = 0 Then
                         ' The processor's six-character authorization follows the three-digit code
@@ -1229,6 +1232,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -1350,8 +1354,8 @@ Public Class wsVISA
                         Mensaje = Mensaje & "Saldo Extra      : " & String.Format("{0:n}", CDbl(Recibido.Substring(49, 15))) & vbCrLf
                         Mensaje = Mensaje & "Disponible Extraf: " & String.Format("{0:n}", CDbl(Recibido.Substring(64, 15))) & vbCrLf
                         ' Characters 2 to 5 of Atributos are shown with a point after two digits,
-                        ' and, prefixed with "0.0", they become the Pmt rate. For example, "0150"
-                        ' shows as "01.50%" and gives a rate of 0.00150. A value that fails to
+                        ' and, divided by 10000, they become the Pmt rate. For example, "0150"
+                        ' shows as "01.50%" and gives a rate of 0.015. A value that fails to
                         ' convert leaves Monto at 0.
                         Mensaje = Mensaje & "Tasa de calculo  : " & Atributos.Substring(2, 4).Insert(2, ".") & "%" & vbCrLf
                         Mensaje = Mensaje & "Código AMBS-1    : " & Recibido.Substring(139, 1) & vbCrLf
@@ -1360,7 +1364,7 @@ Public Class wsVISA
                         Mensaje = Mensaje & "Observaciones    : " & Recibido.Substring(142, 50)
                         Respuesta.Mensajes = Mensaje
                         Try
-                            Respuesta.Monto = Pmt(CDbl("0.0" & Atributos.Substring(2, 4)), Plazo, Monto, 0, DueDate.EndOfPeriod)
+                            Respuesta.Monto = Pmt(CDbl(Atributos.Substring(2, 4)) / 10000, Plazo, Monto, 0, DueDate.EndOfPeriod)
                         Catch ex As Exception
                             Respuesta.Monto = 0
                         End Try
@@ -1515,7 +1519,7 @@ Public Class wsVISA
                         Respuesta(0).Mensajes = Recibido.Substring(108, 30).Trim & " " & Recibido.Substring(78, 30).Split("/"c)(0) _
                             & ";" & TipoDoc & ";" & Recibido.Substring(174, 19).Trim
                         Try
-                            Respuesta(0).Monto = Pmt(CDbl("0.0" & Atributos.Substring(2, 4)), plazo, monto, 0, DueDate.EndOfPeriod)
+                            Respuesta(0).Monto = Pmt(CDbl(Atributos.Substring(2, 4)) / 10000, plazo, monto, 0, DueDate.EndOfPeriod)
                         Catch ex As Exception
                             Respuesta(0).Monto = 0
                         End Try
@@ -1578,7 +1582,7 @@ Public Class wsVISA
             Documento = "1" & Documento.PadLeft(16, "0"c)
             objSocket = New Sockets
             ' The correlative goes as two digits. UltimoCorrExtraFin returns 0 when nothing is
-            ' found or the lookup fails.
+            ' found; a failed lookup throws into the Catch below and nothing is sent.
             Trama = "094777" & Now.ToString("HHmmss") & "BANCO DALDEVIO 05002036" & Organizacion & Tarjeta.PadLeft(19, "0"c) _
                 & "000000001" & String.Format("{0:000}", Plazo) _
                 & String.Format("{0:00}", UltimoCorrExtraFin(Moneda, Tarjeta.Trim, Plazo, Documento)) & vbCrLf
@@ -1648,6 +1652,7 @@ Public Class wsVISA
         Catch ex As Exception
             Return False
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
     End Function
@@ -1766,6 +1771,8 @@ Public Class wsVISA
                 Respuesta.Mensajes = "X. 0.00;X. 0.00"
             End If
         Finally
+            If Not rdr Is Nothing Then rdr.Close()
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
 
@@ -1829,6 +1836,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -1862,6 +1870,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -1895,6 +1904,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -1928,6 +1938,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -1966,6 +1977,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -1996,6 +2008,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -2055,17 +2068,22 @@ Public Class wsVISA
         Catch ex As Exception
             Return "E. 0.00;E. 0.00;" & ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
     End Function
 
+    Private Shared LogLock As New Object
+
     Private Shared Sub InsertaLog(ByVal accion As String, ByVal trama As String)
         ' Appends to one file per day: LogVISA plus "TRAMAS_" and the yy_MM_dd date. LogVISA must
         ' end with a path separator. Failures are not caught here and reach the caller's Catch.
-        Dim sw As New IO.StreamWriter(ConfigurationSettings.AppSettings.Get("LogVISA") & "TRAMAS_" & Today.ToString("yy_MM_dd") & ".txt", True)
-        ' CRLF is removed so each message stays on one log line.
-        sw.WriteLine("[" & accion & "]-->[" & Now.ToString("dd/MM/yyyy HH:mm:ssss") & "]" & vbTab & "[" & Replace(trama, vbCrLf, "") & "]")
-        sw.Close()
+        SyncLock LogLock
+            Dim sw As New IO.StreamWriter(ConfigurationSettings.AppSettings.Get("LogVISA") & "TRAMAS_" & Today.ToString("yy_MM_dd") & ".txt", True)
+            ' CRLF is removed so each message stays on one log line.
+            sw.WriteLine("[" & accion & "]-->[" & Now.ToString("dd/MM/yyyy HH:mm:ssss") & "]" & vbTab & "[" & Replace(trama, vbCrLf, "") & "]")
+            sw.Close()
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -2120,6 +2138,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -2170,14 +2189,15 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
     End Function
 
     ''' <summary>
-    ''' Returns the return value of psp_RecuperaCorrUltimoExtraFin2, or 0 on any error; the error
-    ''' details are discarded.
+    ''' Returns the return value of psp_RecuperaCorrUltimoExtraFin2. Errors are passed on to the
+    ''' caller.
     ''' </summary>
     Private Shared Function UltimoCorrExtraFin(ByVal Moneda As Integer, ByVal Tarjeta As String, ByVal Plazo As Integer, ByVal Documento As String) As Integer
         Dim Respuesta As DatosRespuesta
@@ -2199,10 +2219,13 @@ Public Class wsVISA
         Catch ex As SqlException
             Respuesta.Codigo = ex.Number
             Respuesta.Atributo = ex.Message
+            Throw
         Catch ex As Exception
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
+            Throw
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return 0
@@ -2339,6 +2362,7 @@ Public Class wsVISA
             Respuesta.Codigo = 700
             Respuesta.Atributo = ex.Message
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return Respuesta
@@ -2414,6 +2438,7 @@ Public Class wsVISA
         Catch ex As Exception
             Return 0
         Finally
+            If Not cmd Is Nothing Then cmd.Connection.Close()
             cmd = Nothing
         End Try
         Return SaldoCapital
@@ -2500,7 +2525,7 @@ Public Class wsVISA
     End Function
 
     ''' <summary>
-    ''' Every member is Shared and works on one client field. GetConnection replaces it with a new
+    ''' Every member is Shared and works on one client field per thread. GetConnection replaces it with a new
     ''' connection, Connect writes to and reads from it, and CloseConn closes it. Each operation in
     ''' this file therefore does GetConnection, at most one Connect, and CloseConn in its Finally.
     ''' </summary>
@@ -2511,7 +2536,7 @@ Public Class wsVISA
         ''' milliseconds, and 0 means no timeout.
         ''' </summary>
         Private Shared SocketTimeOut As Integer = CInt(ConfigurationSettings.AppSettings.Get("SocketTimeOut"))
-        Private Shared client As New System.Net.Sockets.TcpClient
+        <ThreadStatic()> Private Shared client As New System.Net.Sockets.TcpClient
 
         ''' <summary>
         ''' Returns 0 when the connection opened, the native socket error code when it failed, or
