@@ -503,10 +503,13 @@ Public Class wsAsePrincipal
             ' state.
             encode = System.Text.Encoding.GetEncoding(1252)
             'se lee el contenido de la respuesta
-            sr = New System.IO.StreamReader(httpres.GetResponseStream(), encode)
-            rtopost = sr.ReadToEnd
-            httpres.Close()
-            sr.Close()
+            Try
+                sr = New System.IO.StreamReader(httpres.GetResponseStream(), encode)
+                rtopost = sr.ReadToEnd
+            Finally
+                httpres.Close()
+                If Not sr Is Nothing Then sr.Close()
+            End Try
             'Generamos el documento XML
             xmlDoc.XmlResolver = Nothing
             ' A reply that is not XML, such as an HTML error page, throws here. So does a reply
@@ -621,10 +624,13 @@ Public Class wsAsePrincipal
             Dim httpres As System.Net.HttpWebResponse = httpreq.GetResponse()
             encode = System.Text.Encoding.GetEncoding(1252)
             'se lee el contenido de la respuesta
-            sr = New System.IO.StreamReader(httpres.GetResponseStream(), encode)
-            rtopost = sr.ReadToEnd
-            httpres.Close()
-            sr.Close()
+            Try
+                sr = New System.IO.StreamReader(httpres.GetResponseStream(), encode)
+                rtopost = sr.ReadToEnd
+            Finally
+                httpres.Close()
+                If Not sr Is Nothing Then sr.Close()
+            End Try
             'Generamos el documento XML
             xmlDoc.XmlResolver = Nothing
             ' The characters &, ' and . are stripped from the whole response before parsing. A
@@ -693,10 +699,13 @@ Public Class wsAsePrincipal
             Dim httpres As System.Net.HttpWebResponse = httpreq.GetResponse()
             encode = System.Text.Encoding.GetEncoding(1252)
             'se lee el contenido de la respuesta
-            sr = New System.IO.StreamReader(httpres.GetResponseStream(), encode)
-            rtopost = sr.ReadToEnd
-            httpres.Close()
-            sr.Close()
+            Try
+                sr = New System.IO.StreamReader(httpres.GetResponseStream(), encode)
+                rtopost = sr.ReadToEnd
+            Finally
+                httpres.Close()
+                If Not sr Is Nothing Then sr.Close()
+            End Try
             'Generamos el documento XML
             xmlDoc.XmlResolver = Nothing
             xmlDoc.LoadXml(rtopost)

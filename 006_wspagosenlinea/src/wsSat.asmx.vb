@@ -307,7 +307,7 @@ Public Class wsSat
         Finally
             myConnection.Close()
             myConnection = Nothing
-            myCommand.Dispose()
+            If Not myCommand Is Nothing Then myCommand.Dispose()
             myCommand = Nothing
             spPars = Nothing
         End Try
@@ -369,7 +369,7 @@ Public Class wsSat
         Finally
             myConnection.Close()
             myConnection = Nothing
-            myCommand.Dispose()
+            If Not myCommand Is Nothing Then myCommand.Dispose()
             myCommand = Nothing
             spPars = Nothing
         End Try
@@ -790,11 +790,13 @@ Public Class wsSat
 
         ' The reply is decoded with the same code page used for the request.
         encode = System.Text.Encoding.GetEncoding(1252)
-        responseReader = New StreamReader(response.GetResponseStream(), encode)
-        resp = responseReader.ReadToEnd()
-
-        response.Close()
-        responseReader.Close()
+        Try
+            responseReader = New StreamReader(response.GetResponseStream(), encode)
+            resp = responseReader.ReadToEnd()
+        Finally
+            response.Close()
+            If Not responseReader Is Nothing Then responseReader.Close()
+        End Try
         Return resp
     End Function
 

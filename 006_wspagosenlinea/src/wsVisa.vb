@@ -101,13 +101,14 @@ Public Class wsVisa
                 txt &= "Intereses: " & FormatNumber(intereses) & vbCrLf
                 txt &= "Mora: " & FormatNumber(multas) & vbCrLf
                 txt &= "Total: " & FormatNumber(total) & vbCrLf
-                txt &= "Periodo: " & refNum & vbCrLf
+                txt &= "Periodo: " & periodo & vbCrLf
+
+                'anote el pago de declar
+                Dim errInsert As String = insertSybaseRecord(noPlaca, kioskoId, impuesto, intereses, multas, total, periodo, nit, nombreC, refNum)
+                If errInsert <> "" Then Throw New Exception(errInsert)
 
                 'manda resp a jTller
                 jTellerCommon.addJTellerNodes(jTellerDoc, respSatDoc.ChildNodes(1).ChildNodes(2).InnerText, respSatDoc.ChildNodes(1).ChildNodes(3).InnerText, "S", txt)
-
-                'anote el pago de declar
-                insertSybaseRecord(noPlaca, kioskoId, impuesto, intereses, multas, total, periodo, nit, nombreC, refNum)
             Else
                 'resp de SAT no es ok
                 jTellerCommon.addJTellerNodes(jTellerDoc, respSatDoc.ChildNodes(1).ChildNodes(2).InnerText, respSatDoc.ChildNodes(1).ChildNodes(3).InnerText, "N", "0")
@@ -212,7 +213,7 @@ Public Class wsVisa
         Finally
             cn.Close()
             cn = Nothing
-            cmd.Dispose()
+            If Not cmd Is Nothing Then cmd.Dispose()
             cmd = Nothing
             spPars = Nothing
         End Try
@@ -246,10 +247,13 @@ Public Class wsVisa
 
         rsp = req.GetResponse
         enc = System.Text.Encoding.GetEncoding(1252)
-        sr = New System.IO.StreamReader(rsp.GetResponseStream, enc)
-        sResultado = sr.ReadToEnd
-        rsp.Close()
-        sr.Close()
+        Try
+            sr = New System.IO.StreamReader(rsp.GetResponseStream, enc)
+            sResultado = sr.ReadToEnd
+        Finally
+            rsp.Close()
+            If Not sr Is Nothing Then sr.Close()
+        End Try
 
         Return sResultado
 
