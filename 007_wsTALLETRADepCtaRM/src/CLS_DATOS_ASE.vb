@@ -102,7 +102,13 @@ Public Class CLS_DATOS_ASE
             VLConexion.Open()
             VLConexion.ChangeDatabase(db)
         Catch ex As Exception
+            Try
+                VLConexion.Close()
+            Catch
+            End Try
+            Throw
         End Try
+        AddHandler VLConexion.ConexionDB.InfoMessage, AddressOf PL_RecuperarCadenaConexion
 
         Dim VLComando As New AseCommand(VLProcedimientoAlmacenado, VLConexion.ConexionDB)
         VLComando.CommandType = CommandType.StoredProcedure
@@ -127,9 +133,12 @@ Public Class CLS_DATOS_ASE
         Dim adaptador As AseDataAdapter
         ' 1200 seconds, that is 20 minutes.
         VLComando.CommandTimeout = 1200
+        Try
         Select Case VLDevuelveTabla
             Case -1
-                VLRegistros = VLComando.ExecuteNonQuery()
+                ' Rows affected is not used: it is -1 when no row count is reported, for
+                ' example under SET NOCOUNT ON, and that is not an error.
+                VLComando.ExecuteNonQuery()
             Case 1
                 Dim VLDataSet As New DataSet
                 adaptador = New AseDataAdapter(VLComando)
@@ -138,8 +147,8 @@ Public Class CLS_DATOS_ASE
         End Select
 
 
-        ' A negative row count is returned in place of the procedure's return code, and the output
-        ' list stays empty.
+        ' A negative row count from the fill is returned in place of the procedure's return code,
+        ' and the output list stays empty.
         If VLRegistros < 0 Then
             FG_EjecutarProcedimiento = VLRegistros
         Else
@@ -151,7 +160,9 @@ Public Class CLS_DATOS_ASE
             FG_EjecutarProcedimiento = Convert.ToInt32(VLComando.Parameters("@return").Value)
         End If
 
-        VLConexion.Close()
+        Finally
+            VLConexion.Close()
+        End Try
 
         VLEjecutado = True
     End Function
@@ -187,13 +198,16 @@ Public Class CLS_DATOS_ASE
         ' With startRecord 0 all rows are loaded; otherwise only a page goes into srcTable. For
         ' example, startRecord 20 with maxRecords 10 loads rows 20 to 29. maxRecords 0 loads every
         ' row from startRecord on.
+        Try
         If startRecord = 0 Then
             VLRegistros = adaptador.Fill(result)
         Else
             VLRegistros = adaptador.Fill(result, startRecord, maxRecords, srcTable)
         End If
         FG_EjecutarQryASE = result
-        VLConexion.Close()
+        Finally
+            VLConexion.Close()
+        End Try
     End Function
 
     Public Function FG_ObtenerParametrosSalida() As List(Of AseParameter)
