@@ -72,14 +72,14 @@ Public Class CLS_DATOS
     End Sub
     ' ********************************************************
     Public Function FG_EjecutarProcedimiento() As Integer
-        ' Every exception thrown in this block, including the validations below, is caught at the
-        ' end, and the function then returns 0.
+        ' Every exception thrown in this block, including the validations below, is passed on to
+        ' the caller, and the connection is closed on the way out.
+        Dim varConexionSQL As TALLETRA.Escritorio.Contraseña.clsConexionSQL = Nothing
         Try
             Dim varCodigoSQL As Integer
             Dim varResultado As Integer
             Dim varSqlAdapt As SqlClient.SqlDataAdapter
             Dim varSqlCmd As SqlClient.SqlCommand
-            Dim varConexionSQL As TALLETRA.Escritorio.Contraseña.clsConexionSQL
             Dim varParamRetorno As SqlClient.SqlParameter
             Dim varResultadoFinal As Integer
             'Valido que no se haya ejecutado el procedimiento almacenado:
@@ -131,9 +131,9 @@ Public Class CLS_DATOS
             'Ahora procedo a ejecutar el procedimiento almacenado:
             Select Case VLDevuelveTabla
                 Case -1 'NO va a devolver un resultset
-                    ' Rows affected. This is -1 when no row count is reported, for example under
-                    ' SET NOCOUNT ON, and that takes the negative branch below.
-                    varCodigoSQL = varSqlCmd.ExecuteNonQuery
+                    ' Rows affected is not used: it is -1 when no row count is reported, for
+                    ' example under SET NOCOUNT ON, and that is not an error.
+                    varSqlCmd.ExecuteNonQuery()
                 Case 1 'VA a devolver un resultset
                     Dim dtsTablas As New DataSet
                     varSqlAdapt = New SqlClient.SqlDataAdapter(varSqlCmd)
@@ -162,6 +162,9 @@ Public Class CLS_DATOS
             VLEjecutado = True
             Return varResultadoFinal
         Catch ex As Exception
+            Throw
+        Finally
+            If varConexionSQL IsNot Nothing Then varConexionSQL.Dispose()
         End Try
     End Function
     ' ********************************************************
