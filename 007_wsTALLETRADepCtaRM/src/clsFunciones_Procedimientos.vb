@@ -9,24 +9,24 @@ Public Class clsFunciones_Procedimientos
         xmlSalida = fnInicializaXmlSalida()
 
         Try
-            xmlSalida = xmlSalida.Replace("%codtran%", codTran)
-            xmlSalida = xmlSalida.Replace("%user%", user)
-            xmlSalida = xmlSalida.Replace("%pass%", pass)
-            xmlSalida = xmlSalida.Replace("%channel%", channel)
-            xmlSalida = xmlSalida.Replace("%cashier%", cashier)
-            xmlSalida = xmlSalida.Replace("%subsidiary%", subsidiary)
-            xmlSalida = xmlSalida.Replace("%agentid%", agent)
-            xmlSalida = xmlSalida.Replace("%paisorigen%", paisOrigen)
-            xmlSalida = xmlSalida.Replace("%idremittance%", idremittance)
-            xmlSalida = xmlSalida.Replace("%numeroCuenta%", numeroCuenta)
-            xmlSalida = xmlSalida.Replace("%montoPagar%", montoPagar)
-            xmlSalida = xmlSalida.Replace("%montoOrigen%", montoOrigen)
-            xmlSalida = xmlSalida.Replace("%tasaCambio%", tasaCambio)
-            xmlSalida = xmlSalida.Replace("%docIdentificacion%", docIdentificacion)
-            xmlSalida = xmlSalida.Replace("%nombreCuenta%", nombreCuenta)
-            xmlSalida = xmlSalida.Replace("%tipoCuenta%", tipoCuenta)
-            xmlSalida = xmlSalida.Replace("%codResp%", codRespuesta)
-            xmlSalida = xmlSalida.Replace("%mensajeResp%", mensajeRespuesta)
+            xmlSalida = xmlSalida.Replace("%codtran%", System.Security.SecurityElement.Escape(codTran))
+            xmlSalida = xmlSalida.Replace("%user%", System.Security.SecurityElement.Escape(user))
+            xmlSalida = xmlSalida.Replace("%pass%", System.Security.SecurityElement.Escape(pass))
+            xmlSalida = xmlSalida.Replace("%channel%", System.Security.SecurityElement.Escape(channel))
+            xmlSalida = xmlSalida.Replace("%cashier%", System.Security.SecurityElement.Escape(cashier))
+            xmlSalida = xmlSalida.Replace("%subsidiary%", System.Security.SecurityElement.Escape(subsidiary))
+            xmlSalida = xmlSalida.Replace("%agentid%", System.Security.SecurityElement.Escape(agent))
+            xmlSalida = xmlSalida.Replace("%paisorigen%", System.Security.SecurityElement.Escape(paisOrigen))
+            xmlSalida = xmlSalida.Replace("%idremittance%", System.Security.SecurityElement.Escape(idremittance))
+            xmlSalida = xmlSalida.Replace("%numeroCuenta%", System.Security.SecurityElement.Escape(numeroCuenta))
+            xmlSalida = xmlSalida.Replace("%montoPagar%", System.Security.SecurityElement.Escape(montoPagar))
+            xmlSalida = xmlSalida.Replace("%montoOrigen%", System.Security.SecurityElement.Escape(montoOrigen))
+            xmlSalida = xmlSalida.Replace("%tasaCambio%", System.Security.SecurityElement.Escape(tasaCambio))
+            xmlSalida = xmlSalida.Replace("%docIdentificacion%", System.Security.SecurityElement.Escape(docIdentificacion))
+            xmlSalida = xmlSalida.Replace("%nombreCuenta%", System.Security.SecurityElement.Escape(nombreCuenta))
+            xmlSalida = xmlSalida.Replace("%tipoCuenta%", System.Security.SecurityElement.Escape(tipoCuenta))
+            xmlSalida = xmlSalida.Replace("%codResp%", System.Security.SecurityElement.Escape(codRespuesta))
+            xmlSalida = xmlSalida.Replace("%mensajeResp%", System.Security.SecurityElement.Escape(mensajeRespuesta))
             FN_Almacena_Bitacora(metodo, idremittance, xmlSalida, idBitacora)
         Catch ex As Exception
             PG_GRABAR_EN_LOG_ERROR_MAIL("", ex)
@@ -271,7 +271,7 @@ Public Class clsFunciones_Procedimientos
             End If
         Catch ex As Exception
             PG_GRABAR_EN_LOG_ERROR_MAIL("", ex)
-            Return "0|"
+            Return "-1|"
         End Try
         Return "0|"
     End Function
@@ -326,7 +326,10 @@ Public Class clsFunciones_Procedimientos
             client.Send(correo)
         Catch exx As Exception
             iMensaje &= vbCrLf & vbCrLf & "MAIL NO ENVIADO A LOS DESARROLLADORES"
-
+            System.Diagnostics.Trace.TraceError(iMensaje & vbCrLf & exx.Message)
+        Finally
+            correo.Dispose()
+            client.Dispose()
         End Try
     End Sub
 End Class
