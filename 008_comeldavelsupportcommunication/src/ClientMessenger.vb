@@ -262,6 +262,7 @@ Public MustInherit Class ClientMessenger
     Public Sub execute() Implements IClientMessenger.execute
         Try
             Dim runThread As New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf run))
+            _runException_j = Nothing
             runThread.Start()
             runThread.Join(CInt(getTimeOut()))
 
