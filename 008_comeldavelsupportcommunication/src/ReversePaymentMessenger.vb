@@ -20,7 +20,6 @@ Public Class ReversePaymentMessenger
     ''' </summary>
     Public Sub New()
         MyBase.New()
-        MyBase.run()
         _mainLogger_u = _logger_U
         _endPointSuffix_s = DEFAULT_PAYMENT_URL_SUFFIX
         _txContext_s = UFSClientLogger.peekContext()
