@@ -202,9 +202,9 @@ Public Class RequestDistributor
 		Dim i As Integer
 		For i = 0 To _reqFailOverCodes.GetLength(0) - 1
 			reqCodeLen = _reqFailOverCodes(i).Length
-			respCodeString = _paramResponseCode.Substring(0, reqCodeLen)
+			respCodeString = _paramResponseCode.Substring(0, Math.Min(reqCodeLen, _paramResponseCode.Length))
 
-			If (respCodeString = _reqFailOverCodes(i)) Then
+			If (reqCodeLen > 0 AndAlso respCodeString = _reqFailOverCodes(i)) Then
 				_isFailover = True
 				Exit For
 			End If
