@@ -152,7 +152,7 @@ Public Class ServerData
 			Try
 				value = CType(short.Parse(octets(i)), Short)
 
-				If value < 0 Then		'negative not allowed
+				If value < 0 Or value > 255 Then		'negative or above 255 not allowed
 					Throw New UFSInvalidValueForConfigParam()
 				End If
 				If (value = 0 And i = 0) Then 'all zero not allowed
