@@ -32,10 +32,10 @@ Public Class UFSBasicConfigMgr : Implements IUFSConfigMgr
 			Return _theOnlyInstance_U
 		Else
 			_theOnlyInstance_U = New UFSBasicConfigMgr
-			_bAlreadyExists = true
 			_configProperties_U = new Hashtable
 			_logger_U = UFSClientLogger.getLogger("UFSBasicConfigMgr")
 			UFSBasicConfigMgrInit(_fileloc)
+			_bAlreadyExists = true
 			Return _theOnlyInstance_U
 		End If
 	End Function
@@ -110,6 +110,8 @@ Public Class UFSBasicConfigMgr : Implements IUFSConfigMgr
 				& _fileLoc
 			_logger_U.error(msg)
 			Throw New UFSConfigMgrException(msg)
+		Finally
+			stream.Close()
 		End Try
 	End Sub
 
