@@ -18,9 +18,10 @@ Public Class ConfigFileTests
 
         security.changePassword("MACHINE7", "bmV3cGFzcw==")
         Dim lines() As String = File.ReadAllLines(TestFiles.SecurityFile)
-        Assert.Equal(2, lines.Length)
+        Assert.Equal(3, lines.Length)
         Assert.StartsWith("#", lines(0))
-        Assert.Equal("MACHINE7=bmV3cGFzcw==", lines(1))
+        Assert.Contains("MACHINE7=bmV3cGFzcw==", lines)
+        Assert.Contains("MACHINE8=b3RybyBjYWpl", lines)
         Assert.Equal("bmV3cGFzcw==", security.getPassword("MACHINE7"))
     End Sub
 

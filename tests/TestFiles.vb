@@ -23,7 +23,8 @@ Public Module TestFiles
     Public ReadOnly SecurityFile As String = WriteFile("security.cfg",
         "# machine passwords",
         "MACHINE7=first",
-        "MACHINE7=c2VjcmV0")
+        "MACHINE7=c2VjcmV0",
+        "MACHINE8=b3RybyBjYWpl")
 
     Public Function Config() As UFSBasicConfigMgr
         Return UFSBasicConfigMgr.getInstance(ConfigFile)

@@ -140,6 +140,8 @@ Public Class UFSBasicSecurityMgr : Implements IUFSSecurityMgr
 			If Not _securityFileOutput_u Is Nothing Then
 				_securityFileOutput_u.Close()
 			End If
+			' Reads every entry and closes the reader, so the file can be rewritten whole.
+			getPassword(_machineId)
 			Dim append As Boolean = False
 			_securityFileOutput_u = New StreamWriter(_fileLocation_s, append)
 		Catch _ex As FileNotFoundException
@@ -157,7 +159,10 @@ Public Class UFSBasicSecurityMgr : Implements IUFSSecurityMgr
 			' Now write to the file
 			Try
 				_securityFileOutput_u.WriteLine("#" & "{0:yyyy-MMM-dd HH:mm:ss}", Now)
-				_securityFileOutput_u.WriteLine(_machineId & "=" & _password)
+				_securityProps_u(_machineId) = _password
+				For Each key As String In _securityProps_u.Keys
+					_securityFileOutput_u.WriteLine(key & "=" & CStr(_securityProps_u(key)))
+				Next
 				_securityFileOutput_u.Flush()
 				_securityFileOutput_u.Close()
 			Catch _ex As IOException
@@ -176,10 +181,11 @@ Public Class UFSBasicSecurityMgr : Implements IUFSSecurityMgr
 			Dim randomData As Byte() = New Byte(passwordLength - 1){}
 
 			' create instance of RNGCryptoServicProvider to provide random data
-			Dim rngService As New RNGCryptoServiceProvider
+			Using rngService As New RNGCryptoServiceProvider
 
 			' use it to generate a byte array that is randomly filled with data
 			rngService.GetNonZeroBytes(randomData)
+			End Using
 			' convert to string, which is safe to store and display
 			pwd = Convert.ToBase64String(randomData)
 
