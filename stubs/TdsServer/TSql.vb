@@ -256,6 +256,7 @@ Friend Module TSql
                 Return "cast(to_char(" & expr & ", '" & format & "') as " & target & ")"
             End If
         End If
+        If target = "timestamp" Then Return "tsql_datetime(cast(" & expr & " as text))"
         Return "cast(" & expr & " as " & target & ")"
     End Function
 

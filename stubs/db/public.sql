@@ -6,3 +6,7 @@ create operator + (leftarg = text, rightarg = text, function = textcat);
 -- T-SQL turns a string into a date where one is wanted: stored in a datetime column, or compared with one.
 drop cast if exists (varchar as timestamp);
 create cast (varchar as timestamp) with inout as implicit;
+
+-- T-SQL takes an hour past noon with PM ('23:59:59 PM'), which PostgreSQL refuses; the PM goes.
+create or replace function tsql_datetime(value text) returns timestamp language sql immutable
+    as $$ select cast(regexp_replace(value, '((1[3-9]|2[0-3]):[0-9:.]+)\s*PM\s*$', '\1', 'i') as timestamp) $$;
