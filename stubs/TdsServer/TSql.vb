@@ -253,7 +253,7 @@ Friend Module TSql
                 ' As a date, 0 is 1900-01-01.
                 expr = RegularExpressions.Regex.Replace(expr, ",\s*0\s*\)$", ", timestamp '1900-01-01')")
                 If target = "timestamp" Then Return "to_timestamp(" & expr & ", '" & format & "')::timestamp"
-                Return "cast(to_char(" & expr & ", '" & format & "') as " & target & ")"
+                Return "cast(to_char(tsql_datetime(cast(" & expr & " as text)), '" & format & "') as " & target & ")"
             End If
         End If
         If target = "timestamp" Then Return "tsql_datetime(cast(" & expr & " as text))"

@@ -7,6 +7,8 @@ create operator + (leftarg = text, rightarg = text, function = textcat);
 drop cast if exists (varchar as timestamp);
 create cast (varchar as timestamp) with inout as implicit;
 
--- T-SQL takes an hour past noon with PM ('23:59:59 PM'), which PostgreSQL refuses; the PM goes.
-create or replace function tsql_datetime(value text) returns timestamp language sql immutable
-    as $$ select cast(regexp_replace(value, '((1[3-9]|2[0-3]):[0-9:.]+)\s*PM\s*$', '\1', 'i') as timestamp) $$;
+-- T-SQL reads an empty string as 1900-01-01 and takes an hour past noon with PM ('23:59:59 PM');
+-- PostgreSQL refuses both.
+create or replace function tsql_datetime(value text) returns timestamp language sql immutable as $$
+    select case when trim(value) = '' then timestamp '1900-01-01'
+        else cast(regexp_replace(value, '((1[3-9]|2[0-3]):[0-9:.]+)\s*PM\s*$', '\1', 'i') as timestamp) end $$;
