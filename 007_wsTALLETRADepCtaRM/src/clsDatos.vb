@@ -161,8 +161,6 @@ Public Class CLS_DATOS
             varConexionSQL.Close()
             VLEjecutado = True
             Return varResultadoFinal
-        Catch ex As Exception
-            Throw
         Finally
             If varConexionSQL IsNot Nothing Then varConexionSQL.Dispose()
         End Try
