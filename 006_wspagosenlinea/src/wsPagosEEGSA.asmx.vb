@@ -1472,7 +1472,6 @@ Public Class wsEegsa
 
         Catch ex As Exception
             MsgGlobal = "[ERROR][" & ex.Message & "]"
-            dt = New DataTable
             Throw
         Finally
             If Not cnx Is Nothing Then
