@@ -42,6 +42,9 @@ Public Module MODDECLAR
     Public vrgMiembroDe As List(Of String)
     ' Path of the directory that clsLDAP opens.
     Public vrgDominio As String = ConfigurationManager.AppSettings("DominioLDAP")
+    ' Service account that clsLDAP binds with.
+    Public vrgUsuarioLDAP As String = ConfigurationManager.AppSettings("UsuarioLDAP")
+    Public vrgClaveLDAP As String = ConfigurationManager.AppSettings("ClaveLDAP")
 
     ' Transaction and procedure of the database lantano that answer the connection table.
     Public VRG_TRANSACCION_MENU As Integer = 15001

@@ -1,8 +1,8 @@
 Imports System.DirectoryServices
 
 ''' <summary>
-''' Holds one DirectoryEntry for the directory path in vrgDominio, bound with a fixed service
-''' account.
+''' Holds one DirectoryEntry for the directory path in vrgDominio, bound with the service account
+''' of the UsuarioLDAP and ClaveLDAP settings.
 ''' </summary>
 Public Class clsLDAP
 
@@ -28,7 +28,7 @@ Public Class clsLDAP
         Try
             ' The constructor does not contact the directory, so bind and credential errors appear
             ' on first use.
-            _conexionLDAP = New DirectoryEntry(vrgDominio, "corp.example\usrServicioLdap", "<LDAP_PASSWORD>")
+            _conexionLDAP = New DirectoryEntry(vrgDominio, vrgUsuarioLDAP, vrgClaveLDAP)
         Catch ex As Exception
             Throw New Exception(ex.Message, ex.InnerException)
         End Try
