@@ -19,6 +19,9 @@ Public Class TaxJobTests
         Assert.NotEqual("", Host.Field(sticker, "MARCA-DE-CAJA"))
         Dim again = Host.XMLIn(Host.Request("928", "", "0", owner.Concat(StickerFields).Concat({"PERIODO1", ""}).ToArray()))
         Assert.Equal("Ya existe pago con la informacion ingresada. Favor verificar.", Host.Field(again, "texto_error"))
+        ' A payment on record without its sticker number does not block the plate.
+        Host.Stored("banca_sat", "update sat_pagos set calcomania = null where placa = '456DEF'")
+        Assert.Equal("470.00", Host.Field(Host.XMLIn(Host.Request("928", "", "0", owner.Concat(StickerFields).Concat({"PERIODO1", ""}).ToArray())), "TOTAL-IMPUESTO"))
     End Sub
 
     <Fact>
@@ -31,5 +34,7 @@ Public Class TaxJobTests
         Assert.Equal("MARIA DEL CARMEN SOLIS", Host.Field(plates, "NOMBRE"))
         Assert.Equal("600.00", Host.Field(plates, "TOTAL-IMPUESTO"))
         Assert.Equal(2L, Host.Stored("banca_sat", "select count(*) from sat_pagos where tipoformulario in ('8209', '4015')"))
+        ' The stored request keeps the service password masked.
+        Assert.Contains("<CLAVE_USUARIO>****</CLAVE_USUARIO>", CStr(Host.Stored("banca_sat", "select xmlmessage from sat_pagos where tipoformulario = '4015'")))
     End Sub
 End Class

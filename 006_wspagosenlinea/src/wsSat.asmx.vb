@@ -347,7 +347,7 @@ Public Class wsSat
 
                 ' The timeout is 300 seconds.
                 myCommand.CommandTimeout = 300
-                vlrText = myCommand.ExecuteScalar
+                vlrText = Convert.ToString(myCommand.ExecuteScalar)
                 ' ExecuteScalar returns Nothing when no row matches, and a NULL calcomania comes
                 ' back as DBNull. Convert.ToString turns both into "", so either case counts as no
                 ' prior payment.
@@ -730,9 +730,10 @@ Public Class wsSat
 
                 jTellerCommon.addJTellerNodes(xmlIn, xmlOutput.ChildNodes(1)("COD_RESPUESTA").InnerText, xmlOutput.ChildNodes(1)("MENSAJE_RESPUESTA").InnerText, "S", Ticket)
                 ' Arguments are positional here: fine 0, empty period, plate type "1", both period
-                ' dates "1900-01-01", the request as XMLCasilla and the raw response as
-                ' xmlRespuesta. Both XML values are cut to 255 characters on insert.
-                insertSybaseRecord(numeroPlaca, nit, impuesto, interes, mora, 0, total, "", "1", nombre, fechaHoraTransaccion, cajero, AnoAlza, Identificador, DigitoVerificador, "1900-01-01", "1900-01-01", "4015", xmlPost, xmlOut)
+                ' dates "1900-01-01", the request as XMLCasilla (its password masked, as in the log)
+                ' and the raw response as xmlRespuesta. Both XML values are cut to 255 characters on
+                ' insert.
+                insertSybaseRecord(numeroPlaca, nit, impuesto, interes, mora, 0, total, "", "1", nombre, fechaHoraTransaccion, cajero, AnoAlza, Identificador, DigitoVerificador, "1900-01-01", "1900-01-01", "4015", Replace(xmlPost, "<CLAVE_USUARIO>" & clave & "</CLAVE_USUARIO>", "<CLAVE_USUARIO>****</CLAVE_USUARIO>"), xmlOut)
             Else
                 jTellerCommon.addJTellerNodes(xmlIn, xmlOutput.ChildNodes(1).ChildNodes(5).InnerText, xmlOutput.ChildNodes(1).ChildNodes(6).InnerXml, "N", "0")
             End If
