@@ -94,7 +94,7 @@ Public Class wsMultasTotal
             consultaMultasFormat = ""
 
             strConsultaMultasTotal = strConsultaMultasTotal & "**************Multas Talvatix" & vbCrLf
-            miscretienal = New NetworkCredential("usr_proxy", "<PROXY_PASSWORD>", "DALDEVIO")
+            miscretienal = New NetworkCredential(ConfigurationSettings.AppSettings("UserProxyTalvatix"), ConfigurationSettings.AppSettings("PassProxyTalvatix"), ConfigurationSettings.AppSettings("DomainProxyTalvatix"))
             proxyTalvatix = New WebProxy(ConfigurationSettings.AppSettings("ProxyTalvatix"))
             proxyTalvatix.Credentials = miscretienal
             ' Every call to this service goes through the configured web proxy with its own
