@@ -161,7 +161,7 @@ Public Class CLS_FUNCIONES_BOBEDAS
 
                     Return PMXmlDocumento.InnerXml
                 Catch ex As Exception
-                    OBJ_SQL_CONECCION.Close()
+                    If OBJ_SQL_CONECCION IsNot Nothing Then OBJ_SQL_CONECCION.Close()
                     jTellerCommon.addJTellerNodes(PMXmlDocumento, "1", ex.Message, "N", "0")
                     Return PMXmlDocumento.InnerXml
                 End Try
@@ -260,7 +260,7 @@ Public Class CLS_FUNCIONES_BOBEDAS
                     End If
                     Return PMXmlDocumento.InnerXml
                 Catch ex As Exception
-                    OBJ_SQL_CONECCION.Close()
+                    If OBJ_SQL_CONECCION IsNot Nothing Then OBJ_SQL_CONECCION.Close()
                     jTellerCommon.addJTellerNodes(PMXmlDocumento, "1", ex.Message, "N", "0")
                     Return PMXmlDocumento.InnerXml
                 End Try
@@ -319,7 +319,7 @@ Public Class CLS_FUNCIONES_BOBEDAS
             OBJ_SQL_CONECCION.Close()
             Return PMXmlDocumento.InnerXml
         Catch ex As Exception
-            OBJ_SQL_CONECCION.Close()
+            If OBJ_SQL_CONECCION IsNot Nothing Then OBJ_SQL_CONECCION.Close()
             jTellerCommon.addJTellerNodes(PMXmlDocumento, "1", ex.Message, "N", "0")
             Return PMXmlDocumento.InnerXml
         End Try
