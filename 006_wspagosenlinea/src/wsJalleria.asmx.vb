@@ -382,7 +382,7 @@ Public Class wsJalleria
                             strInsertJalleria = "UPDATE cob_remesas..bv_pagos_jalleria SET estado = 10,fecha_respuesta_pago = GETDATE()" _
                               & ",mensaje_respuesta_pago = @mensaje" _
                               & " where secuencial = @secuencial and fecha_pago >= convert(varchar(101),getdate(),101) "
-                            EjecutaJalleria(cmdJalleria, strInsertJalleria, StrReplyPagoJalleria.Substring(0, 10), secuencia)
+                            EjecutaJalleria(cmdJalleria, strInsertJalleria, Mid(StrReplyPagoJalleria, 1, 10), secuencia)
 
                             addJTellerNodes(jTellerDoc, 0, "", "S", "0")
 
@@ -390,7 +390,7 @@ Public Class wsJalleria
                             strInsertJalleria = "UPDATE cob_remesas..bv_pagos_jalleria SET estado = -2,fecha_respuesta_pago = GETDATE()" _
                               & ",mensaje_respuesta_pago = @mensaje" _
                                 & " where secuencial = @secuencial and fecha_pago >= convert(varchar(101),getdate(),101) "
-                            EjecutaJalleria(cmdJalleria, strInsertJalleria, StrReplyPagoJalleria.Substring(0, 10), secuencia)
+                            EjecutaJalleria(cmdJalleria, strInsertJalleria, Mid(StrReplyPagoJalleria, 1, 10), secuencia)
 
                             ' se pone null el valor de la secuencia, para diferenciar una transacción erronea por parte del BEX
                             nodoTeller.Item("SECUENCIA").InnerXml = " "
@@ -403,7 +403,7 @@ Public Class wsJalleria
                         strInsertJalleria = "UPDATE cob_remesas..bv_pagos_jalleria SET estado = 10,fecha_respuesta_pago = GETDATE()" _
                             & ",mensaje_respuesta_pago = @mensaje" _
                             & " where secuencial = @secuencial and fecha_pago >= convert(varchar(101),getdate(),101) "
-                        EjecutaJalleria(cmdJalleria, strInsertJalleria, StrReplyPagoJalleria.Substring(0, 10), secuencia)
+                        EjecutaJalleria(cmdJalleria, strInsertJalleria, Mid(StrReplyPagoJalleria, 1, 10), secuencia)
                         addJTellerNodes(jTellerDoc, 0, "", "S", "0")
                     End If
                 End If
@@ -563,7 +563,7 @@ Public Class wsJalleria
 
                             Call IngresaLog("[REVS_OK     ] [" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss") & "] [" & agencia & "] [" & cajero & "] [" & telefono & "] [" & valorTrn & "] [" & seudo & "] [" & StrInsertJalleria & "]")
 
-                            EjecutaJalleria(cmdJalleria, StrInsertJalleria, StrReplyRvsJalleria.Substring(0, 10) & Mid(StrReplyRvsJalleria, 55, 4), secuencia)
+                            EjecutaJalleria(cmdJalleria, StrInsertJalleria, Mid(StrReplyRvsJalleria, 1, 10) & Mid(StrReplyRvsJalleria, 55, 4), secuencia)
 
                             addJTellerNodes(JTellerDoc, 1, "REVERSA APLICADA CON EXITO", "N", "0")
                         Else
@@ -573,7 +573,7 @@ Public Class wsJalleria
 
                             Call IngresaLog("[REVS_ERROR  ] [" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss") & "] [" & agencia & "] [" & cajero & "] [" & telefono & "] [" & valorTrn & "] [" & seudo & "] [" & StrInsertJalleria & "]")
 
-                            EjecutaJalleria(cmdJalleria, StrInsertJalleria, StrReplyRvsJalleria.Substring(0, 10) & Mid(StrReplyRvsJalleria, 55, 4), secuencia)
+                            EjecutaJalleria(cmdJalleria, StrInsertJalleria, Mid(StrReplyRvsJalleria, 1, 10) & Mid(StrReplyRvsJalleria, 55, 4), secuencia)
 
                             addJTellerNodes(JTellerDoc, 0, "", "S", "0")
 
@@ -596,7 +596,7 @@ Public Class wsJalleria
                             StrInsertJalleria = "UPDATE cob_remesas..bv_pagos_jalleria SET estado = -10,fecha_respuesta_reversa = GETDATE()" _
                                 & ",mensaje_respuesta_reversa = @mensaje" _
                                 & " where secuencial = @secuencial and fecha_pago >= convert(varchar(101),getdate(),101) "
-                            EjecutaJalleria(cmdJalleria, StrInsertJalleria, StrReplyRvsJalleria.Substring(0, 10), secuencia)
+                            EjecutaJalleria(cmdJalleria, StrInsertJalleria, Mid(StrReplyRvsJalleria, 1, 10), secuencia)
 
                             addJTellerNodes(JTellerDoc, 0, "", "S", "0")
 
@@ -604,7 +604,7 @@ Public Class wsJalleria
                             StrInsertJalleria = "UPDATE cob_remesas..bv_pagos_jalleria SET estado = 0,fecha_respuesta_reversa = GETDATE()" _
                                 & ",mensaje_respuesta_reversa = @mensaje" _
                                 & " where secuencial = @secuencial and fecha_pago >= convert(varchar(101),getdate(),101) "
-                            EjecutaJalleria(cmdJalleria, StrInsertJalleria, StrReplyRvsJalleria.Substring(0, 10), secuencia)
+                            EjecutaJalleria(cmdJalleria, StrInsertJalleria, Mid(StrReplyRvsJalleria, 1, 10), secuencia)
 
                             addJTellerNodes(JTellerDoc, 1, "REVERSION NO ACEPTADA EN JALLERIA", "N", "0")
 
@@ -1049,8 +1049,11 @@ Public Class wsJalleria
 
     End Function
 
+    Private Shared LogLock As New Object
+
     Private Shared Sub IngresaLog(ByVal texto As String)
 
+        SyncLock LogLock
         Dim file As New IO.StreamWriter(ConfigurationSettings.AppSettings.Get("PathLogWS") & "claro_prepago" & Date.Now.ToString("yyyyMMdd") & ".txt", True)
         Try
             file.WriteLine(texto)
@@ -1059,6 +1062,7 @@ Public Class wsJalleria
             file.Close()
             file = Nothing
         End Try
+        End SyncLock
 
     End Sub
 
