@@ -12,7 +12,7 @@ Public Class ConsultaMulta
 
     ''' <summary>
     ''' Emetra is queried and recorded before Senecasa. A failed insert for one does not stop the
-    ''' other, because Insertar_Consulta swallows its own errors.
+    ''' other, because Insertar_Consulta logs its own errors and goes on.
     ''' </summary>
     Public Function Consulta(ByVal jTellerXml As String)
         Dim xmlresp As String = wsEmetra.consultaMultas(jTellerXml)
@@ -40,7 +40,7 @@ Public Class ConsultaMulta
 
         Dim xD As New XmlDocument()
         ' LoadXml sits outside the Try, so an unparseable response reaches the caller. Errors
-        ' after this point are swallowed and no row is written.
+        ' after this point are logged and no row is written.
         xD.LoadXml(xml)
         Dim xn As XmlNode
 
@@ -92,7 +92,7 @@ Public Class ConsultaMulta
 
             cmd.ExecuteNonQuery()
         Catch ex As Exception
-
+            common.writeToBULog("Insertar_Consulta: " & ex.Message)
         Finally
             cnx.Close()
         End Try
