@@ -156,8 +156,7 @@ Public Class NUEVO_REGISTRO
     End Sub
 
     ''' <summary>
-    ''' Uses a fresh connection for each command. Errors are swallowed, so callers never learn
-    ''' whether the update ran.
+    ''' Uses a fresh connection for each command. Errors reach the caller.
     ''' </summary>
     Private Sub ConsultasBD(ByVal scommand As AseCommand)
         Try
@@ -169,7 +168,7 @@ Public Class NUEVO_REGISTRO
             End Using
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

@@ -83,7 +83,7 @@ Public Class nuevo_modelo
 
     ''' <summary>
     ''' Creates the row for a transaction with estado 13. Every later stage updates this row, so
-    ''' this call must come first. Any database error is swallowed.
+    ''' this call must come first. Any database error reaches the caller, as in PagoRec_S.
     ''' </summary>
     Public Sub ConsultaPrevia_S(ByVal notran As Int32, ByVal xmlin As String, ByVal trxjt As Int32)
 
@@ -108,6 +108,7 @@ Public Class nuevo_modelo
             End Using
 
         Catch Ex As Exception
+            Throw
         End Try
     End Sub
 
