@@ -241,7 +241,7 @@ Public Class CLS_MAPEO
 
     ''' <summary>
     ''' Runs the procedure with the flag True and loads nothing into SET_DATOS or the grid.
-    ''' VRG_LISTA_VALORES is cleared here only on failure.
+    ''' VRG_LISTA_VALORES is cleared here on success and on failure.
     ''' </summary>
     Function PL_EJECUTA_SP() As Boolean
         Try
@@ -260,6 +260,7 @@ Public Class CLS_MAPEO
 
             If FLValidaServicioWeb() Then
                 _vrl_tabla = vrlWS.WMEjcutaProcedimiento(vrlWSMap, True)
+                VRG_LISTA_VALORES.Clear()
                 Return True
             End If
             VRG_LISTA_VALORES.Clear()

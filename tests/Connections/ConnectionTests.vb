@@ -43,6 +43,11 @@ Public Class ConnectionTests
         Assert.Equal(1, mapeo.SET_DATOS.Tables(0).Rows.Count)
         Assert.Equal("JORGE ALBERTO RAMIREZ CASTILLO", mapeo.ULTIMO_VALOR)
         Assert.Equal("1", vrgParametros.REGISTROS)
+        ' A call that succeeds consumes its queued parameters too.
+        PMPasoValoresWS(SqlConn, "@i_proceso", 0, 47, "N", False)
+        PMPasoValoresWS(SqlConn, "@i_apellido1", 0, 39, "RAMIREZ", False)
+        Assert.True(mapeo.PL_EJECUTA_SP())
+        Assert.Equal(0, VRG_LISTA_VALORES.Count)
     End Sub
 
     ' A procedure's error reaches the caller as its code and message, from either method.
