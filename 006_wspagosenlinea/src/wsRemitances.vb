@@ -422,13 +422,13 @@ Public Class wsRemitances
 
                     lsFirstName = Trim(gasInputLine(35))
                     lsLastName = Trim(gasInputLine(31)) + " " + Trim(gasInputLine(32))
-                    lsModo = "I"
                     ' Whatever UpdateCustomer returns becomes liCustID for the remittance insert.
                     ' That is the procedure's return value, or -1 on an exception, or 0 with no
                     ' connection.
                     liCustID = UpdateCustomer(liCustID, 12, lsFirstName, " ", lsLastName, lsError, lsError, _
                                                 lsError, lsError, gasInputLine(32), lsError, 95, lsError, 0, liUpdateCustStatus, _
                                                 gasInputLine(0), lsError, lsModo, 0, lsError, Now(), lsMessage)
+                    lsModo = "I"
 
                     If abCheckBeneficiary Then
                         ' Beneficiaries are looked up by the same field 0 as customers. lsModo is
