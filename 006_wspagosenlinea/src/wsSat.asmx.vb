@@ -351,7 +351,7 @@ Public Class wsSat
                 ' ExecuteScalar returns Nothing when no row matches, and a NULL calcomania comes
                 ' back as DBNull. Convert.ToString turns both into "", so either case counts as no
                 ' prior payment.
-                If Convert.ToString(vlrText) = "" Then
+                If vlrText = "" Then
                     Return ""
                 Else
                     Return "Ya existe pago con la informacion ingresada. Favor verificar."
@@ -668,6 +668,10 @@ Public Class wsSat
         xmlPost = xmlPost & vbTab & "<FECHA_TRANSACCION>" & fechaTransaccion & "</FECHA_TRANSACCION>" & vbNewLine
         xmlPost = xmlPost & vbTab & "<HORA_TRANSACCION>" & horaTransaccion & "</HORA_TRANSACCION>" & vbNewLine
         xmlPost = xmlPost & "</REQNUEVASPLACAS>"
+        ' The request carries the password. It is masked by replacing the exact element text,
+        ' so this string must match the CLAVE_USUARIO element built above character for
+        ' character, or the clear value is stored and logged.
+        Dim xmlPostEnmascarado As String = Replace(xmlPost, "<CLAVE_USUARIO>" & clave & "</CLAVE_USUARIO>", "<CLAVE_USUARIO>****</CLAVE_USUARIO>")
 
         Try
 
@@ -733,17 +737,14 @@ Public Class wsSat
                 ' dates "1900-01-01", the request as XMLCasilla (its password masked, as in the log)
                 ' and the raw response as xmlRespuesta. Both XML values are cut to 255 characters on
                 ' insert.
-                insertSybaseRecord(numeroPlaca, nit, impuesto, interes, mora, 0, total, "", "1", nombre, fechaHoraTransaccion, cajero, AnoAlza, Identificador, DigitoVerificador, "1900-01-01", "1900-01-01", "4015", Replace(xmlPost, "<CLAVE_USUARIO>" & clave & "</CLAVE_USUARIO>", "<CLAVE_USUARIO>****</CLAVE_USUARIO>"), xmlOut)
+                insertSybaseRecord(numeroPlaca, nit, impuesto, interes, mora, 0, total, "", "1", nombre, fechaHoraTransaccion, cajero, AnoAlza, Identificador, DigitoVerificador, "1900-01-01", "1900-01-01", "4015", xmlPostEnmascarado, xmlOut)
             Else
                 jTellerCommon.addJTellerNodes(xmlIn, xmlOutput.ChildNodes(1).ChildNodes(5).InnerText, xmlOutput.ChildNodes(1).ChildNodes(6).InnerXml, "N", "0")
             End If
 
         Catch ex2 As Exception
             common.writeToBULog("Error 4015: " & ex2.Message & vbNewLine & ex2.StackTrace)
-            ' The request carries the password. It is masked by replacing the exact element text,
-            ' so this string must match the CLAVE_USUARIO element built above character for
-            ' character, or the clear value is logged.
-            common.writeToBULog("XMLin: " & Replace(xmlPost, "<CLAVE_USUARIO>" & clave & "</CLAVE_USUARIO>", "<CLAVE_USUARIO>****</CLAVE_USUARIO>"))
+            common.writeToBULog("XMLin: " & xmlPostEnmascarado)
             common.writeToBULog("XMLout: " & xmlOut)
             common.writeToBULog("XMLout: " & jTellerXml)
             jTellerCommon.addJTellerNodes(xmlIn, "1", "<![CDATA[" & ex2.Message & " * numero: [" & Err.Number & "]  *  " & xmlOut & "]]>", "N", "0")
